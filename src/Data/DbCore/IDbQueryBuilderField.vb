@@ -1,0 +1,30 @@
+Namespace Data.DbCore
+
+Friend Interface IDbQueryBuilderField
+
+    Property OrdinalPosition As Integer
+
+    Property Name As String
+
+    Property DataType As String
+
+    ''' <summary>
+    ''' For these Nullable sizes, Nothing means not specified, which differs from zero.
+    ''' </summary>
+    Property MaxLength As Long?
+
+    Property Precision As Integer?
+
+    Property Scale As Integer?
+
+    ReadOnly Property IsContextParameter As Boolean
+
+    ReadOnly Property IsOutputParameter As Boolean
+
+    Property SkipSelect As Boolean
+
+    Property DoNotSave As Boolean
+
+End Interface
+
+End Namespace
