@@ -3,7 +3,7 @@ Namespace Data.DbCore
 ''' One filter condition. Kind follows Operation, and IsArray is set only when the two-argument text
 ''' constructor sees IN.
 ''' </summary>
-<DebuggerDisplay("{" & NameOf(SourceExpression) & "}")>
+<DebuggerDisplay("{" & NameOf(DbExpression.SourceExpression) & "}")>
 Friend Class DbExpression
     Implements IEquatable(Of DbExpression)
     Public Kind As DbExpressionType

@@ -109,7 +109,7 @@ Namespace Data.DbCore
             CopyFromObjectInfo(objectInfo)
         End Sub
 
-        Friend Sub SetQueryObject(schema As String, name As String, code As String, typeName As String)
+        Friend Sub SetQueryObject(schema As String, name As String, code As String, Optional typeName As String = Nothing)
             ' Nothing changes and QueryObjectChanged is not called when schema, name, code and
             ' type name all match ordinally.
             Dim reset As Boolean = Not (String.Equals(_ObjectName, name, StringComparison.Ordinal) AndAlso

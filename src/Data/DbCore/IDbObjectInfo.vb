@@ -13,6 +13,8 @@ Friend Interface IDbObjectInfo
 
     ReadOnly Property ObjectCode As String
 
+    ReadOnly Property ObjectType As DbObjectType
+
     ''' <summary>
     ''' RoutineName and SpecificName are settable apart from the object name.
     ''' </summary>
