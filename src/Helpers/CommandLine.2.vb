@@ -5,7 +5,7 @@ Partial Friend Class CommandLine
     ''' Index 0 holds the first command-line token. An index out of range gives Nothing instead of
     ''' throwing, and values are trimmed.
     ''' </summary>
-    Default Friend ReadOnly Property [Parameter](index As Integer) As String
+    Default Friend ReadOnly Property Item(index As Integer) As String
         Get
             If index < 0 OrElse _Parameters.Count <= index Then Return Nothing
             Return _Parameters(index).Trim

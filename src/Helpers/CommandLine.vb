@@ -322,7 +322,7 @@ Partial Friend Class CommandLine
         Return DetectTextEncoding(s, defaultEncoding)
     End Function
 
-    Private Shared Function DetectTextEncoding(text As String, defaultEncoding As Encoding) As Encoding
+    Friend Shared Function DetectTextEncoding(text As String, defaultEncoding As Encoding) As Encoding
         If String.IsNullOrEmpty(text) Then Return defaultEncoding
         For i = 0 To text.Length - 1
             If text(0) = "<"c Then Exit For

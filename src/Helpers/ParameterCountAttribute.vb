@@ -8,7 +8,7 @@ Namespace Helpers
         Inherits Attribute
         Friend ReadOnly Property MinCount As Integer
         Friend ReadOnly Property MaxCount As Integer
-        Friend Sub New(minCount As Integer, maxCount As Integer)
+        Public Sub New(minCount As Integer, maxCount As Integer)
             Me.MinCount = minCount
             Me.MaxCount = maxCount
         End Sub

@@ -20,10 +20,10 @@ Namespace gsqlcmd
         End Sub
 
         ''' <summary>
-        ''' Represents /aj conversion command.
+        ''' Runs the convert mode.
         ''' This function determines the input data and parameters for the data conversion.
         ''' </summary>
-        Friend Shared Sub aj(ByVal p As CommandLineParameters)
+        Friend Shared Sub ConvertData(ByVal p As CommandLineParameters)
             ' When the first argument names an existing .sql file, its text replaces the argument,
             ' so the checks below test the file contents rather than the path.
             Dim input As String = p(2)

@@ -275,7 +275,7 @@ Partial Public NotInheritable Class MakeCreate
         Dim idName As String = GetIdColumnName(fields)
         ' A single given key name overrides the case-matched default name.
         If keyFields IsNot Nothing AndAlso keyFields.Count = 1 Then
-            For Each name In keyFields
+            For Each name As String In keyFields
                 idName = name
             Next
         End If

@@ -61,10 +61,10 @@ Namespace Data.Converters
             ' instead of a direct file download.
             If d.ReturnResult = DownloadResult.File AndAlso d.CleanHtml Then d.ReturnResult = DownloadResult.Contents
 
-            ' Only a single page with no cleaning and an Unknown, Contents or File result takes
+            ' Only a single page with no cleaning and a Default, Contents or File result takes
             ' this path; a Data result always goes through the loop below.
             If d.Pages <= 1 AndAlso Not d.CleanHtml AndAlso
-                (Not (d.ReturnResult <> DownloadResult.Unknown AndAlso
+                (Not (d.ReturnResult <> DownloadResult.Default AndAlso
                       d.ReturnResult <> DownloadResult.Contents) OrElse
                  d.ReturnResult = DownloadResult.File) Then
                 ' Simple operation, do a Download only

@@ -219,7 +219,7 @@ Namespace Data.DbCore
             ' terms.
             Select Case provider.ProviderClassType
 
-                Case DbProviderClassType.Dsn, DbProviderClassType.GenericOdbc
+                Case DbProviderClassType.Dsn, DbProviderClassType.Odbc
                     Select Case provider.ProviderType
 
                         Case DbProviderType.NuoDbOdbc

@@ -10,7 +10,7 @@ Friend NotInheritable Class DbConnectionStrings
 	Private Sub New()
 	End Sub
 
-	Friend Shared Function GetStringValue(ByVal connectionString As String, ByVal terms As IList(Of String)) As String
+	Friend Shared Function GetStringValue(ByVal connectionString As String, ByVal ParamArray terms As String()) As String
 		If String.IsNullOrEmpty(connectionString) Then Return Nothing
 		For Each Term In terms
 			Dim v = GetTerm(connectionString, Term)
@@ -19,7 +19,7 @@ Friend NotInheritable Class DbConnectionStrings
 		Return Nothing
 	End Function
 
-	Friend Shared Function GetNullableInteger(ByVal connectionString As String, ByVal terms As IList(Of String)) As Integer?
+	Friend Shared Function GetNullableInteger(ByVal connectionString As String, ByVal ParamArray terms As String()) As Integer?
 		If String.IsNullOrEmpty(connectionString) Then Return Nothing
 		Dim s = GetStringValue(connectionString, terms)
 		If String.IsNullOrEmpty(s) Then Return Nothing

@@ -539,7 +539,7 @@ Namespace Data.DbCore
 
 			' The fixes are applied only after the loop, so every detector still sees the reader's
 			' unfixed schema when it calls GetFieldType.
-			For Each fix In FixFields
+			For Each fix As Tuple(Of Integer, Short, String, Type) In FixFields
 				DbDataReaderSpecificFunctions.FixOdbcSchema(Reader, fix.Item1, fix.Item2, fix.Item3, fix.Item4)
 			Next
 		End Sub

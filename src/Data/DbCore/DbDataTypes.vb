@@ -41,7 +41,7 @@ Namespace Data.DbCore
 		''' DbTypeEx never replaces that alias.
 		''' </summary>
 		Friend Function AddDataType(dataType As String, excelType As DbExcelType, dbType As DbTypeEx,
-					   dataTypeNameFormat As String, selectFieldFormat As String, isWhereSuitable As Boolean, sqlValueFormat As String, toStringFormat As String) As DbDataTypeProperties
+					   dataTypeNameFormat As String, Optional selectFieldFormat As String = Nothing, Optional isWhereSuitable As Boolean = False, Optional sqlValueFormat As String = Nothing, Optional toStringFormat As String = Nothing) As DbDataTypeProperties
 			Dim result As DbDataTypeProperties = GetAddedDataType(dataType, excelType, dbType, dataTypeNameFormat, selectFieldFormat, isWhereSuitable, sqlValueFormat, toStringFormat, 0, Nothing)
 			Dim dbTypeName As String = dbType.ToString
 			If Not Me.DataTypeDictionary.ContainsKey(dbTypeName) Then

@@ -105,7 +105,7 @@ Friend Class DbObjectConnection
 
             Dim actualFileName As String = FileName
             Select Case Me._Provider.ServerType
-                Case DbServerType.CSV, DbServerType.DBF, DbServerType.FoxPro, DbServerType.GaltarioPowerQuery
+                Case DbServerType.CSV, DbServerType.DBF, DbServerType.FoxPro
                     ' Bare file names for these types pass through unchanged. Names with a
                     ' backslash or a drive colon go through FullFileName.
                     If String.IsNullOrEmpty(FileName) OrElse FileName?.IndexOfAny({"\"c, ":"c}) < 0 Then
@@ -193,12 +193,12 @@ Friend Class DbObjectConnection
         End If
 
         ' For NuoDB ODBC through a DSN, server and database always come from the DSN. A blank user
-        ' name falls back to the DSN's.
+        ' name or password falls back to the DSN's.
         If Me._Provider.ProviderType = DbProviderType.NuoDbOdbc AndAlso Me._Provider.ProviderClassType = DbProviderClassType.Dsn Then
             Dim dsnServer As String = Me._Provider.DsnServer
             Dim dsnDatabase As String = Me._Provider.DsnDatabase
             Dim userNameValue As String = If(String.IsNullOrEmpty(UserName), Me._Provider.DsnUserName, UserName)
-            Dim passwordValue As String = If(String.IsNullOrEmpty(Password), Me._Provider.DsnUserName, Password)
+            Dim passwordValue As String = If(String.IsNullOrEmpty(Password), Me._Provider.DsnPassword, Password)
             Return ConnectionStringBuilder.DatabaseConnectionString(provider, dsnServer, dsnDatabase, FullFileName, userNameValue, passwordValue, Specific, Encrypt, Trust)
         End If
 
@@ -305,7 +305,7 @@ Friend Class DbObjectConnection
                     ' For ODBC and OLE DB the provider's default connection string is loaded
                     ' first, so its keys count as defaults and are left out of Specific. For other
                     ' classes the defaults are whatever the new builder already holds.
-                    Case DbProviderClassType.SqliteOdbc, DbProviderClassType.GenericOdbc, DbProviderClassType.OleDb
+                    Case DbProviderClassType.Odbc, DbProviderClassType.OleDb
                         cb.ConnectionString = provider.DefaultConnectionString
                     Case Else
                         'Nothing

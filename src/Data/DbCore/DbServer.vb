@@ -201,6 +201,7 @@ Friend Class DbServer
     Public Property CommandParameterNameFormat As String
     Public Property StringValueFormat As String
 
+    Friend Const CRLF As String = vbCrLf
     Friend Const SqlServerParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>@(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
     Friend Const OracleParameterPattern As String = "(?:[ (,>+-/*<=\r\n\t]|^)(?<d>:(?<name>[\p{Ll}\p{Lu}_$][\p{Ll}\p{Lu}\p{Nd}_$]*))(?:[^=\w]|$)"
     ''' <summary>

@@ -25,6 +25,22 @@ Friend Interface IDbQueryBuilderField
 
     Property DoNotSave As Boolean
 
+    Property SourceName As String
+
+    ReadOnly Property DataTypeProperties As DbDataTypeProperties
+
+    Property IsPrimaryKey As Boolean
+
+    Property IsIdentity As Boolean
+
+    Property IsNullable As Boolean
+
+    Property IsComputed As Boolean
+
+    Property IsUnique As Boolean
+
+    Property ColumnDefault As String
+
 End Interface
 
 End Namespace

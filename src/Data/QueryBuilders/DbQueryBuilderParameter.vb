@@ -45,7 +45,7 @@ Friend Class DbQueryBuilderParameter
 	Friend ReadOnly GetOutputValue As Func(Of Object, CultureInfo, String)
 
 	Friend Sub New(server As DbServer, name As String)
-		Me.New(server, name, Nothing)
+		Me.New(server, name, CStr(Nothing))
 	End Sub
 	Friend Sub New(server As DbServer, name As String, sourceName As String)
 		If String.IsNullOrEmpty(sourceName) Then sourceName = NameParser.GetSourceName(name)

@@ -577,7 +577,10 @@ Namespace Data.QueryBuilders
         whereConditions.Append(field.SqlName)
         whereConditions.Append(" = ")
 
-        If useTableColumns Then
+        If useTableColumns AndAlso field.TableColumn < 0 Then
+          ' A fixed value or rownum has no column in the data.
+          whereConditions.Append(field.CommonSQLValue)
+        ElseIf useTableColumns Then
           If inverseArray Then
             whereConditions.Append(DbSqlValueHelper.FormatSqlValue(loadedData(field.TableColumn, loadedRow), field.DataTypeProperties, field.IsNullable, culture))
           Else

@@ -1,31 +1,22 @@
-' SKELETON: to be written
 Namespace Data.QueryBuilders
     Partial Class DbQueryBuilderTableBase
+
+        ''' <summary>
+        ''' A plain builder only collects the commands given to AppendCommand and AppendDirective (the
+        ''' merge and JSON builders use it so): it has no fields to build a row statement from, and
+        ''' GetQuerySupported stays False. The save and procedure builders override these getters.
+        ''' </summary>
         Overridable Function GetInsertQuery(tableData(,) As Object, tableRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetInsertQuery
-            Throw New NotImplementedException()
+            Throw New NotSupportedException()
         End Function
+
         Overridable Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
-            Throw New NotImplementedException()
+            Throw New NotSupportedException()
         End Function
+
         Overridable Function GetDeleteQuery(loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetDeleteQuery
-            Throw New NotImplementedException()
+            Throw New NotSupportedException()
         End Function
-    End Class
-    Partial Class DbQueryBuilderTableMerge
-        Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
-            Throw New NotImplementedException()
-        End Function
-        Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
-            Throw New NotImplementedException()
-        End Function
-        Function GetDeleteQuery(loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetDeleteQuery
-            Throw New NotImplementedException()
-        End Function
-        Sub UpdateQuery(tableData(,) As Object, tableRow As Integer, loadedData(,) As Object, loadedRow As Integer, row As Integer) Implements IDbQueryBuilderTable.UpdateQuery
-            Throw New NotImplementedException()
-        End Sub
-        Sub DeleteQuery(loadedData(,) As Object, loadedRow As Integer, row As Integer) Implements IDbQueryBuilderTable.DeleteQuery
-            Throw New NotImplementedException()
-        End Sub
+
     End Class
 End Namespace

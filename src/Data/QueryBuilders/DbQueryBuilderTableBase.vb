@@ -346,7 +346,7 @@ Namespace Data.QueryBuilders
 #Region "Queries"
 
         Overridable Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
-            Return Me.GetUpdateQuery(tableData, tableRow, Nothing, 0, 0)
+            Return Me.GetUpdateQuery(tableData, tableRow, Nothing, 0, row)
         End Function
 
         Overridable Sub InsertQuery(tableData(,) As Object, tableRow As Integer, row As Integer) Implements IDbQueryBuilderTable.InsertQuery

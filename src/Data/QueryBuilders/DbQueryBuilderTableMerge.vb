@@ -16,6 +16,7 @@ Namespace Data.QueryBuilders
         Private PureInsert As Boolean = False
         Private InsertCommandFormat As String
         Private UpdateCommandFormat As String
+        Private DeleteCommandFormat As String
         Private ReadOnly Fields As New List(Of DbQueryBuilderField)
 
         Private UpdateBuilder As DbQueryBuilderTableBase
@@ -108,10 +109,15 @@ Namespace Data.QueryBuilders
                 Me.PureInsert = True
             Else
                 ' hasWhereField.Value is always True on this branch. If there are where fields but
-                ' no update field, there is no update builder, and InsertQuery drops any update
+                ' no update field, there is no update builder, and GetQueries drops any update
                 ' command built here.
                 DbQueryBuilderRowTable.GenerateSqlMergeTemplates(server, Me.QueryObject, Me.Fields, hasWhereField.Value, Me.InsertCommandFormat, Me.UpdateCommandFormat)
             End If
+
+            ' Deletes match on the where fields. Where fields of a merge are its whole key, which
+            ' finds one row, so TOP(1) is dropped; the default where (every inserted column) keeps it.
+            Me.DeleteCommandFormat = DbServer.FormatBatchCommand(server.DeleteRowFormat)
+            If Not Me.PureInsert Then Me.DeleteCommandFormat = Me.DeleteCommandFormat.Replace(" TOP(1)", "")
         End Sub
 
 #End Region
@@ -359,6 +365,8 @@ Namespace Data.QueryBuilders
             Else
                 DbQueryBuilderRowTable.BuildMergeQueries(tableData, tableRow, Me.InverseArray, Me.Culture, Me.Fields, Me.InsertCommandFormat, Me.UpdateCommandFormat, insertCommand, updateCommand)
             End If
+            ' No update builder means no update field, so the update would have an empty SET list.
+            If (Me.UpdateBuilder Is Nothing) Then updateCommand = Nothing
         End Sub
 
         Overridable Function GetInsertQuery(tableData(,) As Object, tableRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetInsertQuery
@@ -389,6 +397,42 @@ Namespace Data.QueryBuilders
 
         Public Sub UpdateQuery(tableData(,) As Object, tableRow As Integer, row As Integer) Implements IDbQueryBuilderTable.UpdateQuery
             Me.UpdateQuery(tableData, tableRow, Nothing, 0, row)
+        End Sub
+
+        Public Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
+            Return Me.GetUpdateQuery(tableData, tableRow, Nothing, 0, row)
+        End Function
+
+        ''' <summary>
+        ''' Returns only the UPDATE half of the row's merge, or Nothing when there is none. A merge
+        ''' matches on the row's own where values, so the loaded data is not used.
+        ''' </summary>
+        Public Function GetUpdateQuery(tableData(,) As Object, tableRow As Integer, loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetUpdateQuery
+            Dim insertCommand As String = Nothing
+            Dim updateCommand As String = Nothing
+
+            Me.GetQueries(tableData, tableRow, insertCommand, updateCommand)
+            Return updateCommand
+        End Function
+
+        Public Sub UpdateQuery(tableData(,) As Object, tableRow As Integer, loadedData(,) As Object, loadedRow As Integer, row As Integer) Implements IDbQueryBuilderTable.UpdateQuery
+            Me.UpdateBuilder?.AppendCommand(Me.GetUpdateQuery(tableData, tableRow, loadedData, loadedRow, row))
+        End Sub
+
+        ''' <summary>
+        ''' The row to delete is read at the source columns of the where fields, like a row to
+        ''' merge.
+        ''' </summary>
+        Public Function GetDeleteQuery(loadedData(,) As Object, loadedRow As Integer, row As Integer) As String Implements IDbQueryBuilderTable.GetDeleteQuery
+            Return DbQueryBuilderRowTable.BuildDeleteQuery(loadedData, loadedRow, True, Me.InverseArray, Me.Culture, Me.QueryObject, Me.Fields, Me.DeleteCommandFormat)
+        End Function
+
+        ''' <summary>
+        ''' Deletes go with the updates, which come before the inserts in the script.
+        ''' </summary>
+        Public Sub DeleteQuery(loadedData(,) As Object, loadedRow As Integer, row As Integer) Implements IDbQueryBuilderTable.DeleteQuery
+            Dim builder As DbQueryBuilderTableBase = If(Me.UpdateBuilder, Me.InsertBuilder)
+            builder.AppendCommand(Me.GetDeleteQuery(loadedData, loadedRow, row))
         End Sub
 
 #End Region

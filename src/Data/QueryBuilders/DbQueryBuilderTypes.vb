@@ -130,6 +130,15 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
     Private Sub New()
     End Sub
 
+    ''' <summary>
+    ''' TableColumn context codes of DbQueryBuilderParameter.GetParameterContext: a value fixed for
+    ''' all rows, the JSON column list, and the row values as a JSON array (F1) or object (F2).
+    ''' </summary>
+    Friend Const CommonText As Integer = -1
+    Friend Const JsonColumns As Integer = -4
+    Friend Const JsonColumn As Integer = -5
+    Friend Const JsonColumnBatch As Integer = -6
+
     Private Shared ReadOnly QuotedChars() As Char = {"\"c, "/"c, """"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, ControlChars.FormFeed}
     Friend Shared Function GetJsonColumns(fields As IList(Of DbQueryBuilderParameter)) As String
         ' A null field list gives Nothing here, whereas GetJsonValues returns the literal null.

@@ -10,7 +10,7 @@ Namespace Data.WebAuth
 	Friend MustInherit Class AuthDataBase
 		Implements IAuthData
 
-		Friend ReadOnly Property AuthMethod As Helpers.HttpAuthenticationMethod
+		Friend ReadOnly Property AuthMethod As Helpers.HttpAuthenticationMethod Implements IAuthData.AuthMethod
 		Public Overridable ReadOnly Property DisplayName As String Implements IAuthData.DisplayName
 			Get
 				Return AuthMethod.ToString()

@@ -439,7 +439,7 @@ Namespace Data.WebAuth
             End If
 
             ' Without token_fields, only these standard token fields are serialized.
-            Return AuthParams.SerializeToJson(Of Field)(values, Field.access_token, Field.refresh_token, Field.scope, Field.token_type, Field.expires_in, Field.valid_to)
+            Return AuthParams.SerializeToJson(Of Field)(values, New Field() {Field.access_token, Field.refresh_token, Field.scope, Field.token_type, Field.expires_in, Field.valid_to})
         End Function
 
         ''' <summary>

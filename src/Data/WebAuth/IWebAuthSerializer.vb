@@ -14,6 +14,8 @@ Friend Interface IAuthData
     ' Indicates readiness to start auth testing
     ReadOnly Property ReadyToTest() As Boolean
 
+    ReadOnly Property AuthMethod() As Helpers.HttpAuthenticationMethod
+
     Property ServiceUrl() As String
 
     Property TestedUrl() As String

@@ -306,7 +306,7 @@ Namespace Data.WebAuth
 
                                 authMethod = HttpAuthenticationMethod.Windows
 
-                            ElseIf p.Authenticate?.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase).GetValueOrDefault() Then
+                            ElseIf (p.Authenticate?.StartsWith("Basic ", StringComparison.OrdinalIgnoreCase)).GetValueOrDefault() Then
 
                                 authMethod = HttpAuthenticationMethod.Basic
 
@@ -395,7 +395,7 @@ Namespace Data.WebAuth
 
                             best200 = p
 
-                        ElseIf p.ResponseContentType?.IndexOf("text/html").GetValueOrDefault() > 0 Then
+                        ElseIf (p.ResponseContentType?.IndexOf("text/html")).GetValueOrDefault() > 0 Then
 
                             ' HTML after a JSON or XML 200 means the walk has passed the data
                             ' service, so the JSON or XML response is kept.

@@ -423,7 +423,7 @@ Partial Friend NotInheritable Class DataCleaner
 
         ' Only columns that are still undefined are guessed; any other column returns False
         ' unchanged.
-        If columnDatatype <> DataType.UndefinedType Then
+        If columnDatatype <> DataType.Unknown Then
             Return False
         End If
 

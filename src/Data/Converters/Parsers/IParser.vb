@@ -9,6 +9,24 @@ Friend Interface IParser
 
     Function GetRoots(ByVal text As String) As String
 
+    Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+
+    Property AddRowNum As Boolean?
+
+    Property RowNumBase As Integer?
+
+    Property HasRowNum As Boolean?
+
+    Property FirstRow As Integer?
+
+    Property FirstRowHasNames As Boolean?
+
+    ''' <summary>
+    ''' True when the parser has already typed the values, so InputConverter.CleanArray is not
+    ''' needed.
+    ''' </summary>
+    Property DataCleaned As Boolean
+
 End Interface
 
 End Namespace

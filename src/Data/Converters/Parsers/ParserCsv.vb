@@ -16,12 +16,12 @@ Namespace Data.Converters.Parsers
             End If
         End Sub
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
-        Friend Property FirstRowHasNames As Boolean?
-        Friend Property DataCleaned As Boolean
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
         Friend Property Unquote As Boolean = True
         Friend Property ColumnSeparator As String
         Friend ReadOnly Property QuotedColumns As New List(Of String)
@@ -270,7 +270,7 @@ Namespace Data.Converters.Parsers
             Return True
         End Function
 
-        Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             nextUrl = Nothing
         End Sub
 

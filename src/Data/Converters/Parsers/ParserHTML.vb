@@ -27,12 +27,12 @@ Namespace Data.Converters.Parsers
             End If
         End Sub
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
-        Friend Property FirstRowHasNames As Boolean?
-        Friend Property DataCleaned As Boolean
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
         Friend Property RootPath As String
         Friend Property TableIndexes As Integer()
 
@@ -81,7 +81,7 @@ Namespace Data.Converters.Parsers
             ParseText(text, arr, nextUrl)
         End Sub
 
-        Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             ' The incoming URL is kept so that ParserUtils.GetNextPageUrl can derive the next URL
             ' from it when the page yields no link.
             Dim debugNextUrl = nextUrl

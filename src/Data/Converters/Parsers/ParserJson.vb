@@ -17,12 +17,12 @@ Implements IParser
 
 	Private RestParserContext As Object
 
-	Friend Property AddRowNum As Boolean?
-	Friend Property RowNumBase As Integer?
-	Friend Property HasRowNum As Boolean?
-	Friend Property FirstRow As Integer?
-	Friend Property FirstRowHasNames As Boolean?
-	Friend Property DataCleaned As Boolean
+	Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+	Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+	Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+	Friend Property FirstRow As Integer? Implements IParser.FirstRow
+	Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
+	Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
 	Public Property RootPath As String
 	Public Property SkippedNodes As String
@@ -310,7 +310,7 @@ Implements IParser
 			' still has to fall under a root.
 			If c.IsKeptColumn OrElse (c.ValueCount <> 0 AndAlso
 				c.ColumnName.IndexOf("__metadata.", StringComparison.Ordinal) <= 0 AndAlso
-				(c.LastValue Is Nothing OrElse Not c.LastValue.ToString.StartsWith(SchemaPrefix, StringComparison.OrdinalIgnoreCase)) AndAlso
+				(c.LastValue Is Nothing OrElse Not c.LastValue.ToString.TrimStart(""""c).StartsWith(SchemaPrefix, StringComparison.OrdinalIgnoreCase)) AndAlso
 				c.PropertyName <> "type" AndAlso c.PropertyName <> "rel") Then
 				Dim rootPrefix As String = Nothing
 				For rootIndex As Integer = 0 To rootPathArray.Count - 1
@@ -828,7 +828,7 @@ Implements IParser
 	''' </summary>
 	Private Shared Function GetNextUrl(nextLinks As List(Of String), nextUrlColumn As String, metadata As Dictionary(Of String, ColumnData), text As String, url As String) As String
 		If Not String.IsNullOrEmpty(nextUrlColumn) Then
-			Return CStr(metadata(nextUrlColumn).LastValue)
+			Return ParserJsonSpecial.GetStringValue(metadata(nextUrlColumn).LastValue)
 		ElseIf nextLinks.Count > 0 Then
 			Return nextLinks(0)
 		Else
@@ -840,7 +840,7 @@ Implements IParser
 		End If
 	End Function
 
-	Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+	Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
 		If String.IsNullOrEmpty(text) Then
 			Return
 		End If

@@ -30,33 +30,33 @@ Namespace Data.Converters.Parsers
         ''' <summary>
         ''' Gets or sets if add row num column to the table
         ''' </summary>
-        Friend Property AddRowNum As Boolean?
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
 
         ''' <summary>
         ''' Gets or sets the row num of the first row
         ''' </summary>
-        Friend Property RowNumBase As Integer?
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
 
         ''' <summary>
         ''' Gets or sets if text has row num column
         ''' </summary>
-        Friend Property HasRowNum As Boolean?
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
 
         ''' <summary>
         ''' Gets or sets the first row index
         ''' </summary>
-        Friend Property FirstRow As Integer?
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
 
         ''' <summary>
         ''' Nothing means not yet known. FillArray may detect a missing header and set False;
         ''' otherwise it sets True at the end.
         ''' </summary>
-        Friend Property FirstRowHasNames As Boolean?
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
 
         ''' <summary>
         ''' False if the ParseText has executed
         ''' </summary>
-        Friend Property DataCleaned As Boolean
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         ''' <summary>
         ''' Constructor
@@ -403,7 +403,7 @@ Namespace Data.Converters.Parsers
         ''' </summary>
         ''' <param name="text">Text to parse.</param>
         ''' <param name="nextUrl">Variable to assign the next page URL value.</param>
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
 
             ' Not used in this class
             nextUrl = Nothing

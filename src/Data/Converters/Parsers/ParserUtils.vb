@@ -146,7 +146,7 @@ Namespace Data.Converters.Parsers
         ''' </summary>
         ''' <param name="parserParameters">Parsing parameters values.</param>
         ''' <param name="parser">Parser to set its values.</param>
-        Friend Shared Sub SetParserValues(ByVal parserParameters As IDictionary(Of String, Object), ByVal parser As ParserText)
+        Friend Shared Sub SetParserValues(ByVal parserParameters As IDictionary(Of String, Object), ByVal parser As IParser)
 
             ' FirstRow defaults to 1 even when no parameters are given.
             parser.FirstRow = 1

@@ -6,7 +6,7 @@ Imports System.Xml
 Namespace Data.Converters.Parsers
     Friend Class ParserXml
         Implements IParser
-        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+        Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
             Dim input As StringReader = Nothing
             Dim reader As XmlReader = Nothing
             Try
@@ -731,7 +731,7 @@ Namespace Data.Converters.Parsers
             ' parse as a date is stored as text and switches the column to string; earlier dates
             ' stay as DateTime.
             Select Case parentData.DataType
-                Case ColumnDataType.UnassignedColumnType
+                Case ColumnDataType.Unknown
                     If parentData.IsValueParentColumn Then
                         parentData.DataType = ColumnDataType.StringType
                     Else
@@ -764,7 +764,7 @@ Namespace Data.Converters.Parsers
 
 
         Private Shared Sub DetectColumnDataType(ByVal value As String, ByRef dataType As ColumnDataType)
-            If dataType <> ColumnDataType.UnassignedColumnType Then
+            If dataType <> ColumnDataType.Unknown Then
                 Return
             End If
             ' Only date or string is chosen. Short values without ':', values lacking all of the
@@ -876,14 +876,14 @@ Namespace Data.Converters.Parsers
             parserState.FirstCol = If(AddRowNum.Value, 1, 0)
         End Sub
 
-        Friend Property AddRowNum As Boolean?
-        Friend Property RowNumBase As Integer?
-        Friend Property HasRowNum As Boolean?
-        Friend Property FirstRow As Integer?
+        Friend Property AddRowNum As Boolean? Implements IParser.AddRowNum
+        Friend Property RowNumBase As Integer? Implements IParser.RowNumBase
+        Friend Property HasRowNum As Boolean? Implements IParser.HasRowNum
+        Friend Property FirstRow As Integer? Implements IParser.FirstRow
 
-        Friend Property FirstRowHasNames As Boolean?
+        Friend Property FirstRowHasNames As Boolean? Implements IParser.FirstRowHasNames
 
-        Friend Property DataCleaned As Boolean
+        Friend Property DataCleaned As Boolean Implements IParser.DataCleaned
 
         Friend ReadOnly Property RootPath As String
         Friend ReadOnly Property AttributedColumns As String

@@ -40,7 +40,7 @@ Namespace Data.DbCore.DefaultObjects
 
         Public Property OrdinalPosition As Integer Implements IDbQueryBuilderField.OrdinalPosition
 
-        Friend Property SourceName As String
+        Friend Property SourceName As String Implements IDbQueryBuilderField.SourceName
 
 
         Public Property DataType As String Implements IDbQueryBuilderField.DataType
@@ -146,7 +146,7 @@ Namespace Data.DbCore.DefaultObjects
             End Get
         End Property
         Private _DataTypeProperties As DbDataTypeProperties
-        Friend ReadOnly Property DataTypeProperties As DbDataTypeProperties
+        Friend ReadOnly Property DataTypeProperties As DbDataTypeProperties Implements IDbQueryBuilderField.DataTypeProperties
             Get
                 ' Computed on first access from the current type, size, precision, scale and
                 ' default, then cached. Later changes to those values are not reflected.
@@ -222,12 +222,12 @@ Namespace Data.DbCore.DefaultObjects
         Public Overridable Sub SetValues(values As IList(Of Tuple(Of Object, Object, Object))) Implements IDbFieldInfo.SetValues
         End Sub
 
-        Friend Property IsPrimaryKey As Boolean
-        Friend Property IsIdentity As Boolean
-        Friend Property IsNullable As Boolean
-        Friend Property IsComputed As Boolean
-        Friend Property IsUnique As Boolean
-        Friend Property ColumnDefault As String
+        Friend Property IsPrimaryKey As Boolean Implements IDbQueryBuilderField.IsPrimaryKey
+        Friend Property IsIdentity As Boolean Implements IDbQueryBuilderField.IsIdentity
+        Friend Property IsNullable As Boolean Implements IDbQueryBuilderField.IsNullable
+        Friend Property IsComputed As Boolean Implements IDbQueryBuilderField.IsComputed
+        Friend Property IsUnique As Boolean Implements IDbQueryBuilderField.IsUnique
+        Friend Property ColumnDefault As String Implements IDbQueryBuilderField.ColumnDefault
 
     End Class
 

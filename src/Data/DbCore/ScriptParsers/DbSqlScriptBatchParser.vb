@@ -4,25 +4,26 @@ Namespace Data.DbCore.ScriptParsers
 #Region "Constructors"
 
         ''' <summary>
-        ''' The scan stops only at quotes, dashes, CR, LF and the given name delimiters. A
-        ''' terminator counts only when one of these stop characters, normally a line break,
-        ''' directly follows it outside quotes.
+        ''' The scan stops only at quotes, dashes, slashes, CR, LF and the given name delimiters
+        ''' (and at $ or \ when asked). A terminator counts only at the end of a line outside
+        ''' quotes and comments, trailing spaces allowed. With dollarQuotes, $$...$$ and
+        ''' $tag$...$tag$ bodies are skipped; with backslashEscapes, a backslash escapes the next
+        ''' character inside quotes.
         ''' </summary>
-        Public Sub New(script As String, terminator As String, nameDelimiters As Char())
+        Public Sub New(script As String, terminator As String, nameDelimiters As Char(), Optional dollarQuotes As Boolean = False, Optional backslashEscapes As Boolean = False)
             Me.Script = script
             Me.Terminator = terminator
-            Dim sb As New Text.StringBuilder("'-" & ControlChars.CrLf)
+            Dim sb As New Text.StringBuilder("'-/" & ControlChars.CrLf)
             For Each d As Char In nameDelimiters
                 sb.Append(d)
             Next
+            If dollarQuotes Then sb.Append("$"c)
+            If backslashEscapes Then sb.Append("\"c)
             ReDim Me.SearchChars(sb.Length - 1)
             sb.CopyTo(0, Me.SearchChars, 0, sb.Length)
             Me.IsSemicolonTerminator = (terminator = ";")
-            ' A semicolon must match exactly. Other terminators, such as GO, ignore case.
-            Me.ComparisonType = If(terminator = ";", StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
             ' Len returns 0 for Nothing, so a null script yields no commands.
             Me.LastCharIndex = Len(script) - 1
-            Me.TerminatorLength = Len(terminator)
         End Sub
 
 #End Region
@@ -52,6 +53,9 @@ Namespace Data.DbCore.ScriptParsers
                             ' lines.
                             literal = Not literal
                         End If
+                    Case "\"c
+                        'Escaped \' or \" (searched only with backslashEscapes)
+                        If literal OrElse (quotedIdentifier AndAlso delim = """"c) Then i += 1
                     Case Else
                         If Not literal Then
                             Select Case Script.Chars(i)
@@ -82,7 +86,22 @@ Namespace Data.DbCore.ScriptParsers
                                                         i += 1
                                                     End If
                                                 End If
-                                            Case Else
+                                            Case "/"c
+                                                If i < LastCharIndex AndAlso Script.Chars(i + 1) = "*"c Then
+                                                    'Block comment
+                                                    i = Script.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                                                    If i < 0 Then Exit While
+                                                    i += 1
+                                                End If
+                                            Case "$"c
+                                                Dim tag As String = GetDollarTag(i)
+                                                If tag IsNot Nothing Then
+                                                    'Dollar-quoted body
+                                                    i = Script.IndexOf(tag, i + tag.Length, StringComparison.Ordinal)
+                                                    If i < 0 Then Exit While
+                                                    i += tag.Length - 1
+                                                End If
+                                            Case ControlChars.Cr, ControlChars.Lf
                                                 If i = offset Then
                                                     ' With other terminators, leading line breaks are
                                                     ' skipped rather than returned as empty commands.
@@ -101,23 +120,19 @@ Namespace Data.DbCore.ScriptParsers
                                                         End If
                                                         Return String.Empty
                                                     End If
-                                                ElseIf i - TerminatorLength >= offset Then
+                                                Else
                                                     ' With ";" and "SELECT 1;\r\nSELECT 2", i is the CR
                                                     ' at 9, the character before it is ";", Current
-                                                    ' becomes 11 and "SELECT 1" is returned. A line
-                                                    ' holding only GO, within five characters, is
-                                                    ' dropped when the terminator does not match.
-                                                    If String.Equals(Script.Substring(i - TerminatorLength, TerminatorLength), Terminator, ComparisonType) Then
+                                                    ' becomes 11 and "SELECT 1" is returned.
+                                                    Dim t As Integer = FindTerminator(i, offset)
+                                                    If t >= 0 Then
                                                         If i < LastCharIndex AndAlso Script.Chars(i + 1) = ControlChars.Lf Then
                                                             'end cr in special case
                                                             Current = i + 2
                                                         Else
                                                             Current = i + 1
                                                         End If
-                                                        Return Script.Substring(offset, i - TerminatorLength - offset)
-                                                    ElseIf i - offset <= 5 AndAlso String.Equals(Script.Substring(offset, i - offset).Trim(), "GO", StringComparison.OrdinalIgnoreCase) Then
-                                                        'Terminator is GO
-                                                        offset = i + 1
+                                                        Return Script.Substring(offset, t - offset)
                                                     End If
                                                 End If
                                         End Select
@@ -127,18 +142,24 @@ Namespace Data.DbCore.ScriptParsers
                 End Select
                 i = Script.IndexOfAny(SearchChars, i + 1)
             End While
-            ' Text after the last line break becomes the final command unless it is only GO.
+            ' Text after the last line break becomes the final command, without its terminator.
             ' Current moves past the end, so later calls return Nothing.
-            If Current < LastCharIndex Then
+            If Current <= LastCharIndex Then
                 Current = LastCharIndex + 1
-                If LastCharIndex - TerminatorLength >= offset AndAlso String.Equals(Script.Substring(LastCharIndex - TerminatorLength, TerminatorLength), Terminator, ComparisonType) AndAlso Script.Chars(LastCharIndex) <> "'"c Then
-                    Return Script.Substring(offset, LastCharIndex - TerminatorLength - offset)
-                ElseIf Not String.Equals(Script.Substring(offset).Trim, "GO", StringComparison.OrdinalIgnoreCase) Then
-                    Return Script.Substring(offset)
-                End If
+                Dim t As Integer = FindTerminator(LastCharIndex + 1, offset)
+                Return Script.Substring(offset, If(t >= 0, t, LastCharIndex + 1) - offset)
             End If
             Return Nothing
         End Function
+
+        ''' <summary>
+        ''' Start index of the next command, for callers that join several commands into one.
+        ''' </summary>
+        Friend ReadOnly Property Position As Integer
+            Get
+                Return Current
+            End Get
+        End Property
 
 #End Region
 
@@ -146,9 +167,7 @@ Namespace Data.DbCore.ScriptParsers
 
         Private Script As String 'T-SQL script
         Private Terminator As String 'Batch terminator
-        Private ComparisonType As StringComparison
         Private LastCharIndex As Integer
-        Private TerminatorLength As Integer
         Private SearchChars As Char()
         Private LineEndChars As Char() = {ControlChars.Cr, ControlChars.Lf}
         ''' <summary>
@@ -157,6 +176,48 @@ Namespace Data.DbCore.ScriptParsers
         ''' </summary>
         Private Current As Integer = 0
         Private IsSemicolonTerminator As Boolean
+
+        ''' <summary>
+        ''' Start index of the terminator that ends the text from offset up to lineEnd, or -1. Case
+        ''' is ignored. With ";", a line holding only GO ends a command too, and is dropped.
+        ''' </summary>
+        Private Function FindTerminator(lineEnd As Integer, offset As Integer) As Integer
+            Dim t As Integer = FindTerminator(lineEnd, offset, Terminator)
+            If t < 0 AndAlso IsSemicolonTerminator Then t = FindTerminator(lineEnd, offset, "GO")
+            Return t
+        End Function
+
+        Private Function FindTerminator(lineEnd As Integer, offset As Integer, term As String) As Integer
+            Dim j As Integer = SkipSpacesBack(lineEnd, offset) - Len(term)
+            If j < offset OrElse Not String.Equals(Script.Substring(j, Len(term)), term, StringComparison.OrdinalIgnoreCase) Then Return -1
+            ' GO and Oracle's slash must stand alone on their line, so "FROM CARGO" ends no batch.
+            If Char.IsLetter(term.Chars(0)) OrElse term = "/" Then
+                Dim k As Integer = SkipSpacesBack(j, offset)
+                If k > offset AndAlso Script.Chars(k - 1) <> ControlChars.Cr AndAlso Script.Chars(k - 1) <> ControlChars.Lf Then Return -1
+            End If
+            Return j
+        End Function
+
+        Private Function SkipSpacesBack(index As Integer, offset As Integer) As Integer
+            While index > offset AndAlso (Script.Chars(index - 1) = " "c OrElse Script.Chars(index - 1) = ControlChars.Tab)
+                index -= 1
+            End While
+            Return index
+        End Function
+
+        ''' <summary>
+        ''' The opening $$ or $tag$ at index, or Nothing. A $ inside a name (a$b) or before a digit
+        ''' ($1) opens nothing.
+        ''' </summary>
+        Private Function GetDollarTag(index As Integer) As String
+            If index > 0 AndAlso (Char.IsLetterOrDigit(Script.Chars(index - 1)) OrElse Script.Chars(index - 1) = "_"c) Then Return Nothing
+            Dim j As Integer = index + 1
+            While j <= LastCharIndex AndAlso (Char.IsLetter(Script.Chars(j)) OrElse Script.Chars(j) = "_"c OrElse (j > index + 1 AndAlso Char.IsDigit(Script.Chars(j))))
+                j += 1
+            End While
+            If j > LastCharIndex OrElse Script.Chars(j) <> "$"c Then Return Nothing
+            Return Script.Substring(index, j - index + 1)
+        End Function
 
 #End Region
 

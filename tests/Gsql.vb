@@ -1,0 +1,41 @@
+Imports System.Diagnostics
+Imports System.IO
+
+''' <summary>
+''' Runs the built program (gsqlcmd.dll beside the tests) as a user does, in a working folder of
+''' the test's own.
+''' </summary>
+Friend NotInheritable Class Gsql
+
+    Friend Class Result
+        Friend Output As String
+        Friend ExitCode As Integer
+    End Class
+
+    Friend Shared Function Run(workDir As String, ParamArray args As String()) As Result
+        Dim info As New ProcessStartInfo("dotnet") With {
+            .WorkingDirectory = workDir,
+            .RedirectStandardOutput = True,
+            .RedirectStandardError = True,
+            .RedirectStandardInput = True,
+            .UseShellExecute = False}
+        info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "gsqlcmd.dll"))
+        For Each a In args
+            info.ArgumentList.Add(a)
+        Next
+        Using proc = Process.Start(info)
+            proc.StandardInput.Close()
+            Dim errTask = proc.StandardError.ReadToEndAsync()
+            Dim out = proc.StandardOutput.ReadToEnd()
+            proc.WaitForExit()
+            Return New Result With {.Output = out & errTask.Result, .ExitCode = proc.ExitCode}
+        End Using
+    End Function
+
+    Friend Shared Function NewFolder() As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "gsqlcmd-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+End Class
