@@ -403,7 +403,7 @@ Public NotInheritable Class gsqlcmd
       localizedHelpFileName = Path.Combine(exeDir, HelpFileName)
       If Not File.Exists(localizedHelpFileName) Then
         'file is not in exe directory --> check help directory
-        exeDir &= "\help"
+        exeDir = Path.Combine(exeDir, "help")
         localizedHelpFileName = Path.Combine(exeDir, HelpFileName.Replace(".", "-ru."))
         If Not File.Exists(localizedHelpFileName) Then
           localizedHelpFileName = Path.Combine(exeDir, HelpFileName)
