@@ -35,10 +35,11 @@ Namespace Data.Converters.Output
           c = dr
 
         Case OutputDataFormat.CSV
-          Dim dr = New DataReaderToCsvConverter With {.Separator = params.OutputSeparator,
-                                                      .QuoteChar = params.QuoteChar,
-                                                      .EscapeChar = params.EscapeChar,
-                                                      .QuotedColumns = params.QuotedColumns}
+          ' Options not given (Nothing) keep the converter's defaults.
+          Dim dr = New DataReaderToCsvConverter With {.QuotedColumns = params.QuotedColumns}
+          If params.OutputSeparator IsNot Nothing Then dr.Separator = params.OutputSeparator
+          If params.QuoteChar IsNot Nothing Then dr.QuoteChar = params.QuoteChar
+          If params.EscapeChar IsNot Nothing Then dr.EscapeChar = params.EscapeChar
           SetConverterParameters(dr, outputFileName, params, newLine)
           c = dr
 
