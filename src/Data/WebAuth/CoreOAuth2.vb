@@ -275,7 +275,7 @@ Namespace Data.WebAuth
             UpdateValidTo(response)
 
             ' Save response values into storage
-            returnedFields.Add(Field.valid_to.ToString)
+            If Not response.ContainsKey(Field.valid_to.ToString) Then returnedFields.Add(Field.valid_to.ToString)
 
             For Each pair In response
                 returnedFields.Add(pair.Key)
