@@ -304,8 +304,8 @@ Namespace gsqlcmd
 
             converter.ConvertArray(data, True)
             Dim text = converter.Result
-            ' An empty conversion result fails and nothing is written.
-            If String.IsNullOrEmpty(text) Then Return False
+            ' An empty conversion result fails and nothing is written; ToFiles has written its files.
+            If String.IsNullOrEmpty(text) AndAlso c.OutputDataFormat <> OutputDataFormat.ToFiles Then Return False
             OutputConverter.WriteOutputText(outputFileName, c, text)
 
             ' With no columns chosen, the columns actually written are recorded, so later writes

@@ -162,6 +162,8 @@ Namespace Data.SqlHelper
             End If
 
             Me.ExpandColumns(arr)
+            ' WHERE and ORDER BY run on the source columns, before the select list drops any.
+            ApplyWhereAndOrderBy(arr, Me.Where, Me.OrderBy)
 
             ' Keys are header names from row 0, matched without regard to case; a repeated name
             ' maps to its last position.
@@ -223,8 +225,6 @@ Namespace Data.SqlHelper
                     newArr(kvp.Key, j) = kvp.Value
                 Next
             Next
-
-            ApplyWhereAndOrderBy(newArr, Me.Where, Me.OrderBy)
 
             arr = newArr
         End Sub

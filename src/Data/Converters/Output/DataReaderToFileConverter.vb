@@ -87,7 +87,24 @@ Namespace Data.Converters.Output
 
         End Sub
 
+        ''' <summary>
+        ''' Writes the files of an array (names in its first row, first column when transposed) as
+        ''' it does those of a result set.
+        ''' </summary>
         Public Sub ConvertArray(data As Object(,), transposed As Boolean) Implements IDataReaderConverter.ConvertArray
+            Dim source As New ArrayDataSource(data, transposed)
+            Dim table As New DataTable()
+            For i As Integer = 0 To source.FieldCount - 1
+                table.Columns.Add(source.GetName(i), GetType(Object))
+            Next
+            Do While source.Read()
+                Dim row As DataRow = table.NewRow()
+                For i As Integer = 0 To source.FieldCount - 1
+                    row(i) = If(source.GetValue(i), DBNull.Value)
+                Next
+                table.Rows.Add(row)
+            Loop
+            ConvertDataReaderToText(table.CreateDataReader())
         End Sub
 
 #End Region
@@ -136,7 +153,7 @@ Namespace Data.Converters.Output
                 End If
                 ' An existing file of the same name is overwritten. If a name appears twice in the
                 ' data, the file holds the last row's content.
-                File.WriteAllText(fileName, content, OutputEncoding)
+                File.WriteAllText(fileName, content, If(OutputEncoding, New UTF8Encoding(False)))
 
                 count += 1
                 ' Limit 0 or less means no limit. Only files actually written are counted.

@@ -35,16 +35,18 @@ Namespace Data.Converters.Output
           c = dr
 
         Case OutputDataFormat.CSV
-          Dim dr = New DataReaderToCsvConverter With {.Separator = params.OutputSeparator,
-                                                      .QuoteChar = params.QuoteChar,
-                                                      .EscapeChar = params.EscapeChar,
-                                                      .QuotedColumns = params.QuotedColumns}
+          ' Options not given (Nothing) keep the converter's defaults.
+          Dim dr = New DataReaderToCsvConverter With {.QuotedColumns = params.QuotedColumns}
+          If params.OutputSeparator IsNot Nothing Then dr.Separator = params.OutputSeparator
+          If params.QuoteChar IsNot Nothing Then dr.QuoteChar = params.QuoteChar
+          If params.EscapeChar IsNot Nothing Then dr.EscapeChar = params.EscapeChar
           SetConverterParameters(dr, outputFileName, params, newLine)
           c = dr
 
         Case OutputDataFormat.HTM, OutputDataFormat.XML
-          Dim dr = New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM) With {.XmlRoot = params.XmlRoot,
-                                                                                                      .XmlRow = params.XmlRow}
+          Dim dr = New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM)
+          If params.XmlRoot IsNot Nothing Then dr.XmlRoot = params.XmlRoot
+          If params.XmlRow IsNot Nothing Then dr.XmlRow = params.XmlRow
           SetConverterParameters(dr, outputFileName, params, newLine)
           c = dr
 
@@ -54,13 +56,14 @@ Namespace Data.Converters.Output
           c = dr
 
         ' "out\Id.txt" gives Directory "out", FileNameField "Id" and extension ".txt". Without an
-        ' output name, no converter is returned. Shared parameters are not applied in this case.
+        ' output name, no converter is returned. Of the shared parameters only the limit applies.
         Case OutputDataFormat.ToFiles
           If String.IsNullOrEmpty(outputFileName) Then Return Nothing
           Dim dr = New DataReaderToFileConverter With {.Directory = Path.GetDirectoryName(outputFileName),
                                                        .FileNameField = Path.GetFileNameWithoutExtension(outputFileName),
                                                        .FileExtension = Path.GetExtension(outputFileName),
-                                                       .OutputEncoding = params.OutputEncoding}
+                                                       .OutputEncoding = params.OutputEncoding,
+                                                       .Limit = params.Limit}
           c = dr
 
         Case Else

@@ -13,14 +13,14 @@ Namespace Data.Converters.Parsers
         End Sub
 
         ''' <summary>
-        ''' The detectors are asked in this order because each leaves its neighbours' texts alone:
-        ''' IsXML passes div-and-p text to IsHtml, and IsHtml passes text with a column separator on
-        ''' the first line to IsCSV. Nothing is returned for empty text.
+        ''' HTML is asked before XML, as a well-formed page (html and body tags) passes IsXML too;
+        ''' IsHtml passes text with a column separator on the first line to IsCSV. Nothing is
+        ''' returned for empty text.
         ''' </summary>
         Friend Shared Function GetParser(text As String, parserParameters As IDictionary(Of String, Object)) As IParser
             If ParserJson.IsJSON(text) Then Return New ParserJson(parserParameters)
-            If ParserXml.IsXML(text) Then Return New ParserXml(parserParameters)
             If ParserHTML.IsHtml(text) Then Return New ParserHTML(parserParameters)
+            If ParserXml.IsXML(text) Then Return New ParserXml(parserParameters)
             If ParserCsv.IsCSV(text, parserParameters) Then Return New ParserCsv(parserParameters)
             If ParserText.IsText(text) Then Return New ParserText(parserParameters)
             Return Nothing
