@@ -150,7 +150,8 @@ Namespace gsqlcmd
 
 #Region "Convert Web Data to File"
         Friend Shared Function ConvertWebData(ByVal t As CmdTask) As Boolean
-            If String.IsNullOrEmpty(t.Url) Then Return False
+            ' A task of an @list without a URL converts its input file.
+            If String.IsNullOrEmpty(t.Url) Then Return GetContents(t) AndAlso ConvertFileData(t)
             Dim p = t.DownloadParameters
             p.Url = New Uri(t.Url)
             p.PostData = t.PostData

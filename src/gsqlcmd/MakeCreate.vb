@@ -339,8 +339,9 @@ Partial Public NotInheritable Class MakeCreate
 
         Dim schema As String = Nothing
         Dim name As String = Nothing
-        ' p.Table may carry a schema part, which is split off here.
-        Galtario.Data.SqlHelper.NameParser.ParseQueryObject(p.Table, schema, name)
+        ' p.Table may carry a schema part, which is split off here. Without it the table is named
+        ' after the input file, as make does.
+        Galtario.Data.SqlHelper.NameParser.ParseQueryObject(If(String.IsNullOrEmpty(p.Table), IO.Path.GetFileNameWithoutExtension(srcFileName), p.Table), schema, name)
 
         Dim query = DbQueryBuilderCreateTable.GenerateCreateTableSql(server, schema, name, False, True, fields, 0)
 
