@@ -93,10 +93,11 @@ Public Class FileJobsTests
     End Sub
 
     ''' <summary>
-    ''' A mask makes one task per file and an @list one per line (input, output).
+    ''' A mask makes one task per file, an @list one per line (input, output), and a zip file or a
+    ''' folder one per file in it.
     ''' </summary>
     <Fact>
-    Public Sub ConvertMaskAndListFile()
+    Public Sub ConvertMaskListZipAndFolder()
         Dim dir = Folder("x1.csv", "id,name" & vbLf & "1,A" & vbLf, "x2.csv", "id,name" & vbLf & "2,B" & vbLf,
                          "list.txt", "x1.csv l1.txt" & vbLf & "x2.csv l2.txt" & vbLf)
         Gsql.Run(dir, "convert", "*.csv", "*.json")
@@ -105,6 +106,12 @@ Public Class FileJobsTests
         Assert.Equal(0, Gsql.Run(dir, "convert", "@list.txt").ExitCode)
         Assert.Equal({"id name", " 1 A"}, Lines(File.ReadAllText(Path.Combine(dir, "l1.txt"))))
         Assert.Equal({"id name", " 2 B"}, Lines(File.ReadAllText(Path.Combine(dir, "l2.txt"))))
+
+        Directory.CreateDirectory(Path.Combine(dir, "sub"))
+        File.Move(Path.Combine(dir, "x1.csv"), Path.Combine(dir, "sub", "x1.csv"))
+        Assert.Equal({"id name", " 1 A"}, Lines(Gsql.Run(dir, "convert", "sub").Output))
+        Compression.ZipFile.CreateFromDirectory(Path.Combine(dir, "sub"), Path.Combine(dir, "d.zip"))
+        Assert.Equal({"id name", " 1 A"}, Lines(Gsql.Run(dir, "convert", "d.zip").Output))
     End Sub
 
     ''' <summary>
