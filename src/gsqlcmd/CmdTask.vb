@@ -310,7 +310,9 @@ Namespace gsqlcmd
         Me.SelectParser = New SelectParser(Me.Url)
         Me.Url = NameParser.RemoveNameBrackets(Me.SelectParser.QueryObject)
       End If
-      Me.InputFileName = CalcFileName(Me.InputFileName, BaseInputFileName, BaseInputFileMask, Nothing, Me.Url, setValues)
+      ' A task's own input, such as a zip entry or a file of a folder, wins over the base input.
+      Me.InputFileName = CalcFileName(Me.InputFileName, If(String.IsNullOrEmpty(Me.InputFileName), BaseInputFileName, Nothing),
+                                      BaseInputFileMask, Nothing, Me.Url, setValues)
       If String.IsNullOrEmpty(BaseQuery) AndAlso IsSelect(Me.InputFileName) Then
         Me.SelectParser = New SelectParser(Me.InputFileName)
         Me.InputFileName = NameParser.RemoveNameBrackets(Me.SelectParser.QueryObject)
