@@ -116,7 +116,8 @@ Public Class FileJobsTests
 
     ''' <summary>
     ''' Without /Table the table is named after the file; a counting integer column becomes the
-    ''' identity key, and the other columns take the narrowest type of their values.
+    ''' identity key, and the other columns take the narrowest type of their values. SQLite's
+    ''' script has no comma after the last column.
     ''' </summary>
     <Fact>
     Public Sub MakeCreateFromCsv()
@@ -129,6 +130,8 @@ Public Class FileJobsTests
         r = Gsql.Run(dir, "make-create", "c.csv", "/KeyFields=name", "/table=t")
         Assert.Contains("[name] nvarchar(255) NOT NULL,", r.Output)
         Assert.Contains("PRIMARY KEY ([name])", r.Output)
+        r = Gsql.Run(dir, "make-create", "c.csv", "/ServerType=SQLite")
+        Assert.Contains("    [d] datetime NULL" & vbLf & ");", r.Output.Replace(vbCr, ""))
     End Sub
 
     <Theory>

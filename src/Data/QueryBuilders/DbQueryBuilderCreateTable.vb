@@ -560,11 +560,9 @@ Namespace Data.QueryBuilders
             If countPK > 1 Then
                 sb.AppendLine(String.Format(Globalization.CultureInfo.InvariantCulture, "  CONSTRAINT [PK_{0}] PRIMARY KEY ({1})", name, pk.ToString))
             Else
-                ' Removes the trailing comma of the last column line when no table constraint
-                ' follows. Length - 3 lands on that comma only when AppendLine ends lines with a
-                ' two-character CR LF break; "    [Id] INTEGER PRIMARY KEY NOT NULL," followed by
-                ' CR LF loses just the ",".
-                sb.Remove(sb.Length - 3, 1)
+                ' Removes the trailing comma of the last column line, before the line break that
+                ' AppendLine wrote, when no table constraint follows.
+                sb.Remove(sb.Length - Environment.NewLine.Length - 1, 1)
             End If
             sb.AppendLine(");")
             If isTableOnly = False Then
