@@ -152,7 +152,7 @@ Namespace Data.Converters.Output
                     Continue Do
                 End If
                 ' An existing file of the same name is overwritten. If a name appears twice in the
-                ' data, the file holds the last row's content.
+                ' data, the file holds the last row's content. No encoding gives UTF-8 without a BOM.
                 File.WriteAllText(fileName, content, If(OutputEncoding, New UTF8Encoding(False)))
 
                 count += 1
