@@ -150,7 +150,8 @@ Namespace gsqlcmd
 
 #Region "Convert Web Data to File"
         Friend Shared Function ConvertWebData(ByVal t As CmdTask) As Boolean
-            If String.IsNullOrEmpty(t.Url) Then Return False
+            ' A task of an @list without a URL converts its input file.
+            If String.IsNullOrEmpty(t.Url) Then Return GetContents(t) AndAlso ConvertFileData(t)
             Dim p = t.DownloadParameters
             p.Url = New Uri(t.Url)
             p.PostData = t.PostData
@@ -304,8 +305,8 @@ Namespace gsqlcmd
 
             converter.ConvertArray(data, True)
             Dim text = converter.Result
-            ' An empty conversion result fails and nothing is written.
-            If String.IsNullOrEmpty(text) Then Return False
+            ' An empty conversion result fails and nothing is written; ToFiles has written its files.
+            If String.IsNullOrEmpty(text) AndAlso c.OutputDataFormat <> OutputDataFormat.ToFiles Then Return False
             OutputConverter.WriteOutputText(outputFileName, c, text)
 
             ' With no columns chosen, the columns actually written are recorded, so later writes

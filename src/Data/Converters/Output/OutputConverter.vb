@@ -44,8 +44,9 @@ Namespace Data.Converters.Output
           c = dr
 
         Case OutputDataFormat.HTM, OutputDataFormat.XML
-          Dim dr = New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM) With {.XmlRoot = params.XmlRoot,
-                                                                                                      .XmlRow = params.XmlRow}
+          Dim dr = New DataReaderToXmlConverter(params.OutputDataFormat = OutputDataFormat.HTM)
+          If params.XmlRoot IsNot Nothing Then dr.XmlRoot = params.XmlRoot
+          If params.XmlRow IsNot Nothing Then dr.XmlRow = params.XmlRow
           SetConverterParameters(dr, outputFileName, params, newLine)
           c = dr
 
@@ -55,13 +56,14 @@ Namespace Data.Converters.Output
           c = dr
 
         ' "out\Id.txt" gives Directory "out", FileNameField "Id" and extension ".txt". Without an
-        ' output name, no converter is returned. Shared parameters are not applied in this case.
+        ' output name, no converter is returned. Of the shared parameters only the limit applies.
         Case OutputDataFormat.ToFiles
           If String.IsNullOrEmpty(outputFileName) Then Return Nothing
           Dim dr = New DataReaderToFileConverter With {.Directory = Path.GetDirectoryName(outputFileName),
                                                        .FileNameField = Path.GetFileNameWithoutExtension(outputFileName),
                                                        .FileExtension = Path.GetExtension(outputFileName),
-                                                       .OutputEncoding = params.OutputEncoding}
+                                                       .OutputEncoding = params.OutputEncoding,
+                                                       .Limit = params.Limit}
           c = dr
 
         Case Else
