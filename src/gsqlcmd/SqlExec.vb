@@ -372,7 +372,8 @@ Namespace gsqlcmd
                 ' With no restrictions, the overload without them is called, so the collection
                 ' comes back unfiltered.
                 Using schemaTable As DataTable = If(parser.Restrictions.Length = 0, connection.GetSchema(parser.QueryObject), connection.GetSchema(parser.QueryObject, parser.Restrictions))
-                    Using reader = schemaTable.CreateDataReader
+                    ' WHERE and ORDER BY of the SELECT form filter and sort the collection's rows.
+                    Using reader = New DataView(schemaTable, parser.Where, parser.OrderBy, DataViewRowState.CurrentRows).ToTable().CreateDataReader
                         converter.ConvertDataReader(reader)
                     End Using
                 End Using

@@ -302,6 +302,13 @@ Namespace Data.DbCore
 				Case "timetz"
 					type = GetType(String)
 					AddConverter(ordinal, AddressOf DbDataReaderSpecificFunctions.ConvertPgSqlTimeTz)
+				' Npgsql 10 reads date as DateOnly and time as TimeOnly.
+				Case "date"
+					type = GetType(DateTime)
+					AddConverter(ordinal, AddressOf DbDataReaderCommonFunctions.ConvertToDateTime)
+				Case "time without time zone"
+					type = GetType(TimeSpan)
+					AddConverter(ordinal, AddressOf DbDataReaderCommonFunctions.ConvertToTimeSpan)
 				Case Else
 					' AndAlso binds tighter than OrElse, so this reads: "timestamptz", or a name
 					' that starts with "timestamp" and ends with "with time zone". The timestamp

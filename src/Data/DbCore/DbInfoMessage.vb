@@ -29,20 +29,20 @@ Friend Class DbInfoMessageEventArgs
 		Try
 			Dim typeName = eventArgs.GetType().ToString()
 			Select Case typeName
-				Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs"
-					' MySQL reports its messages as entries of an errors array; each entry becomes
-					' one line.
-					Dim errors = DirectCast(CallByName(eventArgs, "errors", CallType.Get), Object())
+				Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs", "MySqlConnector.MySqlInfoMessageEventArgs"
+					' MySQL reports its messages as entries of an errors array (a list in
+					' MySqlConnector); each entry becomes one line.
+					Dim errors = DirectCast(CallByName(eventArgs, "errors", CallType.Get), IEnumerable)
 					Dim builder As New StringBuilder()
-					For i As Integer = 0 To errors.Length - 1
-						builder.AppendLine(CStr(CallByName(errors(i), "Message", CallType.Get)))
+					For Each e As Object In errors
+						builder.AppendLine(CStr(CallByName(e, "Message", CallType.Get)))
 					Next
 					Me.Message = builder.ToString()
 				Case "Npgsql.NpgsqlNoticeEventArgs"
 					' A missing Notice leaves Message as Nothing.
 					Dim Notice = CallByName(eventArgs, "Notice", CallType.Get)
 					If (Notice IsNot Nothing) Then
-						Me.Message = CStr(CallByName(Notice, "Message", CallType.Get))
+						Me.Message = CStr(CallByName(Notice, "MessageText", CallType.Get))
 					End If
 				Case Else
 					Me.Message = CStr(CallByName(eventArgs, "Message", CallType.Get))

@@ -47,6 +47,10 @@ Namespace Data.DbCore
                 ts = CType(value, TimeSpan)
                 Return True
             End If
+            If TypeOf (value) Is TimeOnly Then
+                ts = CType(value, TimeOnly).ToTimeSpan()
+                Return True
+            End If
             Return False
         End Function
 
@@ -151,6 +155,7 @@ Namespace Data.DbCore
             Select Case t.Name
                 Case "String" : Return TryParse(CStr(value), culture, dt)
                 Case "DateTime" : dt = CDate(value) : Return True
+                Case "DateOnly" : dt = CType(value, DateOnly).ToDateTime(TimeOnly.MinValue) : Return True
                 Case "Double"
                     Dim d1 = CDbl(value)
                     If d1 < 0 OrElse d1 > 2958465 Then Return False
