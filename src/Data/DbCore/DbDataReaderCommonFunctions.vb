@@ -147,9 +147,7 @@ Namespace Data.DbCore
         ''' Accepts hours above 23 and a sign, as MySQL TIME text such as "-838:59:59" has.
         ''' </summary>
         Friend Shared Function ConvertTimeStringToTimeSpan(value As Object) As Object
-            Dim result As TimeSpan
-            If ValueParser.TryParse(value, CultureInfo.InvariantCulture, result) Then Return result
-            Return value
+            Return ConvertToTimeSpan(value)
         End Function
 
         Friend Shared Function ConvertToDateTime(value As Object) As Object
