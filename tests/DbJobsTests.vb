@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.IO
 
 ''' <summary>
@@ -15,18 +14,6 @@ Public Class DbJobsTests
 
     Private Shared Function NewTable() As String
         Return "zz_db_" & Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Private Shared Function Folder(ParamArray files As String()) As String
-        Dim dir = Gsql.NewFolder()
-        For i As Integer = 0 To files.Length - 1 Step 2
-            File.WriteAllText(Path.Combine(dir, files(i)), files(i + 1))
-        Next
-        Return dir
-    End Function
-
-    Private Shared Function Lines(text As String) As String()
-        Return text.Replace(vbCr, "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     ''' <summary>
@@ -221,17 +208,7 @@ Public Class DbJobsTests
     ''' Runs the program with another per-user data folder, which holds the User location's file.
     ''' </summary>
     Private Shared Function RunWithUserFolder(workDir As String, dataHome As String, ParamArray args As String()) As String
-        Dim info As New ProcessStartInfo("dotnet") With {.WorkingDirectory = workDir, .RedirectStandardOutput = True, .UseShellExecute = False}
-        info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "gsqlcmd.dll"))
-        For Each a In args
-            info.ArgumentList.Add(a)
-        Next
-        info.Environment("XDG_DATA_HOME") = dataHome
-        Using proc = Process.Start(info)
-            Dim out = proc.StandardOutput.ReadToEnd()
-            proc.WaitForExit()
-            Return out
-        End Using
+        Return Gsql.RunWith(New Dictionary(Of String, String) From {{"XDG_DATA_HOME", dataHome}}, workDir, args).Output
     End Function
 
     Private Shared Function Config(ParamArray entries As String()) As String

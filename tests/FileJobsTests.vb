@@ -9,18 +9,6 @@ Public Class FileJobsTests
 
     Private Const Csv As String = "id,name" & vbLf & "1,Alpha" & vbLf & "2,""Be,ta""" & vbLf & "3,Gamma" & vbLf
 
-    Private Shared Function Folder(ParamArray files As String()) As String
-        Dim dir = Gsql.NewFolder()
-        For i As Integer = 0 To files.Length - 1 Step 2
-            File.WriteAllText(Path.Combine(dir, files(i)), files(i + 1))
-        Next
-        Return dir
-    End Function
-
-    Private Shared Function Lines(text As String) As String()
-        Return text.Replace(vbCr, "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-    End Function
-
     <Fact>
     Public Sub ConvertCsvToConsoleText()
         Dim r = Gsql.Run(Folder("a.csv", Csv), "convert", "a.csv")

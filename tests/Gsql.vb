@@ -13,6 +13,13 @@ Friend NotInheritable Class Gsql
     End Class
 
     Friend Shared Function Run(workDir As String, ParamArray args As String()) As Result
+        Return RunWith(Nothing, workDir, args)
+    End Function
+
+    ''' <summary>
+    ''' Runs the program with these environment variables set as well.
+    ''' </summary>
+    Friend Shared Function RunWith(environment As IDictionary(Of String, String), workDir As String, ParamArray args As String()) As Result
         Dim info As New ProcessStartInfo("dotnet") With {
             .WorkingDirectory = workDir,
             .RedirectStandardOutput = True,
@@ -23,6 +30,11 @@ Friend NotInheritable Class Gsql
         For Each a In args
             info.ArgumentList.Add(a)
         Next
+        If environment IsNot Nothing Then
+            For Each v In environment
+                info.Environment(v.Key) = v.Value
+            Next
+        End If
         Using proc = Process.Start(info)
             proc.StandardInput.Close()
             Dim errTask = proc.StandardError.ReadToEndAsync()
@@ -39,3 +51,22 @@ Friend NotInheritable Class Gsql
     End Function
 
 End Class
+
+''' <summary>
+''' Test files in a new folder, and the lines of the program's output.
+''' </summary>
+Friend Module TestFiles
+
+    Friend Function Folder(ParamArray files As String()) As String
+        Dim dir = Gsql.NewFolder()
+        For i As Integer = 0 To files.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(dir, files(i)), files(i + 1))
+        Next
+        Return dir
+    End Function
+
+    Friend Function Lines(text As String) As String()
+        Return text.Replace(vbCr, "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+End Module
