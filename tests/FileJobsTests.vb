@@ -36,27 +36,29 @@ Public Class FileJobsTests
 
     ''' <summary>
     ''' ToFiles writes one file per row: the column named like the output file names it, the other
-    ''' column is its text.
+    ''' column is its text. A select list picks the two columns of a wider file.
     ''' </summary>
     <Fact>
     Public Sub ConvertToFilesWritesOneFilePerRow()
-        Dim dir = Folder("f.csv", "fname,body" & vbLf & "f1,hello" & vbLf & "f2,world" & vbLf)
+        Dim dir = Folder("f.csv", "fname,body" & vbLf & "f1,hello" & vbLf & "f2,world" & vbLf, "t.csv", "id,fname,body" & vbLf & "3,f3,three" & vbLf)
         Directory.CreateDirectory(Path.Combine(dir, "out"))
         Dim r = Gsql.Run(dir, "convert", "f.csv", "out/fname.txt", "/OutputDataFormat=ToFiles")
         Assert.Equal("", r.Output)
         Assert.Equal("hello", File.ReadAllText(Path.Combine(dir, "out", "f1.txt")))
         Assert.Equal("world", File.ReadAllText(Path.Combine(dir, "out", "f2.txt")))
+        Gsql.Run(dir, "convert", "SELECT fname, body FROM t.csv", "out/fname.txt", "/OutputDataFormat=ToFiles")
+        Assert.Equal("three", File.ReadAllText(Path.Combine(dir, "out", "f3.txt")))
     End Sub
 
     ''' <summary>
-    ''' A query as the first argument: WHERE and ORDER BY may name columns the select list drops.
+    ''' A query as the first argument: WHERE may name columns the select list drops, ORDER BY an alias.
     ''' </summary>
     <Fact>
     Public Sub SelectQueryOverCsvFile()
         Dim dir = Folder("a.csv", Csv)
         Dim r = Gsql.Run(dir, "SELECT name FROM a.csv WHERE id=2")
         Assert.Equal({"name", "Be,ta"}, Lines(r.Output))
-        r = Gsql.Run(dir, "SELECT name AS n FROM a.csv WHERE id>1 ORDER BY id DESC", "o.json")
+        r = Gsql.Run(dir, "SELECT name AS n FROM a.csv WHERE id>1 ORDER BY n DESC", "o.json")
         Assert.Equal("[{""n"":""Gamma""}" & vbLf & ",{""n"":""Be,ta""}" & vbLf & "]", File.ReadAllText(Path.Combine(dir, "o.json")).Replace(vbCr, "").TrimEnd())
     End Sub
 
@@ -104,8 +106,8 @@ Public Class FileJobsTests
 
     ''' <summary>
     ''' Without /Table the table is named after the file; a counting integer column becomes the
-    ''' identity key, and the other columns take the narrowest type of their values. SQLite's
-    ''' script has no comma after the last column.
+    ''' identity key, and the other columns take the narrowest type of their values. With /KeyFields
+    ''' only a key column may be an identity. SQLite's script has no comma after the last column.
     ''' </summary>
     <Fact>
     Public Sub MakeCreateFromCsv()
@@ -118,7 +120,8 @@ Public Class FileJobsTests
         r = Gsql.Run(dir, "make-create", "c.csv", "/KeyFields=name", "/table=t")
         Assert.Contains("[name] nvarchar(255) NOT NULL,", r.Output)
         Assert.Contains("PRIMARY KEY ([name])", r.Output)
-        r = Gsql.Run(dir, "make-create", "c.csv", "/ServerType=SQLite")
+        r = Gsql.Run(dir, "make-create", "c.csv", "/ServerType=SQLite", "/KeyFields=name")
+        Assert.Contains("    [id] integer NULL," & vbLf & "    [name] varchar(255) PRIMARY KEY NOT NULL,", r.Output.Replace(vbCr, ""))
         Assert.Contains("    [d] datetime NULL" & vbLf & ");", r.Output.Replace(vbCr, ""))
     End Sub
 

@@ -108,9 +108,12 @@ Public Class StartTests
     <Fact>
     Public Sub UsageErrorsExitWithTwo()
         Dim dir = Gsql.NewFolder()
-        Dim mode = Gsql.Run(dir, "x")
-        Assert.Equal(2, mode.ExitCode)
-        Assert.Contains(String.Format(Res.UnknownMode, "x"), mode.Output)
+        ' The internal mode ExecDefault is no mode word either.
+        For Each word In {"x", "execdefault"}
+            Dim mode = Gsql.Run(dir, word)
+            Assert.Equal(2, mode.ExitCode)
+            Assert.Contains(String.Format(Res.UnknownMode, word), mode.Output)
+        Next
         Dim opt = Gsql.Run(dir, "stamp", "/bogus")
         Assert.Equal(2, opt.ExitCode)
         Assert.Equal(String.Format(Res.UnknownOption, "bogus"), opt.Output.Trim)

@@ -142,6 +142,12 @@ Public Class WebJobsTests
             Assert.Equal(0, r.ExitCode)
             Assert.Equal(Csv, Text(dir, "a.csv"))
             Assert.Equal($"id,page{vbLf}7,7{vbLf}", Text(dir, "b.csv"))
+
+            ' A headed task file; the task after a paged one is saved too.
+            File.WriteAllText(Path.Combine(dir, "head.txt"), $"URL;FileName;PostData;Pages{vbLf}{web.Url}page?p={{$page}};p.csv;;2{vbLf}{web.Url}data.csv;c.csv;;{vbLf}")
+            Gsql.Run(dir, "download", "@head.txt")
+            Assert.Equal($"id,page{vbLf}2,2{vbLf}", Text(dir, "p-02.csv"))
+            Assert.Equal(Csv, Text(dir, "c.csv"))
         End Using
     End Sub
 
@@ -248,9 +254,10 @@ Public Class WebJobsTests
         Assert.Equal(0, r.ExitCode)
         Assert.Equal("Connection manager: " & Path.Combine(dir, "gsqlcmd.config"), r.Output.Trim())
 
-        r = Gsql.Run(dir, "edit-connections", "/Location=User")
-        Dim user = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Galtario", "gsqlcmd", "gsqlcmd.config")
-        Assert.Equal("Connection manager: " & user, r.Output.Trim())
+        ' A new account, whose data folder does not exist yet.
+        Dim data = Path.Combine(dir, "data")
+        r = Gsql.RunWith(New Dictionary(Of String, String) From {{"XDG_DATA_HOME", data}}, dir, "edit-connections", "/Location=User")
+        Assert.Equal("Connection manager: " & Path.Combine(data, "Galtario", "gsqlcmd", "gsqlcmd.config"), r.Output.Trim())
 
         r = Gsql.Run(dir, "edit-connections", "/Location=App")
         Assert.Equal("Connection manager: " & Path.Combine(AppContext.BaseDirectory, "gsqlcmd.exe.config"), r.Output.Trim())

@@ -86,12 +86,13 @@ Namespace gsqlcmd
         Friend Sub New(args As String())
             ParseCommandLine(args)
 
-            ' A single word that names no mode is an unknown mode; text with a space, comma or
-            ' semicolon may be a query and keeps ExecDefault. A number names no mode either.
+            ' A single word that names no mode is an unknown mode, and so is the internal
+            ' ExecDefault; text with a space, comma or semicolon may be a query and keeps
+            ' ExecDefault. A number names no mode either.
             Dim word As String = Me(1)
             If Not String.IsNullOrEmpty(word) AndAlso word.IndexOfAny({" "c, ","c, ";"c}) < 0 Then
                 word = word.Replace(".", "").Replace("-", "").Replace("+", "plus")
-                If Not [Enum].GetNames(GetType(Modes)).Contains(word, StringComparer.OrdinalIgnoreCase) Then Mode = Modes.Unknown
+                If Mode = Modes.ExecDefault OrElse Not [Enum].GetNames(GetType(Modes)).Contains(word, StringComparer.OrdinalIgnoreCase) Then Mode = Modes.Unknown
             End If
 
             Dim keys As String = Nothing

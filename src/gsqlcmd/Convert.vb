@@ -136,6 +136,8 @@ Namespace gsqlcmd
             If String.IsNullOrEmpty(t.Url) Then Return False
 
             Dim p = t.DownloadParameters
+            ' GetWebData switches a paged run to Contents in the parameters that all tasks share.
+            p.ReturnResult = DownloadResult.File
             p.Url = New Uri(t.Url)
             p.PostData = t.PostData
             p.FileName = t.OutputFileName
@@ -262,9 +264,11 @@ Namespace gsqlcmd
             If data Is Nothing OrElse data.GetLength(1) = 0 Then Return False
             If Not c.CheckRequiredColumns(data) Then Return False
 
-            ' Where or OrderBy makes the select run on the array itself. Clearing s stops the
-            ' column expansion and alias mapping below from being applied again.
-            If s IsNot Nothing AndAlso (Not String.IsNullOrEmpty(s.Where) OrElse Not String.IsNullOrEmpty(s.OrderBy)) Then
+            ' Where or OrderBy makes the select run on the array itself, as does ToFiles, whose
+            ' converter takes no output columns. Clearing s stops the column expansion and alias
+            ' mapping below from being applied again.
+            If s IsNot Nothing AndAlso (Not String.IsNullOrEmpty(s.Where) OrElse Not String.IsNullOrEmpty(s.OrderBy) OrElse
+                                        c.OutputDataFormat = OutputDataFormat.ToFiles) Then
                 s.ConvertArray(data, Nothing)
                 s = Nothing
             End If

@@ -9,8 +9,9 @@ Partial Public NotInheritable Class MakeCreate
     ''' Sets the type, key and identity flags of one field from its column of cleaned data. arr is
     ''' indexed (column, row) with the names in row 0. Empty cells do not count. The type is the
     ''' narrowest of Int32, Int64, Double and DateTime that holds every value, else String. A
-    ''' whole-number column with no empty cell that counts up by one is an identity. A field is a
-    ''' key when its name is in keyFields, or, with no key fields given, when it is an identity.
+    ''' whole-number column with no empty cell that counts up by one is an identity; with key fields
+    ''' given, only a key column may be one. A field is a key when its name is in keyFields, or,
+    ''' with no key fields given, when it is an identity.
     ''' </summary>
     Friend Shared Sub GetField(ByVal arr As Object(,), ByVal server As DbServer, ByVal field As DbCreateTableFieldInfo,
                                ByVal columnIndex As Integer, ByVal keyFields As ISet(Of String))
@@ -76,7 +77,8 @@ Partial Public NotInheritable Class MakeCreate
         End If
         field.DataType = GetDbType(server, field.SystemType)
 
-        field.IsIdentity = hasValues AndAlso Not hasEmpty AndAlso isSequence AndAlso (isInteger OrElse isLong)
+        field.IsIdentity = hasValues AndAlso Not hasEmpty AndAlso isSequence AndAlso (isInteger OrElse isLong) AndAlso
+            (keyFields Is Nothing OrElse keyFields.Contains(field.FieldName))
         If keyFields IsNot Nothing Then
             field.IsPrimaryKey = keyFields.Contains(field.FieldName)
         Else

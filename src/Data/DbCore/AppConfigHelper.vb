@@ -80,7 +80,7 @@ Namespace Data.DbCore
         ''' %LOCALAPPDATA%\Galtario\gsqlcmd\gsqlcmd.config.
         ''' </summary>
         Friend Shared Function GetUserConfigurationFileName(exeName As String) As String
-            Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), exeName)
+            Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData, Environment.SpecialFolderOption.DoNotVerify), exeName)
             Return Path.Combine(folder, Path.GetFileName(exeName) & ".config")
         End Function
 

@@ -162,8 +162,9 @@ Namespace Data.SqlHelper
             End If
 
             Me.ExpandColumns(arr)
-            ' WHERE and ORDER BY run on the source columns, before the select list drops any.
-            ApplyWhereAndOrderBy(arr, Me.Where, Me.OrderBy)
+            ' WHERE runs on the source columns, before the select list drops any; ORDER BY runs
+            ' after it, so it may name an alias.
+            ApplyWhereAndOrderBy(arr, Me.Where, Nothing)
 
             ' Keys are header names from row 0, matched without regard to case; a repeated name
             ' maps to its last position.
@@ -225,6 +226,8 @@ Namespace Data.SqlHelper
                     newArr(kvp.Key, j) = kvp.Value
                 Next
             Next
+
+            ApplyWhereAndOrderBy(newArr, Nothing, Me.OrderBy)
 
             arr = newArr
         End Sub
