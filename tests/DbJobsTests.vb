@@ -48,9 +48,10 @@ Public Class DbJobsTests
                      $"INSERT INTO {t} VALUES (2, 'it''s');" & vbLf &
                      "-- print Loaded" & vbLf &
                      $"SELECT id, txt FROM {t} ORDER BY id;"
-        Dim sqlite = script & vbLf & $"CREATE TRIGGER {t}_tr AFTER DELETE ON {t} BEGIN INSERT INTO {t} VALUES (old.id * 10, 'x'); END;" & vbLf &
+        ' The trigger and function bodies hold lines that end with ';' and stay whole.
+        Dim sqlite = script & vbLf & $"CREATE TRIGGER {t}_tr AFTER DELETE ON {t} BEGIN{vbLf}INSERT INTO {t} VALUES (old.id * 10, 'x');{vbLf}END;" & vbLf &
                      $"DELETE FROM {t} WHERE id = 1;" & vbLf & $"SELECT id FROM {t} ORDER BY id;"
-        Dim pgScript = script & vbLf & $"CREATE FUNCTION {t}_f() RETURNS int AS $$ BEGIN RETURN 42; END; $$ LANGUAGE plpgsql;" & vbLf &
+        Dim pgScript = script & vbLf & $"CREATE FUNCTION {t}_f() RETURNS int AS $$ BEGIN{vbLf}RETURN 42;{vbLf}END; $$ LANGUAGE plpgsql;" & vbLf &
                  $"SELECT {t}_f() AS f;" & vbLf & $"DROP FUNCTION {t}_f;" & vbLf & $"DROP TABLE {t};"
         Dim dir = Folder("lite.sql", sqlite, "pg.sql", pgScript)
 
@@ -63,8 +64,9 @@ Public Class DbJobsTests
     End Sub
 
     ''' <summary>
-    ''' A name from gsqlcmd.config in the working folder and a plain connection string reach the
-    ''' same server; a server notice goes to the console.
+    ''' A name from gsqlcmd.config in the working folder (in any case; the first entry of a name
+    ''' wins) and a plain connection string reach the same server; a server notice goes to the
+    ''' console.
     ''' </summary>
     <Fact>
     Public Sub ExecTakesNamedAndPlainConnections()
@@ -72,10 +74,10 @@ Public Class DbJobsTests
         Dim dir = Folder("gsqlcmd.config",
             "<?xml version=""1.0"" encoding=""utf-8""?><configuration><connectionStrings>" &
             "<add name=""maria"" providerName=""MySqlConnector"" connectionString=""Server=127.0.0.1;Port=3306;Database=gsqlcmd_test;User ID=gsqlcmd;Password=gsqlcmd"" />" &
-            "</connectionStrings></configuration>")
+            "<add name=""Maria"" providerName=""Npgsql"" connectionString=""Host=none"" /></connectionStrings></configuration>")
         Try
             CreateTable(dir, My, t)
-            Assert.Equal({"name amount", "a       1.5", "b         2"}, Lines(Exec(dir, "maria", $"SELECT name, amount FROM {t} ORDER BY id")))
+            Assert.Equal({"name amount", "a       1.5", "b         2"}, Lines(Exec(dir, "MARIA", $"SELECT name, amount FROM {t} ORDER BY id")))
             Assert.Equal({$"Unknown table 'gsqlcmd_test.{t}_none'"}, Lines(Exec(dir, "maria", $"DROP TABLE IF EXISTS {t}_none")))
             Assert.Equal({$"table ""{t}_none"" does not exist, skipping"}, Lines(Exec(dir, Pg, $"DROP TABLE IF EXISTS {t}_none")))
         Finally

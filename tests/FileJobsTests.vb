@@ -9,11 +9,18 @@ Public Class FileJobsTests
 
     Private Const Csv As String = "id,name" & vbLf & "1,Alpha" & vbLf & "2,""Be,ta""" & vbLf & "3,Gamma" & vbLf
 
+    ''' <summary>
+    ''' CSV, XML and plain-text input give the same rows.
+    ''' </summary>
     <Fact>
-    Public Sub ConvertCsvToConsoleText()
-        Dim r = Gsql.Run(Folder("a.csv", Csv), "convert", "a.csv")
-        Assert.Equal(0, r.ExitCode)
-        Assert.Equal({"id name", " 1 Alpha", " 2 Be,ta", " 3 Gamma"}, Lines(r.Output))
+    Public Sub ConvertCsvXmlAndTextToConsoleText()
+        Dim dir = Folder("a.csv", Csv, "a.txt", "id  name" & vbLf & " 1  Alpha" & vbLf & " 2  Be,ta" & vbLf & " 3  Gamma" & vbLf,
+                         "a.xml", "<?xml version=""1.0""?><rows><row><id>1</id><name>Alpha</name></row><row><id>2</id><name>Be,ta</name></row><row><id>3</id><name>Gamma</name></row></rows>")
+        For Each f In {"a.csv", "a.txt", "a.xml"}
+            Dim r = Gsql.Run(dir, "convert", f)
+            Assert.Equal(0, r.ExitCode)
+            Assert.Equal({"id name", " 1 Alpha", " 2 Be,ta", " 3 Gamma"}, Lines(r.Output))
+        Next
     End Sub
 
     ''' <summary>

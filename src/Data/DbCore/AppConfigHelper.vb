@@ -9,13 +9,11 @@ Namespace Data.DbCore
     ''' </summary>
     Friend NotInheritable Class ConnectionStringConfiguration
 
-        Public Sub New(name As String, providerName As String, connectionString As String)
-            Me.Name = name
+        Public Sub New(providerName As String, connectionString As String)
             Me.ProviderName = providerName
             Me.ConnectionString = connectionString
         End Sub
 
-        Public ReadOnly Property Name As String
         Public ReadOnly Property ProviderName As String
         Public ReadOnly Property ConnectionString As String
 
@@ -28,7 +26,6 @@ Namespace Data.DbCore
     Friend NotInheritable Class AppConfig
 
         Friend Sub New(fileName As String)
-            Me.FileName = fileName
             If Not File.Exists(fileName) Then Return
             Dim doc As New XmlDocument()
             doc.Load(fileName)
@@ -38,8 +35,6 @@ Namespace Data.DbCore
                 AppSettings.Add(key, node.Attributes("value")?.Value)
             Next
         End Sub
-
-        Public ReadOnly Property FileName As String
 
         Public ReadOnly Property AppSettings As IDictionary(Of String, String) = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
@@ -106,7 +101,7 @@ Namespace Data.DbCore
             For Each node As XmlNode In doc.SelectNodes("configuration/connectionStrings/add")
                 Dim name As String = node.Attributes("name")?.Value
                 If String.IsNullOrEmpty(name) OrElse result.ContainsKey(name) Then Continue For
-                result.Add(name, New ConnectionStringConfiguration(name, node.Attributes("providerName")?.Value, node.Attributes("connectionString")?.Value))
+                result.Add(name, New ConnectionStringConfiguration(node.Attributes("providerName")?.Value, node.Attributes("connectionString")?.Value))
             Next
             Return result
         End Function

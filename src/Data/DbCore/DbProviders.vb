@@ -157,10 +157,8 @@ Namespace Data.DbCore
                 Return If(GetNamedProvider(prefix, If(semicolon < 0, Nothing, connectionString.Substring(semicolon + 1))), UnknownProvider)
             End If
 
-            Dim terms As IDictionary(Of String, String) = GetTerms(connectionString)
-            If terms.ContainsKey("Provider") Then Return GetOleDbProvider(terms)
-            If terms.ContainsKey("Driver") OrElse terms.ContainsKey("DSN") Then Return GetOdbcProvider(terms)
-            Return UnknownProvider
+            If Not String.IsNullOrEmpty(DbConnectionStrings.GetStringValue(connectionString, "Provider=")) Then Return GetOleDbProvider(connectionString)
+            Return GetOdbcProvider(connectionString)
         End Function
 
         ''' <summary>
@@ -201,21 +199,19 @@ Namespace Data.DbCore
             providerName = providerName.Trim()
             Select Case providerName.ToUpperInvariant()
                 Case "OLEDB", OleDbProviderName.ToUpperInvariant()
-                    Return GetOleDbProvider(GetTerms(connectionString))
+                    Return GetOleDbProvider(connectionString)
                 Case "ODBC", OdbcProviderName.ToUpperInvariant()
-                    Return GetOdbcProvider(GetTerms(connectionString))
+                    Return GetOdbcProvider(connectionString)
             End Select
             Dim provider As DbProvider = Nothing
             NetProviders.TryGetValue(providerName, provider)
             Return provider
         End Function
 
-        Private Shared Function GetOleDbProvider(terms As IDictionary(Of String, String)) As DbProvider
-            Dim value As String = Nothing
-            If Not terms.TryGetValue("Provider", value) Then Return UnknownProvider
-            Dim name As String = Unquote(value)
-            Dim extendedProperties As String = Nothing
-            terms.TryGetValue("Extended Properties", extendedProperties)
+        Private Shared Function GetOleDbProvider(connectionString As String) As DbProvider
+            Dim name As String = DbConnectionStrings.GetStringValue(connectionString, "Provider=")
+            If String.IsNullOrEmpty(name) Then Return UnknownProvider
+            Dim extendedProperties As String = DbConnectionStrings.GetStringValue(connectionString, "Extended Properties=")
 
             Dim providerType As DbProviderType = DbProviderType.Unknown
             If name.StartsWith("Microsoft.Jet.OLEDB", StringComparison.OrdinalIgnoreCase) Then
@@ -261,18 +257,17 @@ Namespace Data.DbCore
         ''' A Driver= term wins over a DSN= term. A DSN's type comes from the driver it is
         ''' registered with.
         ''' </summary>
-        Private Shared Function GetOdbcProvider(terms As IDictionary(Of String, String)) As DbProvider
-            Dim value As String = Nothing
-            If terms.TryGetValue("Driver", value) Then
-                Dim name As String = Unquote(value)
+        Private Shared Function GetOdbcProvider(connectionString As String) As DbProvider
+            Dim name As String = DbConnectionStrings.GetStringValue(connectionString, "Driver=")
+            If Not String.IsNullOrEmpty(name) Then
                 Dim providerType As DbProviderType = OdbcDriverType(name)
                 If providerType = DbProviderType.Unknown Then Return UnknownProvider
                 ' Braces keep a driver name with ';' in one term.
                 Dim providerID As String = "Driver={" & name & "}"
                 Return GetCachedProvider(OdbcProviderName, providerID, providerType, DbProviderClassType.Odbc, providerID)
             End If
-            If terms.TryGetValue("DSN", value) Then
-                Dim name As String = Unquote(value)
+            name = DbConnectionStrings.GetStringValue(connectionString, "DSN=")
+            If Not String.IsNullOrEmpty(name) Then
                 Dim providerType As DbProviderType = OdbcDriverType(OdbcTools.DsnDriver(name))
                 If providerType = DbProviderType.Unknown Then Return UnknownProvider
                 Dim providerID As String = "DSN=" & name
@@ -301,65 +296,6 @@ Namespace Data.DbCore
                 End If
                 Return provider
             End SyncLock
-        End Function
-
-        ''' <summary>
-        ''' Splits a connection string into key and raw value. A value may be wrapped in braces or
-        ''' quotes, which may hold ';'. Parts without '=', such as a leading "ODBC;", are skipped,
-        ''' and the first of repeated keys is kept.
-        ''' </summary>
-        Private Shared Function GetTerms(connectionString As String) As IDictionary(Of String, String)
-            Dim terms As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            If String.IsNullOrEmpty(connectionString) Then Return terms
-            Dim length As Integer = connectionString.Length
-            Dim start As Integer = 0
-            Do While start < length
-                Dim equalsPos As Integer = connectionString.IndexOf("="c, start)
-                If equalsPos < 0 Then Exit Do
-                Dim semicolonPos As Integer = connectionString.IndexOf(";"c, start)
-                If semicolonPos >= 0 AndAlso semicolonPos < equalsPos Then
-                    start = semicolonPos + 1
-                    Continue Do
-                End If
-                Dim key As String = connectionString.Substring(start, equalsPos - start).Trim()
-                Dim valueStart As Integer = equalsPos + 1
-                Do While valueStart < length AndAlso connectionString(valueStart) = " "c
-                    valueStart += 1
-                Loop
-                Dim valueEnd As Integer = valueStart
-                If valueStart < length Then
-                    Dim closing As Char = ControlChars.NullChar
-                    Select Case connectionString(valueStart)
-                        Case "{"c : closing = "}"c
-                        Case """"c : closing = """"c
-                        Case "'"c : closing = "'"c
-                    End Select
-                    If closing <> ControlChars.NullChar Then
-                        valueEnd = connectionString.IndexOf(closing, valueStart + 1)
-                        If valueEnd < 0 Then valueEnd = length - 1
-                    End If
-                End If
-                Dim termEnd As Integer = connectionString.IndexOf(";"c, valueEnd)
-                If termEnd < 0 Then termEnd = length
-                If key.Length > 0 AndAlso Not terms.ContainsKey(key) Then
-                    terms.Add(key, connectionString.Substring(valueStart, termEnd - valueStart).Trim())
-                End If
-                start = termEnd + 1
-            Loop
-            Return terms
-        End Function
-
-        ''' <summary>
-        ''' Removes the braces or quotes around a value: "{SQL Server}" gives "SQL Server".
-        ''' </summary>
-        Private Shared Function Unquote(value As String) As String
-            If String.IsNullOrEmpty(value) OrElse value.Length < 2 Then Return value
-            Dim first As Char = value(0)
-            Dim last As Char = value(value.Length - 1)
-            If (first = "{"c AndAlso last = "}"c) OrElse ((first = """"c OrElse first = "'"c) AndAlso last = first) Then
-                Return value.Substring(1, value.Length - 2).Trim()
-            End If
-            Return value
         End Function
 
     End Class

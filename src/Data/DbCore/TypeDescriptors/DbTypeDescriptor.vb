@@ -20,17 +20,12 @@ Namespace Data.DbCore
         ''' Every binding starts as the stored type; subclasses change the ones that differ.
         ''' </summary>
         Friend Sub New(dbType As DbTypeEx)
-            Me.StoredType = dbType
             Me.ClientType = dbType
             Me.NetDbType = dbType
             Me.OdbcType = dbType
             Me.OleDbType = dbType
         End Sub
 
-        ''' <summary>
-        ''' The type the server stores, as passed to the constructor.
-        ''' </summary>
-        Friend ReadOnly Property StoredType As DbTypeEx
         ''' <summary>
         ''' The type values are given to the client as. Object leaves them as the reader returns
         ''' them.
