@@ -18,7 +18,7 @@ Namespace Data.SqlHelper
         ''' left alone. Values go in as plain text: a date as yyyy-MM-dd, with HH:mm:ss when it has
         ''' a time, numbers in the invariant culture, Nothing as an empty string. A name missing
         ''' from values stays as written when skipAbsentValues is set, and otherwise takes its
-        ''' default or nothing.
+        ''' default or nothing. Empty text gives Nothing, and a literal "{}" is dropped.
         ''' </summary>
         Friend Shared Function BuildQuery(text As String, values As IDictionary(Of String, Object), skipAbsentValues As Boolean) As String
             Return CoreParser.ExpandCurlyParameters(text, values, AddressOf GetTextValue, skipAbsentValues)
