@@ -54,7 +54,7 @@ Namespace Data.Converters.Output
 
     Public Function Read() As Boolean Implements IDataSource.Read
       ' Once the last row is reached, every further Read returns False.
-      If CurrentRow = LastRow Then Return False
+      If CurrentRow >= LastRow Then Return False
       CurrentRow += 1
       Return True
     End Function
