@@ -264,7 +264,7 @@ Namespace Data.Converters.Output
                 "yyyy-MM-dd",
                 "yyyyMMdd",
                 "HHmmss"}
-            Dim lengths As Integer() = {16, 17, 10, 8, 6}
+            Dim lengths As Integer() = {14, 15, 10, 8, 6}
             Dim candidates As New List(Of String)
             ' Candidates are taken from just after the last '-' and from the end of the name, for
             ' each length in turn. The first candidate that parses wins, so the order of lengths
