@@ -307,7 +307,7 @@ Namespace Data.Converters.Output
                     ' becomes "F3".
                     If String.IsNullOrEmpty(name) Then name = String.Format(CultureInfo.InvariantCulture, "F{0}", i + 1)
                     Dim column As New OutputColumn(name, i)
-                    If Not String.IsNullOrEmpty(column.SourceColumnName) OrElse Not addedColumns.ContainsKey(column.SourceColumnName) Then
+                    If Not String.IsNullOrEmpty(column.SourceColumnName) AndAlso Not addedColumns.ContainsKey(column.SourceColumnName) Then
                         OutputColumns.Add(column)
                     End If
                 Next
@@ -413,7 +413,7 @@ Namespace Data.Converters.Output
                 If value Is Nothing Then Continue For
                 If TypeOf value Is String Then Continue For
                 If TypeOf value Is Double Then
-                    If CDbl(value) = CInt(value) Then
+                    If CDbl(value) = Math.Truncate(CDbl(value)) Then
                         Select Case CDbl(value).ToString(CultureInfo.InvariantCulture).Length
                             Case 1, 2, 4
                                 Continue For
@@ -552,7 +552,7 @@ Namespace Data.Converters.Output
                         Return s
                     Case OutputFormatType.Boolean
                         Dim boolResult As Boolean
-                        If ValueParser.TryParse(s, boolResult) Then Return GetBooleanValue(CType(value, Boolean))
+                        If ValueParser.TryParse(s, boolResult) Then Return GetBooleanValue(boolResult)
                     Case OutputFormatType.Guid : Return GetGuidValue(s)
                     Case OutputFormatType.Binary : Return GetBinaryValue(s)
                 End Select
@@ -616,8 +616,8 @@ Namespace Data.Converters.Output
             If valueType = OutputFormatType.Date Then Return dt.ToString(Me.DateFormat, Me.OutputCulture)
             ' A tick is 100 ns, so 10^7 ticks make one second and 10^4 ticks one millisecond. Any
             ' sub-second part selects 3 fraction digits, and any sub-millisecond part selects 7.
-            Dim useMs As Boolean = (dt.Ticks Mod 10 ^ 7) > 0
-            Dim use7Ms As Boolean = useMs AndAlso (dt.Ticks Mod 10 ^ 4) > 0
+            Dim useMs As Boolean = (dt.Ticks Mod 10000000L) > 0
+            Dim use7Ms As Boolean = useMs AndAlso (dt.Ticks Mod 10000L) > 0
             If valueType = OutputFormatType.Time Then
                 If use7Ms Then Return dt.ToString(Me.TimeFormat7, Me.OutputCulture)
                 If useMs Then Return dt.ToString(Me.TimeFormat3, Me.OutputCulture)
@@ -638,8 +638,8 @@ Namespace Data.Converters.Output
                 dto = New DateTimeOffset(dto.UtcDateTime)
             End If
 
-            Dim useMs = (dto.Ticks Mod 10 ^ 7) > 0
-            Dim use7Ms = useMs AndAlso (dto.Ticks Mod 10 ^ 4) > 0
+            Dim useMs = (dto.Ticks Mod 10000000L) > 0
+            Dim use7Ms = useMs AndAlso (dto.Ticks Mod 10000L) > 0
             If use7Ms Then Return dto.ToString(Me.DateTimeOffsetFormat7, Me.OutputCulture)
             If useMs Then Return dto.ToString(Me.DateTimeOffsetFormat3, Me.OutputCulture)
             Return dto.ToString(Me.DateTimeOffsetFormat, Me.OutputCulture)
@@ -673,9 +673,9 @@ Namespace Data.Converters.Output
                     Dim d As Double = CDbl(value)
                     Dim s As String = d.ToString("G", Me.OutputCulture)
                     ' Double "G" switches to an exponent for large or tiny magnitudes, such as
-                    ' "1E+15" or "1E-05". Going through Decimal "G29" prints these as plain digits
+                    ' "1E+15" or "1E-05". Going through Decimal "G29" prints these, within its range, as plain digits
                     ' instead, for example "1000000000000000".
-                    If s.Length > 4 AndAlso s(s.Length - 4) = "E" Then
+                    If s.Length > 4 AndAlso s(s.Length - 4) = "E" AndAlso Math.Abs(d) < CDbl(Decimal.MaxValue) Then
                         s = CDec(d).ToString("G29", Me.OutputCulture)
                     End If
                     Return s
