@@ -113,9 +113,9 @@ Namespace Data.Converters.Output
                 sb.Append(String.Format(OutputCulture, c.Format, title))
                 sb.Append(Separator)
             Next
-            ' Every title is followed by the separator, so this drops the one character appended
+            ' Every title is followed by the separator, so this drops the separator appended
             ' after the last title.
-            sb.Remove(sb.Length - 1, 1)
+            sb.Remove(sb.Length - Len(Separator), Len(Separator))
             sb.Append(NewLine)
         End Sub
 
