@@ -150,7 +150,7 @@ Namespace Data.Converters.Output
         ''' <returns>Expression representing the blob value.</returns>
         Private Protected Overrides Function GetBinaryValue(value As String) As String
             If String.IsNullOrEmpty(value) OrElse value.Length < 3 Then
-                Return value
+                Return GetStringValue(value)
             End If
             ' Both "\xAB" and "X'AB'" become the quoted "0xAB". The X' form drops its first two
             ' characters and its last one. Any other text is encoded as a plain string.
@@ -177,10 +177,21 @@ Namespace Data.Converters.Output
         End Function
 
         ''' <summary>
-        ''' These characters are escaped with a backslash: backslash, slash, double quote, CR, LF,
-        ''' tab and form feed (&amp;HC).
+        ''' These characters are escaped with a backslash: backslash, slash, double quote and all
+        ''' control characters below &amp;H20.
         ''' </summary>
-        Private Shared ReadOnly QuotedChars As Char() = New Char() {"\"c, "/"c, ControlChars.Quote, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, Chr(&HC)}
+        Private Shared ReadOnly QuotedChars As Char() = BuildQuotedChars()
+
+        Private Shared Function BuildQuotedChars() As Char()
+            Dim chars(34) As Char
+            chars(0) = "\"c
+            chars(1) = "/"c
+            chars(2) = ControlChars.Quote
+            For i = 0 To &H1F
+                chars(i + 3) = ChrW(i)
+            Next
+            Return chars
+        End Function
 
         ''' <summary>
         '''  Converts the column or parameter value to text.
@@ -228,6 +239,10 @@ Namespace Data.Converters.Output
                         sb(iLast) = "t"c
                     Case Chr(&HC)
                         sb(iLast) = "f"c
+                    Case Is < " "c
+                        Dim code As String = "u" & AscW(sb(iLast)).ToString("x4")
+                        sb.Remove(iLast, 1)
+                        sb.Insert(iLast, code)
                 End Select
                 sb.Insert(iLast, "\"c)
                 ' Stops at index 0, since LastIndexOfAny with a start index of -1 would be out of
