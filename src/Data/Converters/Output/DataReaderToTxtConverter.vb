@@ -164,7 +164,7 @@ Namespace Data.Converters.Output
                 If alignRights(NumCols - 1) Then
                     sb.AppendFormat(OutputCulture, "{0,-" & widths(NumCols - 1).ToString("G", OutputCulture) & "}", arr(NumCols - 1, 0))
                 Else
-                    sb.AppendFormat(CStr(arr(NumCols - 1, 0)), New Object(-1) {})
+                    sb.Append(CStr(arr(NumCols - 1, 0)))
                 End If
                 sb.Append(NewLine)
             End If
