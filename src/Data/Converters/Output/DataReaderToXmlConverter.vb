@@ -169,7 +169,7 @@ Namespace Data.Converters.Output
     Private Function GetHtmlStringValue(ByVal value As String) As String
       ' IndexOf and LastIndexOf differ only when there are at least two LF characters. With none
       ' or one, only encoding is applied.
-      If value.IndexOf(ControlChars.Lf) <> value.LastIndexOf(ControlChars.Lf) Then value = value.Replace(vbCrLf, vbLf).Replace(vbLf, "<br>")
+      If value.IndexOf(ControlChars.Lf) <> value.LastIndexOf(ControlChars.Lf) Then Return WebUtility.HtmlEncode(value).Replace(vbCrLf, vbLf).Replace(vbLf, "<br>")
       Return WebUtility.HtmlEncode(value)
     End Function
 
