@@ -71,7 +71,7 @@ Namespace Data.Converters.Output
 
       End Select
       Dim l = CommandLineFunctions.GetParameterValues(params.Add, inputFileName, params.InputEncoding)
-      If Not String.IsNullOrEmpty(params.Add) AndAlso params.Add.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) > 0 Then
+      If Not String.IsNullOrEmpty(params.Add) AndAlso params.Add.IndexOf("FileName", StringComparison.OrdinalIgnoreCase) >= 0 Then
         For i As Integer = 0 To l.Count - 1
           Dim item = l(i)
           Dim s = TryCast(item.Value, String)
