@@ -178,7 +178,7 @@ Friend Class CsvReader
 
 				' Output NOT set to ColumnEnd (with empty value)
 
-				If (CurrentState = CsvReaderState.FileEnd) Then
+				If (CurrentState = CsvReaderState.FileEnd AndAlso ColumnStart >= Text.Length) Then
 					OutputState = CsvReaderState.FileEnd
 				ElseIf (OutputState = CsvReaderState.RowEnd) Then
 					OutputState = CsvReaderState.RowStart
@@ -290,7 +290,7 @@ Friend Class CsvReader
 
 						' A first-char match that is not the whole separator is read as ordinary
 						' text.
-						If ColumnSeparator.Length > 1 AndAlso (ndx >= Text.Length - ColumnSeparator.Length OrElse
+						If ColumnSeparator.Length > 1 AndAlso (ndx > Text.Length - ColumnSeparator.Length OrElse
 						   Text.Substring(ndx, ColumnSeparator.Length) <> ColumnSeparator) Then
 
 						Else
