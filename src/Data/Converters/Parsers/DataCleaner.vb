@@ -569,14 +569,14 @@ Partial Friend NotInheritable Class DataCleaner
                 dateFormat = dateFormats(0)
             Else
                 Dim month1 As String = preferredDateFormat.Substring(0, 1)
+                dateFormat = dateFormats(0)
                 For Each format1 As Tuple(Of CultureInfo, String) In dateFormats
                     If String.Equals(format1.Item2.Substring(0, 1), month1,
                                      StringComparison.OrdinalIgnoreCase) Then
                         dateFormat = format1
-                        Return True
+                        Exit For
                     End If
                 Next
-                dateFormat = dateFormats(0)
             End If
         End If
 
