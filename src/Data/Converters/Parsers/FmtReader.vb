@@ -11,11 +11,14 @@ Friend Class FmtReader
         Dim ind As Integer
         If (s(position) = """"c) Then
             ind = s.IndexOf(""""c, position + 1)
-            ' A quote preceded by a backslash is escaped, so the search goes on. The returned
+            ' A quote preceded by an odd number of backslashes is escaped, so the search goes on. The returned
             ' value keeps both enclosing quotes.
-            While ind > 0 AndAlso s(ind - 1) = "\"c
+            While ind > 0 AndAlso IsEscaped(s, ind)
                 ind = s.IndexOf(""""c, ind + 1)
             End While
+            If ind < 0 Then
+                ind = s.Length - 1
+            End If
             ind += 1
         Else
             ind = s.IndexOf(" "c, position + 1)
@@ -29,6 +32,16 @@ Friend Class FmtReader
             position += 1
         End While
     End Sub
+
+    Private Shared Function IsEscaped(ByVal s As String, ByVal ind As Integer) As Boolean
+        Dim count As Integer = 0
+        Dim i As Integer = ind - 1
+        While i >= 0 AndAlso s(i) = "\"c
+            count += 1
+            i -= 1
+        End While
+        Return (count Mod 2) = 1
+    End Function
 
     Private Sub ReadLine(ByVal s As String)
         Dim position As Integer = 0
