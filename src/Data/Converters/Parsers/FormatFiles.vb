@@ -489,7 +489,7 @@ Friend NotInheritable Class FormatFiles
         Next i
         ' BULK and FORMATFILE paths are opened by the SQL Server service, so they are made
         ' absolute. Without a format file name, the source name with a .fmt extension is assumed.
-        srcFileName = IO.Path.GetFullPath(srcFileName)
+        srcFileName = If(String.IsNullOrEmpty(srcFileName), "", IO.Path.GetFullPath(srcFileName))
         fmtFileName = If(String.IsNullOrEmpty(fmtFileName), IO.Path.ChangeExtension(srcFileName, ".fmt"), IO.Path.GetFullPath(fmtFileName))
         ' local keeps only the file names, which the server resolves itself.
         If local Then
@@ -596,7 +596,7 @@ Friend NotInheritable Class FormatFiles
         Next i
         result.AppendLine("    FROM")
         result.AppendLine("        OPENROWSET('MICROSOFT.ACE.OLEDB.12.0',")
-        Dim directory As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(srcFileName))
+        Dim directory As String = If(String.IsNullOrEmpty(srcFileName), "", IO.Path.GetDirectoryName(IO.Path.GetFullPath(srcFileName)))
         Dim hdr As String = If(firstRowHasNames, "YES", "NO")
         Dim format As String
         ' An empty or Chr(0) separator means fixed-width data.
