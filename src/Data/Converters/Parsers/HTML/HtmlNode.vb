@@ -90,20 +90,20 @@ Namespace Data.Converters.Parsers.HTML
                 If text(s1 + 1) = "/" Then
                     ' Closing tags count only when the name is followed directly by ">", so
                     ' "</thead>", "</tbody>" and "</td >" are passed over.
-                    Select Case text(s1 + 3)
+                    Select Case CharAt(text, s1 + 3)
                         Case "d"c, "D"c, "h"c, "H"c
-                            If text(s1 + 4) = ">" Then node = node.CloseCell(s1)
+                            If CharAt(text, s1 + 4) = ">" Then node = node.CloseCell(s1)
                         Case "r"c, "R"c
-                            If text(s1 + 4) = ">" Then node = node.CloseRow(s1)
+                            If CharAt(text, s1 + 4) = ">" Then node = node.CloseRow(s1)
                         Case "a"c, "A"c
-                            If String.Equals(text.Substring(s1, 8), "</table>", StringComparison.OrdinalIgnoreCase) Then
+                            If s1 + 8 <= text.Length AndAlso String.Equals(text.Substring(s1, 8), "</table>", StringComparison.OrdinalIgnoreCase) Then
                                 node = node.CloseTable(s1)
                             End If
                     End Select
                 Else
                     ' The character after a two-letter name must be a space, CR, LF or ">", which
                     ' keeps "<thead", "<title" and the like out; a tab there is not accepted.
-                    Select Case text(s1 + 3)
+                    Select Case CharAt(text, s1 + 3)
                         Case " "c, ControlChars.Cr, ControlChars.Lf, ">"c
                             Select Case text(s1 + 2)
                                 Case "d"c, "D"c
@@ -116,7 +116,7 @@ Namespace Data.Converters.Parsers.HTML
                                     node = node.AddCell(s1, Not doc.NoSourceHeaders)
                             End Select
                         Case "b"c, "B"c
-                            If String.Equals(text.Substring(s1, 6), "<table", StringComparison.OrdinalIgnoreCase) Then
+                            If s1 + 6 <= text.Length AndAlso String.Equals(text.Substring(s1, 6), "<table", StringComparison.OrdinalIgnoreCase) Then
                                 node = node.AddTable(s1)
                             End If
                     End Select
@@ -131,6 +131,11 @@ Namespace Data.Converters.Parsers.HTML
             ' Closes whatever the page left open, up to the end of the text.
             node.CloseDoc(text.Length)
         End Sub
+
+        Private Shared Function CharAt(ByVal text As String, ByVal index As Integer) As Char
+            If index < text.Length Then Return text(index)
+            Return ChrW(0)
+        End Function
 
     End Class
 
@@ -364,7 +369,10 @@ Namespace Data.Converters.Parsers.HTML
                 Case HtmlNodeType.Cell
                     'unclosed row
                     Return Me.CloseCell(startIndex).CloseRow(startIndex).AddRow(startIndex)
-                ' A "<tr" outside a table, or directly inside a row with no cell open, is ignored.
+                Case HtmlNodeType.Row
+                    'unclosed row
+                    Return Me.CloseRow(startIndex).AddRow(startIndex)
+                ' A "<tr" outside a table is ignored.
                 Case Else
                     Return Me
             End Select
@@ -399,7 +407,7 @@ Namespace Data.Converters.Parsers.HTML
             Select Case Me.NodeType
                 Case HtmlNodeType.Cell
                     'unclosed cell
-                    Return Me.CloseCell(startIndex).AddCell(startIndex)
+                    Return Me.CloseCell(startIndex).AddCell(startIndex, isHeader)
                 Case HtmlNodeType.Row
                     Dim cell As New HtmlNodeCell(Me, startIndex)
                     If isHeader Then
@@ -523,7 +531,7 @@ Namespace Data.Converters.Parsers.HTML
             If s.IndexOf("&"c) >= 0 Then
                 ' &nbsp; becomes a plain space rather than the non-breaking character HtmlDecode
                 ' would give, and &mdash; becomes an ASCII hyphen.
-                s = (s.Replace("&nbsp;", " ").Replace("&gt;", ">").Replace("&lt;", "<").Replace("&amp;", "&").Replace("&mdash;", "-").Trim)
+                s = (s.Replace("&nbsp;", " ").Replace("&gt;", ">").Replace("&lt;", "<").Replace("&mdash;", "-").Trim)
 
                 Dim index As Integer
                 Dim suffixes() As String = {"&#10005;"}
@@ -550,7 +558,8 @@ Namespace Data.Converters.Parsers.HTML
 
             Dim endNameIndex As Integer = -1
             Dim quote As Char = ""
-            For i As Integer = index + name.Length To text.Length - 1
+            index += name.Length
+            For i As Integer = index To text.Length - 1
                 index = i + 1
                 Select Case text(i)
                     Case " "c
@@ -560,6 +569,7 @@ Namespace Data.Converters.Parsers.HTML
                         quote = text(i)
                         Exit For
                     Case Else
+                        index = i
                         Exit For
                 End Select
             Next
@@ -577,6 +587,7 @@ Namespace Data.Converters.Parsers.HTML
                 End Select
             Next
 
+            If quote = " "c Then Return text.Substring(index)
             Return Nothing
         End Function
 
