@@ -73,6 +73,7 @@ Namespace Data.Converters.Parsers.HTML
         End Sub
 
         Private Shared Function FormatName(ByVal s As String) As String
+            If s Is Nothing Then Return Nothing
             ' Double spaces are replaced twice, so runs of up to four spaces become one.
             Return s.Replace("&#39;", "").Replace("(", "").Replace(")", "").Replace("/", "").Replace("-", "").Replace(":", "").Replace(ControlChars.Cr, "").Replace(ControlChars.Lf, "").Replace("  ", " ").Replace("  ", " ")
         End Function
@@ -108,7 +109,7 @@ Namespace Data.Converters.Parsers.HTML
         Private Shared Sub ParseText(ByVal text As String, ByVal table As IList(Of IList(Of Object)))
             Dim ulOpenIndex As Integer = text.IndexOf("<ul", StringComparison.Ordinal)
 
-            While ulOpenIndex > 0
+            While ulOpenIndex >= 0
                 Dim ulCloseIndex As Integer = text.IndexOf("</ul>", ulOpenIndex, StringComparison.Ordinal)
                 Dim list As IList(Of Object) = GetRowValues(text.Substring(ulOpenIndex, ulCloseIndex - ulOpenIndex))
                 If list.Count > 0 Then table.Add(list)
