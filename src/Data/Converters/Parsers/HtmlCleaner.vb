@@ -471,7 +471,7 @@ Namespace Data.Converters.Parsers
                     i += 1
                 End If
             End If
-            While i < endIndex
+            While i <= endIndex
                 If sb(i) = " "c Then
                     RemoveSpacesAfter(i, endIndex)
                 ElseIf sb(i) = Chr(13) OrElse sb(i) = Chr(10) Then
@@ -523,7 +523,7 @@ Namespace Data.Converters.Parsers
                                     While sb(i) <> " "c AndAlso sb(i) <> ">"c AndAlso sb(i) <> Chr(13) AndAlso sb(i) <> Chr(10) AndAlso i < endIndex
                                         i += 1
                                     End While
-                                    sb(i) = " "c
+                                    If i < endIndex Then sb(i) = " "c
                             End Select
                             If deleteAttr Then
                                 Dim count As Integer = i - nameStartIndex
@@ -545,6 +545,7 @@ Namespace Data.Converters.Parsers
                             ' stays on '='.
                             If sb(i + 1) = "="c Then
                                 Remove(i, 1)
+                                endIndex -= 1
                                 Continue While
                             Else
                                 ' A valueless attribute such as "hidden" is checked for removal
