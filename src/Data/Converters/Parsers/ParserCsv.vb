@@ -84,7 +84,7 @@ Namespace Data.Converters.Parsers
             If String.IsNullOrEmpty(text) Then Return Nothing
             ' CrLf is tried first so that a CrLf text is not reported as Cr.
             For Each s In New String() {ControlChars.CrLf, ControlChars.Cr, ControlChars.Lf}
-                If text.IndexOf(s, StringComparison.Ordinal) > 0 Then Return s
+                If text.IndexOf(s, StringComparison.Ordinal) >= 0 Then Return s
             Next
             Return Nothing
         End Function
@@ -162,7 +162,7 @@ Namespace Data.Converters.Parsers
                 If AddRowNum Is Nothing Then AddRowNum = False
                 If RowNumBase Is Nothing Then RowNumBase = 0
             End If
-            Dim rowCount As Integer = CsvReader.GetRowCount(text, quoteChar)
+            Dim rowCount As Integer = CsvReader.GetRowCount(text, quoteChar) - If(FirstRow Is Nothing OrElse FirstRow.Value < 2, 0, FirstRow.Value - 1)
             ' Arrays are (column, row), so ReDim Preserve in FixNoHeaders can grow the row count.
             ' Column offset: +1 adds a generated row-number column, -1 drops an existing one, 0
             ' keeps the layout. One extra row is reserved only when FirstRowHasNames is explicitly
