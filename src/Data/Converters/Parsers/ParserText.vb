@@ -256,7 +256,6 @@ Namespace Data.Converters.Parsers
                 Next
 
                 StartRow = 1
-                ColumnIndex += 1
             End If
 
             ' When FirstRowHasNames is unset, the missing-header check runs once, at array row 3.
@@ -287,12 +286,11 @@ Namespace Data.Converters.Parsers
                     ' Try to fix no header text.
                     If RowIndx = MoreRows Then
                         ' On success, the rows read so far have moved down one. This and later
-                        ' lines go one row lower, and ColumnIndex drops by one so their numbers
-                        ' stay unchanged.
+                        ' lines go one row lower, and ColumnIndex stays so the first data row
+                        ' keeps RowNumBase.
                         If FixNoHeaders(arr, Me.AddRowNum.Value, RowIndx) Then
                             RowIndx = RowIndx + 1
                             StartRow += 1
-                            ColumnIndex -= 1
                             Me.FirstRowHasNames = False
                         End If
                     End If
@@ -302,11 +300,11 @@ Namespace Data.Converters.Parsers
                         arr(0, RowIndx) = RowIndx + ColumnIndex
                     End If
 
-                    ' Each line must be at least Start + Length long for every column but the
-                    ' last, or Substring throws ArgumentOutOfRangeException.
+                    ' Columns a line does not reach leave the cell Nothing; a column the line
+                    ' only partly covers takes what is there.
                     For j As Integer = RowIndex To columns.Count - 2
                         Dim col As TextColumn = columns(j)
-                        arr(j + StartIndex, RowIndx) = (If(col.Length = 0, lines(i).Substring(col.Start), lines(i).Substring(col.Start, col.Length))).Trim()
+                        If col.Start < lines(i).Length Then arr(j + StartIndex, RowIndx) = (If(col.Length = 0, lines(i).Substring(col.Start), lines(i).Substring(col.Start, Math.Min(col.Length, lines(i).Length - col.Start)))).Trim()
                     Next
 
                     ' The last column takes the rest of the line from its start, so it may be
@@ -368,9 +366,9 @@ Namespace Data.Converters.Parsers
             Next
 
             If hasRowNum Then
-                ' The row-number column is not shifted. Only row lastRow + 1 gets row lastRow's
-                ' number plus one.
-                arr(0, lastRow + 1) = CInt(arr(0, lastRow)) + 1
+                ' The row-number column is not shifted. Row lastRow, not yet numbered, gets row
+                ' lastRow - 1's number plus one.
+                arr(0, lastRow) = CInt(arr(0, lastRow - 1)) + 1
             End If
 
             Return True
