@@ -53,6 +53,8 @@ Namespace Data.Converters.Parsers
             Dim m As Integer = url.IndexOf("&"c, l)
             If m = -1 Then m = url.Length
 
+            Dim toL As Integer = l
+            Dim toM As Integer = m
             Dim numberOfRows As Integer = 0
 
             ' A value that is not an invariant-culture integer gives Nothing.
@@ -68,6 +70,18 @@ Namespace Data.Converters.Parsers
 
             If Not Integer.TryParse(url.Substring(l + 1, m - l - 1), NumberStyles.Integer, CultureInfo.InvariantCulture, startIndex) Then
                 Return Nothing
+            End If
+
+            ' With a fromIndex/toIndex pair both ends move on by the range size, so
+            ' "?fromIndex=0&toIndex=50" becomes "?fromIndex=50&toIndex=100".
+            If String.Compare(url, j, "toIndex=", 0, "toIndex=".Length, StringComparison.OrdinalIgnoreCase) = 0 Then
+                Dim size As Integer = numberOfRows - startIndex
+                Dim newFrom As String = numberOfRows.ToString("G", CultureInfo.InvariantCulture)
+                Dim newTo As String = (numberOfRows + size).ToString("G", CultureInfo.InvariantCulture)
+                If toL > l Then
+                    Return url.Remove(toL + 1, toM - toL - 1).Insert(toL + 1, newTo).Remove(l + 1, m - l - 1).Insert(l + 1, newFrom)
+                End If
+                Return url.Remove(l + 1, m - l - 1).Insert(l + 1, newFrom).Remove(toL + 1, toM - toL - 1).Insert(toL + 1, newTo)
             End If
 
             ' The new offset is the old one plus the page size, so "?$top=50&$skip=100" becomes
