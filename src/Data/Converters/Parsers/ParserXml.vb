@@ -83,9 +83,9 @@ Namespace Data.Converters.Parsers
                     Next
                 End If
                 Dim nextLinks As New List(Of String)()
-                ' Empty metadata means the first page: the column layout and header row are built
-                ' once. Later pages reuse that layout and only add rows.
-                If parserState.Metadata.Count = 0 Then
+                ' Empty metadata or an unset array means the first page: the column layout and
+                ' header row are built once. Later pages reuse that layout and only add rows.
+                If parserState.Metadata.Count = 0 OrElse arr Is Nothing Then
                     ' The first pass runs with arr Nothing, so ReadValue only counts values and
                     ' records the last value of each column.
                     ReadData(text, parserState, Nothing, 0, nextLinks, attributeColumns)
