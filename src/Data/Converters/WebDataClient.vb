@@ -184,7 +184,7 @@ Namespace Data.Converters
                     d.Echo()
                     ' With Pages = 3, pages 1, 2 and 3 are saved and the loop stops after the
                     ' third; a page that added no rows also ends it.
-                    If Not (downloadedPageNumber <> 0 AndAlso downloadedPageNumber < d.Pages) OrElse Not repeating Then Exit Do
+                    If Not (downloadedPageNumber <> 0 AndAlso downloadedPageNumber < d.Pages) OrElse Not repeating OrElse d.StatusCode = 2 Then Exit Do
                 Loop
                 ' CleanArray runs only when the parser has not already cleaned the data.
                 If d.ReturnResult = DownloadResult.Data AndAlso package IsNot Nothing AndAlso Not package.DataCleaned Then
@@ -209,12 +209,14 @@ Namespace Data.Converters
                 End If
             End If
             Try
-                ' If no encoding is found, UTF-8 is used; write errors are ignored.
+                ' If no encoding is found, UTF-8 is used; write errors are reported in the status.
                 IO.File.WriteAllText(parameters.OutputFileName, parameters.Content, If(parameters.OutputEncoding, Encoding.UTF8))
                 If parameters.KeepTimestamp Then
                     IO.File.SetLastWriteTime(parameters.OutputFileName, parameters.LastModified)
                 End If
             Catch ex As Exception
+                parameters.StatusCode = 2
+                parameters.Message = ex.Message
             End Try
         End Sub
 
@@ -224,7 +226,7 @@ Namespace Data.Converters
 
             ' Without a usable extension dot the suffix is appended. For example, "out" with page
             ' 3 and 2 digits becomes "out-03", and "out.html" becomes "out-03.html".
-            If iDot < 0 OrElse iDot < fileName.IndexOf("\"c) Then
+            If iDot < 0 OrElse iDot < fileName.LastIndexOfAny({"\"c, "/"c}) Then
                 Return String.Format(CultureInfo.InvariantCulture, "{0}-{1:D" & pageNumberDigits.ToString("G", CultureInfo.InvariantCulture) & "}", fileName, pageNumber)
             Else
                 Return fileName.Insert(iDot,
