@@ -94,7 +94,7 @@ Namespace Data.DbCore
                 ColumnIndexes.Add(col)
                 DataTypes.Add(Nothing)
             Next
-            For row As Integer = RowBound To Arr.GetUpperBound(0)
+            For row As Integer = Arr.GetLowerBound(0) + If(HasHeaders, 1, 0) To Arr.GetUpperBound(0)
                 ' Walks the pending columns backwards so that RemoveAt does not shift entries not
                 ' yet visited in this row.
                 For ColIndex As Integer = ColumnIndexes.Count - 1 To 0 Step -1
@@ -193,6 +193,8 @@ Namespace Data.DbCore
                         data.ReaderMappings.Clear()
                         data.ColumnNames.Clear()
                         data.DataTypes.Clear()
+                        data.RowNumColumn = -1
+                        data.EditLinkColumn = -1
                     Else
                         data.DesiredColumnsLoaded = True
                     End If
