@@ -88,7 +88,7 @@ Namespace Data.DbCore
 					If result.IndexOf("Connect Timeout=", StringComparison.OrdinalIgnoreCase) < 0 AndAlso result.IndexOf("Connection Timeout=", StringComparison.OrdinalIgnoreCase) < 0 Then result = $"{result};{"Connect Timeout="}{connectionTimeout}"
 					Return result
 				Case "System.Data.OleDb"
-					If providerName.IndexOf("Oracle", StringComparison.OrdinalIgnoreCase) > 0 Then
+					If result.IndexOf("Oracle", StringComparison.OrdinalIgnoreCase) >= 0 Then
 						timeoutTerm = "Connect Timeout="
 					Else
 						timeoutTerm = "Connection Timeout="
@@ -229,7 +229,7 @@ Namespace Data.DbCore
 
 				connectionString = ExpandEnvironmentVariables(connectionString)
 				Dim connectionStringTimeout = PrepareConnectionStringTimeout(providerName, connectionString, connectionTimeout)
-				connectionStringTimeout = PrepareConnectionString(providerName, connectionString)
+				connectionStringTimeout = PrepareConnectionString(providerName, connectionStringTimeout)
 
 				' If the provider rejects the prepared string, the expanded string without added
 				' defaults is tried next.
@@ -345,7 +345,7 @@ Namespace Data.DbCore
 			' Replaces the 8-character SQLOLEDB provider name with MSOLEDBSQL, only after an
 			' OleDbException that mentions the client handshake.
 			connection.ConnectionString = connection.ConnectionString.Remove(iSql, 8).Insert(iSql, "MSOLEDBSQL")
-			Return False
+			Return True
 		End Function
 
 		''' <summary>
@@ -813,6 +813,7 @@ Namespace Data.DbCore
 				cmd0.ExecuteNonQuery()
 			Finally
 				cmd0.Transaction = Nothing
+				cmd0.Dispose()
 			End Try
 		End Sub
 
@@ -833,8 +834,10 @@ Namespace Data.DbCore
 				proc.StartInfo = startInfo
 				Try
 					proc.Start()
+					Dim errorTask = proc.StandardError.ReadToEndAsync()
 					result = proc.StandardOutput.ReadToEnd
-					Dim errorMessage = proc.StandardError.ReadToEnd
+					Dim errorMessage = errorTask.Result
+					proc.WaitForExit()
 					If proc.ExitCode <> 0 Then result = errorMessage
 					Return proc.ExitCode
 				Catch ex As Exception
