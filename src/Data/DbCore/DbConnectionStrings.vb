@@ -403,11 +403,11 @@ Friend NotInheritable Class DbConnectionStrings
 			' A path with a directory that already exists needs no change, so the result is False.
 			If Not String.IsNullOrEmpty(Path.GetDirectoryName(FileName)) AndAlso Not FileName = "." AndAlso File.Exists(FileName) Then Return False
 			Dim WorkbookFile As String = FileName
-			If Not String.IsNullOrEmpty(workbookFileName) AndAlso (FileName = "." OrElse String.IsNullOrEmpty(FileName)) Then WorkbookFile = FileName
+			If Not String.IsNullOrEmpty(workbookFileName) AndAlso (FileName = "." OrElse String.IsNullOrEmpty(FileName)) Then WorkbookFile = workbookFileName
 			' A bare drive such as "C:" gets a '\' so that Path.Combine builds "C:\file" rather
 			' than the drive-relative "C:file".
 			If Not String.IsNullOrEmpty(workbookDirectory) AndAlso workbookDirectory.Chars(workbookDirectory.Length - 1) = ":" Then workbookDirectory &= "\"
-			WorkbookFile = Path.Combine(workbookDirectory, FileName)
+			WorkbookFile = Path.Combine(workbookDirectory, WorkbookFile)
 			If File.Exists(WorkbookFile) Then
 				' connectionString is changed only when True is returned. Any exception gives
 				' False and leaves it as passed.
