@@ -31,8 +31,12 @@ Namespace Data.DbCore
     Friend Overrides Function GetValue(ByVal value As Single, ByVal context As IDbReaderColumnContext) As Object
       ' Going through Decimal keeps the Single's own short digits instead of its binary tail, so
       ' 0.1F does not become 0.100000001490116. NaN, infinities and values beyond the Decimal
-      ' range throw here.
-      Return Convert.ToDouble(CDec(value))
+      ' range are returned as a plain Double.
+      Try
+        Return Convert.ToDouble(CDec(value))
+      Catch ex As OverflowException
+        Return CDbl(value)
+      End Try
     End Function
 
     Friend Overrides Function GetValue(ByVal value As Long, ByVal context As IDbReaderColumnContext) As Object
@@ -299,6 +303,9 @@ Namespace Data.DbCore
       ElseIf value.Length = 0 Then
         Return value
       ElseIf value.Length >= 32767 Then
+        If value(0) = "="c OrElse value(0) = "'"c OrElse value(0) = "@"c Then
+          Return quotePrefix & value.Substring(0, 32767 - Len(quotePrefix))
+        End If
         Return value.Substring(0, 32767)
       ElseIf value(0) = "="c OrElse value(0) = "'"c OrElse value(0) = "@"c Then
         Return quotePrefix & value
