@@ -137,11 +137,12 @@ Namespace Data.DbCore
 					' The PropertyInfo lookups are cached in shared fields on first use. The
 					' reader's Command property is non-public, hence the reflection.
 					If OdbcCommandPI Is Nothing Then
-						OdbcCommandPI = readerType.GetProperty("Command", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.GetProperty)
-						Dim cmdType As Type = OdbcCommandPI.PropertyType
+						Dim commandPI As PropertyInfo = readerType.GetProperty("Command", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.GetProperty)
+						Dim cmdType As Type = commandPI.PropertyType
 						Dim connProp = cmdType.GetProperty("Connection", BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
 						Dim connType As Type = connProp.PropertyType
 						OdbcDriverPI = connType.GetProperty("Driver", BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
+						Threading.Volatile.Write(OdbcCommandPI, commandPI)
 					End If
 					Dim cmd = TryCast(OdbcCommandPI.GetValue(reader), DbCommand)
 					Dim driver As String = CStr(OdbcDriverPI.GetValue(cmd?.Connection))
@@ -588,6 +589,7 @@ Namespace Data.DbCore
 		''' the detectors.
 		''' </summary>
 		Friend Sub ConfigureReaderColumns(fieldTypes As IDictionary(Of String, DbTypeEx))
+			If Me.ColumnNames Is Nothing Then Exit Sub
 			Dim serverType As DbServerType = DbProviderExtensions.ServerType(ProviderType)
 			Dim descriptor As DbTypeDescriptor = Nothing
 
