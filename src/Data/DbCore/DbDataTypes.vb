@@ -131,13 +131,13 @@ Namespace Data.DbCore
 						' verbatim.
 						If dataType.StartsWith("INTERVAL DAY(", StringComparison.Ordinal) AndAlso dataType.IndexOf(") TO SECOND(", StringComparison.Ordinal) > 0 Then
 							If Me.DataTypeDictionary.TryGetValue("INTERVAL DAY TO SECOND", result) Then
-								result = Me.AddDataType(dataType, result)
+								result = Me.AddDataType(dataType, result.Clone)
 								result.DataTypeNameFormat = dataType
 								Return result
 							End If
 						ElseIf dataType.StartsWith("INTERVAL YEAR(", StringComparison.Ordinal) AndAlso dataType.EndsWith(") TO MONTH", StringComparison.Ordinal) Then
 							If Me.DataTypeDictionary.TryGetValue("INTERVAL YEAR TO MONTH", result) Then
-								result = Me.AddDataType(dataType, result)
+								result = Me.AddDataType(dataType, result.Clone)
 								result.DataTypeNameFormat = dataType
 								Return result
 							End If
