@@ -96,7 +96,7 @@ Friend Class DbExpression
         ElseIf Not value2 Is Nothing Then
             Kind = DbExpressionType.Unary
             Operation = DbExpressionOperationNames.Le
-            Me.Value1 = value1
+            Me.Value2 = value2
         Else
             Kind = DbExpressionType.Unknown
         End If
@@ -160,7 +160,7 @@ Friend Class DbExpression
                     ' Example: in "BETWEEN 1 AND 5", " AND " is at 9. So p1 is "1", taken from 8,
                     ' the length of "BETWEEN ", and p2 is "5".
                     Dim i = value.IndexOf(" AND ", StringComparison.OrdinalIgnoreCase)
-                    If i < 0 Then Return False
+                    If i < 8 Then Return False
                     Dim p1 = value.Substring(8, i - 8).Trim(), p2 = value.Substring(i + 5).Trim()
                     expression = New DbExpression(value, "BETWEEN", p1, p2)
                     Return True
@@ -241,6 +241,10 @@ Friend Class DbExpression
         ' Lists compare text only. They match when the longer text ends with the shorter, so "IN
         ' (1,2)" equals "(1,2)".
         If x.IsArray Then
+            If x.SourceExpression Is Nothing OrElse y.SourceExpression Is Nothing Then
+                Return False
+            End If
+
             If x.SourceExpression.Length > y.SourceExpression.Length AndAlso x.SourceExpression.EndsWith(y.SourceExpression, StringComparison.Ordinal) Then
                 Return True
             End If
@@ -252,8 +256,7 @@ Friend Class DbExpression
             Return False
         End If
 
-        ' VB string comparison treats Nothing as empty here. The Value1, Value2 and Values objects
-        ' are not compared.
+        ' VB string comparison treats Nothing as empty here. The Values objects are not compared.
         If x.Operation <> y.Operation Then
             Return False
         End If
@@ -263,6 +266,10 @@ Friend Class DbExpression
         End If
 
         If x.SourceValue2 <> y.SourceValue2 Then
+            Return False
+        End If
+
+        If Not Object.Equals(x.Value1, y.Value1) OrElse Not Object.Equals(x.Value2, y.Value2) Then
             Return False
         End If
 
