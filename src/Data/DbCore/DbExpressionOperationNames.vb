@@ -6,7 +6,7 @@ Namespace Data.DbCore
 Friend Class DbExpressionOperationNames
     Public Const Gt As String = ">"
     Public Const Ge As String = ">="
-    Public Const Lt As String = "="
+    Public Const Lt As String = "<"
     Public Const Le As String = "<="
     Public Const Between As String = "BETWEEN"
     Public Const [In] As String = "IN"
