@@ -75,7 +75,7 @@ Friend NotInheritable Class DbLastExecuteStatus
 		End While
 
 		If i = 1 Then
-			Return t
+			Return s
 		End If
 
 		' Format the message output
