@@ -173,7 +173,7 @@ Namespace Data.DbCore
             Dim result As New List(Of ParameterData)
 
             ' Tabs and carriage returns become spaces so ParseDeclaration can split on spaces.
-            Dim current As String = paramList.Trim.Replace(vbCr, " ").Replace(vbCrLf, " ").Replace(vbTab, " ")
+            Dim current As String = paramList.Trim.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " ")
             Dim found As Integer = 0
             Dim idxOpen As Integer = current.IndexOf("("c)
             Dim idxClosed As Integer = current.IndexOf(")"c)
