@@ -869,7 +869,7 @@ Namespace Data.DbCore
             End Set
         End Property
 
-        Public Function ToString() As String
+        Public Overrides Function ToString() As String
             Return QueryObject
         End Function
 
@@ -1038,7 +1038,7 @@ Namespace Data.DbCore
 
             ' The last item follows the same rules, but it ends at the closing bracket rather than
             ' at a comma.
-            If startIndex = value.Length Then
+            If startIndex = value.Length - 1 Then
                 values.Add(Nothing)
             ElseIf prevEndIndex < startIndex Then
                 values.Add(value.Substring(startIndex, value.Length - 1 - startIndex))
@@ -1057,7 +1057,7 @@ Namespace Data.DbCore
         ''' </summary>
         Friend Shared Function GetArrayString(Of T)(values As IList(Of T)) As String
             If values Is Nothing OrElse values.Count = 0 Then Return Nothing
-            If values.Count = 1 Then Return values(0).ToString()
+            If values.Count = 1 Then Return If(values(0) Is Nothing, Nothing, values(0).ToString())
 
             Dim sb As New Text.StringBuilder()
             sb.Append("["c)
