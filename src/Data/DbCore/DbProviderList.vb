@@ -173,7 +173,7 @@ Friend NotInheritable Class DbProviderList
 		End If
 
 		' Get the list of providers with the enumeration
-		Dim rsProviders As IDataReader = TryCast(getRootEnumerator.Invoke(Nothing, Nothing), IDataReader)
+		Using rsProviders As IDataReader = TryCast(getRootEnumerator.Invoke(Nothing, Nothing), IDataReader)
 		Do While rsProviders.Read()
 			' Only rows with SOURCES_TYPE 1 are kept; assigning through Item keeps the last
 			' description for a repeated name instead of throwing.
@@ -181,6 +181,7 @@ Friend NotInheritable Class DbProviderList
 				providerDic.Item(CStr(rsProviders("SOURCES_NAME"))) = CStr(rsProviders("SOURCES_DESCRIPTION"))
 			End If
 		Loop
+		End Using
 
 		Return providerDic
 
@@ -231,7 +232,12 @@ Friend NotInheritable Class DbProviderList
 					Return resultList
 			End Select
 			For i As Integer = 1 To keys.Length - 1
-				reg = reg.OpenSubKey(keys(i))
+				Dim parentKey As Microsoft.Win32.RegistryKey = reg
+				Try
+					reg = parentKey.OpenSubKey(keys(i))
+				Finally
+					parentKey.Close()
+				End Try
 				If reg Is Nothing Then
 					Return resultList
 				End If
