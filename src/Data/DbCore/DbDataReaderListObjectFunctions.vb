@@ -252,13 +252,13 @@ Namespace Data.DbCore
         If context.TimeSpanChecked Then
           timeSpanHasMms = context.HasMicroseconds
         Else
-          timeSpanHasMms = spanValue.Ticks Mod TimeSpan.TicksPerMillisecond > 0
+          timeSpanHasMms = spanValue.Ticks Mod TimeSpan.TicksPerMillisecond <> 0
         End If
         Dim timeSpanHasMss As Boolean
         If context.TimeSpanChecked Then
           timeSpanHasMss = context.HasMilliseconds
         Else
-          timeSpanHasMss = timeSpanHasMms OrElse spanValue.Ticks Mod TimeSpan.TicksPerSecond > 0
+          timeSpanHasMss = timeSpanHasMms OrElse spanValue.Ticks Mod TimeSpan.TicksPerSecond <> 0
         End If
         Dim result As String
         If timeSpanHasMms Then

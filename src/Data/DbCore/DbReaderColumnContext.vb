@@ -93,14 +93,14 @@ Namespace Data.DbCore
             If HasMicroseconds Then
                 Return HasDays
             End If
-            If (value.Ticks Mod TimeSpan.TicksPerMillisecond) > 0 Then
+            If (value.Ticks Mod TimeSpan.TicksPerMillisecond) <> 0 Then
                 HasMicroseconds = True
                 Return HasDays
             End If
             If HasMilliseconds Then
                 Return False
             End If
-            If (value.Ticks Mod TimeSpan.TicksPerSecond) > 0 Then
+            If (value.Ticks Mod TimeSpan.TicksPerSecond) <> 0 Then
                 HasMilliseconds = True
             End If
             Return False
