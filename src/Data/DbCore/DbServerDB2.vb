@@ -220,7 +220,7 @@ Namespace Data.DbCore
 
             Select Case dataType
                 Case "DECIMAL"
-                    If Not precision.HasValue OrElse precision.Value <= 15 Then Return selectDataType
+                    If precision.HasValue AndAlso precision.Value <= 15 Then Return p
             End Select
             Return selectDataType
         End Function
