@@ -74,7 +74,7 @@ Namespace Data.DbCore
             SelectTopFormat = "SELECT * FROM (SELECT{0}FROM {1}{2}{3}) t WHERE ROWNUM <= {4}"
             ' The inner query keeps the first {6} rows, and the outer query drops every row
             ' numbered {5} or lower. With {5}=20 and {6}=30 it returns rows 21 to 30.
-            SelectTopSkipFormat = "SELECT * FROM (SELECT *, ROWNUM rnum_ FROM (SELECT{0}FROM{1}{2}{3}) t WHERE ROWNUM <= {6}) t WHERE rnum_ > {5}"
+            SelectTopSkipFormat = "SELECT * FROM (SELECT t.*, ROWNUM rnum_ FROM (SELECT{0}FROM {1}{2}{3}) t WHERE ROWNUM <= {6}) t WHERE rnum_ > {5}"
             OrderByNullFirst = " NULLS FIRST"
             ' ROWNUM < {2} keeps at most {2} - 1 distinct values. The outer ORDER BY sorts only
             ' that kept subset.
