@@ -101,7 +101,7 @@ Namespace Data.DbCore
             ' specific_name carries a numeric suffix and would not match the plain routine name.
             InformationSchemaObjectParameters = "(" &
                   "SELECT p.specific_schema, r.routine_name AS specific_name, p.ordinal_position, p.parameter_mode, p.parameter_name, " &
-                  "p.data_type, p.character_maximum_length, p.numeric_precision, p.numeric_scale " &
+                  "p.data_type, p.character_maximum_length, p.numeric_precision, p.numeric_scale, p.datetime_precision " &
                   "FROM information_schema.parameters p " &
                   "INNER JOIN information_schema.routines r " &
                   "ON r.specific_schema = p.specific_schema " &
