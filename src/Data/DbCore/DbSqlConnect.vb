@@ -152,7 +152,7 @@ Namespace Data.DbCore
                                                                          ' a print command of PRINT, "PRINT done" relays
                                                                          ' "done".
                                                                          If commandText.StartsWith(serverPrintCommand, StringComparison.Ordinal) Then
-                                                                             Dim message = commandText.Substring(serverPrintCommand.Length + 1)
+                                                                             Dim message = If(commandText.Length > serverPrintCommand.Length, commandText.Substring(serverPrintCommand.Length + 1), String.Empty)
                                                                              If myInfoMessageHandler IsNot Nothing Then myInfoMessageHandler.InternalInfoMessageHandler(message)
                                                                              Continue For
                                                                          End If
@@ -590,7 +590,7 @@ Namespace Data.DbCore
                         If command2.IsNonQuery OrElse command2.IsUse Then
                             rows = command.ExecuteNonQuery()
                         ElseIf processor Is Nothing Then
-                            Dim dr As IDataReader = command.ExecuteReader()
+                            Using dr As IDataReader = command.ExecuteReader()
                             If dr IsNot Nothing Then
                                 Do
                                     While dr.Read()
@@ -612,6 +612,7 @@ Namespace Data.DbCore
                                 Loop While dr.NextResult()
                                 If Not dr.IsClosed Then dr.Close()
                             End If
+                            End Using
                         Else
                             Dim currentCommand As String = Nothing
                             Using dr = command.ExecuteReader()
