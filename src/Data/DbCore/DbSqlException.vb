@@ -627,6 +627,8 @@ Namespace Data.DbCore
                         ' An ArgumentException while reading the property is taken as no
                         ' violation.
                         Return False
+                    Catch exp As MissingMemberException
+                        Return False
                     End Try
                     ' SqlTypeException skips the read and leaves errNumber at 0, so it never
                     ' counts as a violation.
@@ -638,6 +640,8 @@ Namespace Data.DbCore
                     Try
                         errNumber = CInt(CallByName(ex, "NativeError", CallType.Get))
                     Catch exp As ArgumentException
+                        Return False
+                    Catch exp As MissingMemberException
                         Return False
                     End Try
                     If errNumber = 25016 Then
@@ -660,6 +664,8 @@ Namespace Data.DbCore
                     Try
                         errNumber = CInt(CallByName(ex, "Number", CallType.Get))
                     Catch exp As ArgumentException
+                        Return False
+                    Catch exp As MissingMemberException
                         Return False
                     End Try
                     If errNumber = 1062 Then
@@ -687,7 +693,12 @@ Namespace Data.DbCore
                 Case DbServerType.PostgreSQL
                     If exType = "NpgsqlException" Then
                         ' 23505 is the SQLSTATE for a unique violation.
-                        Dim errorCode = CStr(CallByName(ex, "Code", CallType.Get))
+                        Dim errorCode As String
+                        Try
+                            errorCode = CStr(CallByName(ex, "Code", CallType.Get))
+                        Catch exp As MissingMemberException
+                            Return False
+                        End Try
                         If errorCode = "23505" Then
                             Return True
                         End If
