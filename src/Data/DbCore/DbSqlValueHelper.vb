@@ -110,8 +110,15 @@ Namespace Data.DbCore
 			Do While cursor < value.Length
 				Dim segmentLength = value.Length - cursor
 				If segmentLength > limit Then segmentLength = limit
-				If cursor + segmentLength < value.Length AndAlso value.Substring(cursor + segmentLength) = vbLf AndAlso value.Substring(cursor + segmentLength - 1) = vbCr Then
+				If cursor + segmentLength < value.Length AndAlso value.Substring(cursor + segmentLength, 1) = vbLf AndAlso value.Substring(cursor + segmentLength - 1, 1) = vbCr Then
 					segmentLength -= 1
+				End If
+				If cursor + segmentLength < value.Length AndAlso value(cursor + segmentLength) = "'"c Then
+					Dim quoteCount = 0
+					Do While cursor + segmentLength - 1 - quoteCount >= 0 AndAlso value(cursor + segmentLength - 1 - quoteCount) = "'"c
+						quoteCount += 1
+					Loop
+					If quoteCount Mod 2 = 1 Then segmentLength -= 1
 				End If
 				If builder.Length > 0 Then builder.Append(" || ")
 				builder.AppendFormat(CultureInfo.InvariantCulture, format, value.Substring(cursor, segmentLength))
@@ -280,7 +287,7 @@ Namespace Data.DbCore
 						If timeValue.TotalHours >= 24 Then
 							' Oracle day-to-second text puts days first, so 26h 30m gives "1
 							' 02:30:00".
-							If timeValue.Milliseconds > 0 Then
+							If timeValue.Ticks Mod TimeSpan.TicksPerSecond > 0 Then
 								Return String.Format(CultureInfo.InvariantCulture, sqlValueFormat, timeValue.ToString("d' 'hh':'mm':'ss'.'FFFFFFF", CultureInfo.InvariantCulture)) ' 文字列制限対策
 							Else
 								Return String.Format(CultureInfo.InvariantCulture, sqlValueFormat, timeValue.ToString("d' 'hh':'mm':'ss", CultureInfo.InvariantCulture))
@@ -336,11 +343,11 @@ Namespace Data.DbCore
 					Dim hexStringDefault As String = Nothing
 					Dim hexStringPrefix As String = Nothing
 
-					Select Case sqlValueFormat.Substring(2)
+					Select Case sqlValueFormat.Substring(0, 2)
 						Case "0x", "\x", "'\", "X'"
-							hexStringDefault = sqlValueFormat.Substring(2)
+							hexStringDefault = sqlValueFormat.Substring(0, 2)
 					End Select
-					If sqlValueFormat.Substring(2) = "X'" Then
+					If sqlValueFormat.Substring(0, 2) = "X'" Then
 						hexStringPrefix = "'"
 					End If
 
