@@ -38,10 +38,12 @@ Namespace Data.DbCore
 			Dim df As DbProviderFactory = Nothing
 			' A cached Nothing means an earlier lookup failed, so the failure is reported again
 			' without another search.
-			If LoadedFactories.TryGetValue(providerName, df) Then
-				If df Is Nothing Then message = providerName & " not found"
-				Return df
-			End If
+			SyncLock GetFactoryLock
+				If LoadedFactories.TryGetValue(providerName, df) Then
+					If df Is Nothing Then message = providerName & " not found"
+					Return df
+				End If
+			End SyncLock
 			' This must run before FindAssemblyFile, which reads AssemblyFiles, and that is only
 			' created by SetResolvers.
 			SetResolvers()
@@ -53,13 +55,18 @@ Namespace Data.DbCore
 			End Try
 			If Not df Is Nothing Then
 				ConfigureFactory(df)
-				LoadedFactories(providerName) = df
+				SyncLock GetFactoryLock
+					LoadedFactories(providerName) = df
+				End SyncLock
 				Return df
 			End If
 			SyncLock GetFactoryLock
 				' Checked again under the lock because another thread may have stored this
 				' provider after the first check.
-				If LoadedFactories.TryGetValue(providerName, df) Then Return df
+				If LoadedFactories.TryGetValue(providerName, df) Then
+					message = If(df Is Nothing, providerName & " not found", Nothing)
+					Return df
+				End If
 				If String.IsNullOrEmpty(fileName) Then fileName = FindAssemblyFile(providerName)
 				If String.IsNullOrEmpty(fileName) Then
 					Dim exePath As String = New Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath
@@ -203,6 +210,7 @@ Namespace Data.DbCore
 		End Function
 		Private Shared Function AssemblyResolve(ByVal fullName As String, ByVal name As String) As Assembly
 			Dim result As Assembly = Nothing
+			SyncLock LoadedAssemblies
 			' Failures are cached as Nothing too, so a name that failed once is never retried in
 			' this process.
 			If LoadedAssemblies.TryGetValue(fullName, result) Then Return result
@@ -252,6 +260,7 @@ Namespace Data.DbCore
 			If TraceDynamicAssemblyLoader.Enabled Then
 			End If
 			Return result
+			End SyncLock
 		End Function
 		Private Shared Function AssemblyResolving(ByVal loadContext As AssemblyLoadContext, ByVal name As AssemblyName) As Assembly
 			If TraceDynamicAssemblyLoader.Enabled Then
@@ -337,6 +346,7 @@ Namespace Data.DbCore
 			LoadRuntimesCore()
 		End Sub
 		Friend Shared Sub SetResolvers()
+			SyncLock GetFactoryLock
 			If ResolversEnabled Then
                 Exit Sub
             End If
@@ -347,6 +357,7 @@ Namespace Data.DbCore
 			AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
 			AddHandler AssemblyLoadContext.Default.Resolving, AddressOf AssemblyResolving
 			AddHandler AssemblyLoadContext.Default.ResolvingUnmanagedDll, AddressOf ResolvingUnmanagedDll
+			End SyncLock
 		End Sub
 		Friend Shared Sub RegisterFactories()
 			If FactoriesRegistered Then
@@ -365,10 +376,18 @@ Namespace Data.DbCore
 			RegisterKnownFactory("NuoDb.Data.Client", "NuoDb.Data.ClientCore.dll")
 		End Sub
 		Friend Shared Sub RegisterKnownFactory(ByVal providerName As String, ByVal fileName As String)
-			Dim df As DbProviderFactory = RegisterFactory(providerName, fileName)
+			Dim df As DbProviderFactory = Nothing
+			Try
+				df = RegisterFactory(providerName, fileName)
+			Catch ex As Exception
+			End Try
 			' Only successes are cached, so a provider that failed here can still be found later
 			' through GetFactory.
-			If Not df Is Nothing Then LoadedFactories(providerName) = df
+			If Not df Is Nothing Then
+				SyncLock GetFactoryLock
+					LoadedFactories(providerName) = df
+				End SyncLock
+			End If
 		End Sub
 		Friend Shared Function RegisterFactory(ByVal providerName As String, ByVal fileName As String) As DbProviderFactory
 			If String.IsNullOrEmpty(providerName) OrElse String.IsNullOrEmpty(fileName) Then Return Nothing
