@@ -161,8 +161,8 @@ Friend Class FormatSettings
     Public Function Format(ts As TimeSpan) As String
         ' Fraction digits follow the finest unit present. 1.5 s gets three digits, 1.0000001 s
         ' gets seven, and whole seconds get none.
-        Dim milliSeconds As Boolean = ts.Ticks Mod TimeSpan.TicksPerSecond > 0
-        Dim decimalTicks As Boolean = milliSeconds AndAlso ts.Ticks Mod TimeSpan.TicksPerMillisecond > 0
+        Dim milliSeconds As Boolean = ts.Ticks Mod TimeSpan.TicksPerSecond <> 0
+        Dim decimalTicks As Boolean = milliSeconds AndAlso ts.Ticks Mod TimeSpan.TicksPerMillisecond <> 0
         If ts < TimeSpan.Zero Then
             ' Days is negative only when the magnitude reaches a full day.
             If ts.Days < 0 Then
