@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.Linq
 Imports System.Text
 
 Namespace Data.DbCore
@@ -213,9 +214,9 @@ Friend Class JsonFormatter
 
   ''' <summary>
   ''' JsonEncode puts a backslash before these characters, and control characters are also replaced
-  ''' by their escape letter.
+  ''' by their escape letter or a u with four hex digits.
   ''' </summary>
-  Private Shared ReadOnly QuotedChars() As Char = {"\"c, """"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, ControlChars.FormFeed}
+  Private Shared ReadOnly QuotedChars() As Char = New Char() {"\"c, """"c}.Concat(Enumerable.Range(0, 32).Select(Function(i) ChrW(i))).ToArray()
 
   Friend Sub New()
     NullValue = "null"
@@ -258,6 +259,9 @@ Friend Class JsonFormatter
         Case ControlChars.Lf : builder(index) = "n"c
         Case ControlChars.Tab : builder(index) = "t"c
         Case ControlChars.FormFeed : builder(index) = "f"c
+        Case Is < " "c
+          Dim code = "u" & AscW(builder(index)).ToString("x4", CultureInfo.InvariantCulture)
+          builder.Remove(index, 1).Insert(index, code)
       End Select
       builder.Insert(index, "\"c)
       ' LastIndexOfAny throws for a start index of -1, so the loop has to stop after position 0.
@@ -283,9 +287,9 @@ Friend Class JsonFormatter
 
   Friend Overrides Function FormatFloat(value As Object) As Object
     If value Is Nothing Then Return NullValue
-    Dim text = value.ToString()
+    Dim text = Convert.ToString(value, CultureInfo.InvariantCulture)
     ' Whole numbers get .0 appended so the output reads as a floating value: 3 becomes 3.0.
-    Return If(text.IndexOf("."c) < 0, text & ".0", text)
+    Return If(text.IndexOfAny({"."c, "E"c, "e"c}) < 0, text & ".0", text)
   End Function
 
   ''' <inheritdoc/>
