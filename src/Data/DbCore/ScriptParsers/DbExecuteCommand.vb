@@ -119,7 +119,7 @@ Namespace Data.DbCore.ScriptParsers
                 End Select
                 'check next char
                 idx += 1
-                If idx = len Then Return False
+                If idx = len Then Return String.IsNullOrWhiteSpace(cmd.Substring(idx))
             End While
         End Function
 
