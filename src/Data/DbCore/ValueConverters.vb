@@ -374,7 +374,7 @@ Friend MustInherit Class ToStringConverters
     Dim t = value.GetType()
     Dim type = t.GetDbTypeEx()
     If type = DbTypeEx.Object OrElse type = DbTypeEx.Untyped Then type = DbTypeEx.String
-    Dim f = GetConverter(t)
+    Dim f = GetConverter(type)
     Return f.Invoke(value)
   End Function
 
@@ -406,8 +406,8 @@ Friend MustInherit Class ToStringConverters
   ''' <summary>
   ''' With a dot, text of up to 15 characters (16 with a leading minus) is read as Double, which
   ''' keeps about 15 significant digits. Longer text, or a failed Double parse, tries Decimal.
-  ''' Without a dot, up to 10 characters (11 with a minus) are read as Int32, and longer text as
-  ''' Int64. So 0.25 gives a Double, 1234567890.123456 (17 characters) a Decimal, and 12345678901 a
+  ''' Without a dot, up to 10 characters (11 with a minus) are read as Int32, and longer text, or a
+  ''' failed Int32 parse, as Int64. So 0.25 gives a Double, 1234567890.123456 (17 characters) a Decimal, and 12345678901 a
   ''' Long. A dot at the first position does not count, so .5 is not taken as a number.
   ''' </summary>
   Private Shared Function TryParseNumber(s As String, ByRef value As Object) As Boolean
@@ -432,12 +432,11 @@ Friend MustInherit Class ToStringConverters
           value = n
           Return True
         End If
-      Else
-        Dim q As Long
-        If Long.TryParse(s, NumberStyles.Integer, CultureInfo.InvariantCulture, q) Then
-          value = q
-          Return True
-        End If
+      End If
+      Dim q As Long
+      If Long.TryParse(s, NumberStyles.Integer, CultureInfo.InvariantCulture, q) Then
+        value = q
+        Return True
       End If
     End If
     Return False
@@ -473,7 +472,7 @@ Friend MustInherit Class ToStringConverters
   Friend Overrides Function ToGeography(value As Object) As Object
     Return Formatter.FormatGeography(value)
   End Function
-  Friend Shadows Function ToBinary(value As Object) As Object
+  Friend Overrides Function ToBinary(value As Object) As Object
     Return Formatter.FormatBinary(value)
   End Function
 
