@@ -36,7 +36,7 @@ Friend MustInherit Class ValueFormatter
     End Function
     Friend Overridable Function FormatFloat(value As Object) As Object
         If value Is Nothing Then Return Me.NullValue
-        Return value.ToString
+        Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
     End Function
     Friend Overridable Function FormatBoolean(value As Boolean) As Object
         ' Returns lower-case "true" and "false" unless overridden.
