@@ -101,6 +101,9 @@ Namespace Data.DbCore
                 Dim i = value.LastIndexOf(" "c, index)
                 If i < 0 Then Return False
                 If Not TimeSpan.TryParseExact(value.Substring(i + 1), TimeSpanFormats, CultureInfo.InvariantCulture, ts) Then Return False
+                Dim days As Integer
+                If Not Integer.TryParse(value.Substring(0, i), NumberStyles.Integer, CultureInfo.InvariantCulture, days) Then Return False
+                ts = ts.Add(TimeSpan.FromDays(days))
             Else
                 ' hours are supposed to be < 24
                 If Not TimeSpan.TryParseExact("0" & value.Substring(index), TimeSpanFormats, CultureInfo.InvariantCulture, ts) Then Return False
@@ -210,7 +213,8 @@ Namespace Data.DbCore
             ' must start with "\/Date(" and end with ")\/"
             If value.EndsWith(")\/", StringComparison.Ordinal) AndAlso value.StartsWith("\/Date(", StringComparison.OrdinalIgnoreCase) Then
                 ' Skips the 7-character "\/Date(" prefix and the 3-character ")\/" suffix.
-                Dim ms = Long.Parse(value.Substring(7, value.Length - 10), NumberStyles.Integer, CultureInfo.InvariantCulture)
+                Dim ms As Long
+                If Not Long.TryParse(value.Substring(7, value.Length - 10), NumberStyles.Integer, CultureInfo.InvariantCulture, ms) Then Return False
                 dt = New Date(621355968000000000L).AddMilliseconds(ms) ' January 1, 1970
                 Return True
             End If
