@@ -138,7 +138,8 @@ Namespace Data.QueryBuilders
             End Select
 
             command = command.TrimEnd
-            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso
+                (command.Length = 2 OrElse Char.IsWhiteSpace(command.Chars(command.Length - 3))) Then
                 command = command.Substring(0, command.Length - 2).TrimEnd
             End If
             If command.EndsWith(";", StringComparison.Ordinal) Then
