@@ -30,8 +30,17 @@ Namespace Data.QueryBuilders
             If String.IsNullOrEmpty(command) Then Return command
             command = command.TrimEnd
             If command.EndsWith(";", StringComparison.Ordinal) Then Return command & vbCrLf
-            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then Return command & vbCrLf
+            If EndsWithGoKeyword(command) Then Return command & vbCrLf
             Return command & ";" & vbCrLf
+        End Function
+
+
+        ' True when the trimmed command ends with GO as a word of its own, not the end of an identifier.
+        Private Shared Function EndsWithGoKeyword(ByVal command As String) As Boolean
+            If Not command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then Return False
+            If command.Length = 2 Then Return True
+            Dim previous As Char = command(command.Length - 3)
+            Return Char.IsWhiteSpace(previous) OrElse previous = ";"c
         End Function
 
 
@@ -42,7 +51,7 @@ Namespace Data.QueryBuilders
         Public Shared Function FormatExcelSqlCommandEnd(ByVal command As String) As String
             If String.IsNullOrEmpty(command) Then Return command
             command = command.TrimEnd
-            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then command = command.Substring(0, command.Length - 2).TrimEnd
+            If EndsWithGoKeyword(command) Then command = command.Substring(0, command.Length - 2).TrimEnd
             If command.EndsWith(";", StringComparison.Ordinal) Then command = command.Substring(0, command.Length - 1).TrimEnd
             Return command
         End Function
