@@ -60,7 +60,7 @@ Friend Class DbQueryBuilderParameter
 		End If
 	End Sub
 	Friend Sub New(server As DbServer, parameterNameFormat As String, parameter As IDbQueryBuilderField)
-		Me.New(server, If(parameter.SourceName, parameter.Name), parameter.Name)
+		Me.New(server, parameter.Name, If(parameter.SourceName, parameter.Name))
 		' The format receives the field name. For example, "@{0}" with "code" gives "@code".
 		Me.SqlName = String.Format(CultureInfo.InvariantCulture, parameterNameFormat, parameter.Name)
 		Me.DataType = parameter.DataType
@@ -211,7 +211,7 @@ Friend Class DbQueryBuilderParameter
 		Dim typedValue = GetTypedValue(value, culture)
 		' BodyConvertFunction must be set before any OData value is formatted. A Nothing result
 		' gives Nothing.
-		Dim body = BodyConvertFunction.Invoke(value)
+		Dim body = BodyConvertFunction.Invoke(typedValue)
 		Return body?.ToString()
 	End Function
 	Friend Function GetTypedValue(value As Object, culture As CultureInfo) As Object
