@@ -107,9 +107,9 @@ Namespace Data.QueryBuilders
                 Return command
             End If
 
-            ' Only the last two characters are tested, so any command ending in "go" in any letter
-            ' case gets no semicolon.
-            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+            ' A command ending in the separate word "GO", in any letter case, gets no semicolon.
+            If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso
+               (command.Length = 2 OrElse Char.IsWhiteSpace(command(command.Length - 3))) Then
                 Return command
             End If
 
