@@ -126,7 +126,7 @@ Namespace Data.QueryBuilders
 
         Public Property TotalCount As Integer Implements IDbQueryBuilderTable.TotalCount
             Get
-                Return If(Me.InsertBuilder?.TotalCount, 0) + If(Me.UpdateBuilder?.TotalCount, 0)
+                Return If(Me.Closed AndAlso Not Me.UpdateBuilder Is Nothing, 0, If(Me.InsertBuilder?.TotalCount, 0)) + If(Me.UpdateBuilder?.TotalCount, 0)
             End Get
             Set
                 ' The count is derived from both builders, so it cannot be assigned.
