@@ -139,7 +139,7 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
     Friend Const JsonColumn As Integer = -5
     Friend Const JsonColumnBatch As Integer = -6
 
-    Private Shared ReadOnly QuotedChars() As Char = {"\"c, "/"c, """"c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab, ControlChars.FormFeed}
+    Private Shared ReadOnly QuotedChars() As Char = New Char() {"\"c, "/"c, """"c}.Concat(Enumerable.Range(0, 32).Select(Function(i) ChrW(i))).ToArray()
     Friend Shared Function GetJsonColumns(fields As IList(Of DbQueryBuilderParameter)) As String
         ' A null field list gives Nothing here, whereas GetJsonValues returns the literal null.
         If fields Is Nothing Then Return Nothing
@@ -221,7 +221,7 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
         End If
         Select Case c1
             Case DbExcelType.Double, DbExcelType.Integer
-                Return v1.ToString()
+                Return Convert.ToString(v1, Globalization.CultureInfo.InvariantCulture)
             Case DbExcelType.Date
                 Return CDate(v1).ToString("'""'yyyy'-'MM'-'dd'""'", Globalization.CultureInfo.InvariantCulture)
             Case DbExcelType.DateTime
@@ -281,6 +281,8 @@ Friend NotInheritable Class DbQueryBuilderJsonHelper
                     sb.Chars(index) = "t"c
                 Case ControlChars.FormFeed
                     sb.Chars(index) = "f"c
+                Case Is < " "c
+                    sb.Remove(index, 1).Insert(index, "u" & AscW(value(index)).ToString("x4", Globalization.CultureInfo.InvariantCulture))
             End Select
             sb.Insert(index, "\"c)
             ' LastIndexOfAny would throw when given a start index of -1.
