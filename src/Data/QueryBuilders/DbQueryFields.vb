@@ -346,8 +346,13 @@ Friend Class DbQueryFields
                         sb.Append(DbSqlValueHelper.FormatSqlValue(itm, field.DataTypeProperties, field.IsNullable))
                         sb.Append(","c)
                     Next
-                    ' This drops the trailing comma after the last item.
-                    sb.Remove(sb.Length - 1, 1)
+                    ' This drops the trailing comma after the last item. An empty list becomes
+                    ' IN (NULL), which matches no rows.
+                    If sb.Chars(sb.Length - 1) = ","c Then
+                        sb.Remove(sb.Length - 1, 1)
+                    Else
+                        sb.Append("NULL")
+                    End If
                     sb.Append(")"c)
             End Select
         Else
