@@ -165,9 +165,9 @@ Namespace Data.QueryBuilders
                     If validElements > 0 Then
                         sb.AppendLine(" },")
                     End If
-                    ' The closing " })" is added only when the record wrote more than one key
+                    ' The closing " })" is added whenever the record wrote at least one key
                     ' value.
-                    If primaryKeyCount > 1 AndAlso skippedElements > 1 Then
+                    If primaryKeyCount > 1 AndAlso skippedElements > 0 Then
                         sbPkWhere.AppendLine(" })")
                     End If
                 Next
@@ -202,7 +202,7 @@ Namespace Data.QueryBuilders
                     If validElements > 0 Then
                         sb.AppendLine(" },")
                     End If
-                    If primaryKeyCount > 1 AndAlso skippedElements > 1 Then
+                    If primaryKeyCount > 1 AndAlso skippedElements > 0 Then
                         sbPkWhere.AppendLine(" })")
                     End If
                 Next
@@ -214,7 +214,7 @@ Namespace Data.QueryBuilders
                         If identityField IsNot Nothing Then
                             sb.AppendLine("      })")
                             sb.AppendLine("      .then(function () {")
-                            sb.AppendLine($"        knex.schema.raw('SET IDENTITY_INSERT {usedTableName} OFF;');")
+                            sb.AppendLine($"        return knex.schema.raw('SET IDENTITY_INSERT {usedTableName} OFF;');")
                             sb.AppendLine("      });")
                             sb.AppendLine("  });")
                         Else
@@ -300,7 +300,7 @@ Namespace Data.QueryBuilders
                             uuid = CType(value, Guid)
                             bHasUuid = True
                         ElseIf TypeOf value Is Byte() Then
-                            uuid = BinToUuid1(CType(value, Byte()))
+                            uuid = If(properties.DataType = "uuid1", BinToUuid1(CType(value, Byte())), BinToUuid0(CType(value, Byte())))
                             bHasUuid = True
                         End If
                         If bHasUuid Then
@@ -357,6 +357,17 @@ Namespace Data.QueryBuilders
                 ' Convert byte order to System.Guid order
                 Return New Guid(
                     {b(7), b(6), b(5), b(4), b(3), b(2), b(1), b(0), b(8), b(9), b(10), b(11), b(12), b(13), b(14), b(15)}
+                )
+            Else
+                Return New Guid(b)
+            End If
+        End Function
+
+        Private Shared Function BinToUuid0(b As Byte()) As Guid
+            ' The Guid text reads the 16 bytes in their stored order.
+            If b.Length = 16 Then
+                Return New Guid(
+                    {b(3), b(2), b(1), b(0), b(5), b(4), b(7), b(6), b(8), b(9), b(10), b(11), b(12), b(13), b(14), b(15)}
                 )
             Else
                 Return New Guid(b)
