@@ -162,7 +162,7 @@ Namespace Data.SqlHelper.Core
                         Else
                             ' Don't bother tokenizing N prefix to quoted string
                             ' This avoids mislabeling it as a table alias
-                            If (Start <> Last - 1 OrElse Text(Start) <> "N") AndAlso Text(Start) <> "n" Then
+                            If Start <> Last - 1 OrElse (Text(Start) <> "N" AndAlso Text(Start) <> "n") Then
                                 ' Start-Quote delimiter added.
                                 AddToken()
                             End If
@@ -209,7 +209,7 @@ Namespace Data.SqlHelper.Core
                                 insideDoubleQuote = True
                                 Last = Text.IndexOf(ThisChar, Last + 1)
                                 ' Set delimiter char if not yet set.
-                                If _DelimiterChar = ChrW(0) Then _DelimiterChar = Me.DelimitedChar
+                                If _DelimiterChar = ChrW(0) Then _DelimiterChar = ThisChar
                                 Continue While
                             End If
                         End If
@@ -319,7 +319,7 @@ Namespace Data.SqlHelper.Core
             While (newIndex < tokens.Count - 1) AndAlso (tokens(newIndex).Value = ".")
                 newIndex += 2
             End While
-            If tokens(newIndex).Value = "(" Then
+            If newIndex < tokens.Count AndAlso tokens(newIndex).Value = "(" Then
                 ' Handle functions
                 If newIndex = index + 1 Then
                     ' Function at the beginning 
@@ -345,7 +345,7 @@ Namespace Data.SqlHelper.Core
 
                     Return ColumnName
                 End If
-            Else ' tokens(newIndex).Value <> "("
+            Else ' End of list, or tokens(newIndex).Value <> "("
                 If newIndex = index + 1 Then
                     ' Original column name is not an expression
                     Return tokens(index).Value
