@@ -746,7 +746,7 @@ Namespace Data.SqlHelper.Core
                                         Exit For
                                     ElseIf c = "?"c Then
                                         'key1='value1'&key2={key2}&key3='value3' => key1='value1'&'value3'
-                                        If braceRight = contents.Length - 1 Then
+                                        If braceRight + 1 = endLineIndex Then
                                             startBrace = j
                                         ElseIf contents(braceRight + 1) = "&" Then
                                             startBrace = j + 1
@@ -766,7 +766,7 @@ Namespace Data.SqlHelper.Core
                     End If
                 End If
                 lastStartIndex = startBrace
-                startBrace = contents.LastIndexOf("{"c, startBrace - 1)
+                startBrace = If(startBrace > 0, contents.LastIndexOf("{"c, startBrace - 1), -1)
             End While
             Return newContents.ToString()
         End Function
