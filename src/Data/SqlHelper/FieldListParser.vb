@@ -189,8 +189,14 @@ Friend NotInheritable Class FieldListParser
 
                 Case Else
                     Dim i As Integer = name.Length - 2
+                    ' Spaces inside parentheses belong to the last token, as in "f(a, b)".
+                    Dim depth As Integer = If(lastChar = ")"c, 1, 0)
                     Do While i >= 0
-                        If name(i) = " "c Then
+                        If name(i) = ")"c Then
+                            depth += 1
+                        ElseIf name(i) = "("c Then
+                            If depth > 0 Then depth -= 1
+                        ElseIf name(i) = " "c AndAlso depth = 0 Then
                             startSecond = i + 1
                             Exit Do
                         End If
@@ -198,6 +204,12 @@ Friend NotInheritable Class FieldListParser
                     Loop
                     Exit Select
             End Select
+
+            ' A last token not preceded by a space is part of the name, such as "t.[my col]".
+            If startSecond > 0 AndAlso name(startSecond - 1) <> " "c Then
+                fieldName = name
+                Exit Sub
+            End If
 
             ' The last token starts at position 0, so the whole text is one quoted name that may
             ' contain spaces, such as "[my field]".
