@@ -62,6 +62,7 @@ Friend Class HttpCommand
                 If (value.Chars(urlStart - 1) = "["c OrElse value.Chars(urlStart - 1) = """"c) AndAlso value.Chars(urlStart - 2) = " "c AndAlso IsHttpProtocol(value, urlStart) Then
                     Return True
                 End If
+                If urlStart + 5 > value.Length Then Exit Do
                 urlStart = value.IndexOf("http", urlStart + 5, StringComparison.Ordinal)
             Loop
         End If
@@ -206,6 +207,7 @@ Friend Class HttpCommand
             Do While Char.IsWhiteSpace(value.Chars(endIndex))
                 endIndex -= 1
             Loop
+            endIndex += 1
         End If
 
         Me.UrlAndParameters = value.Substring(startIndex, endIndex - startIndex)
