@@ -536,6 +536,7 @@ Namespace Data.SqlHelper
             ' Parameter was found and the url should be rewritten.
             Dim oldParams As String = url.Substring(semicolonIndex, lineEndIndex - semicolonIndex)
             Dim newParams As New StringBuilder(oldParams.Length)
+            Dim found As Boolean = False
             ' The parameter list is rebuilt. The matched name takes the new or the old value, an
             ' empty value drops it, and other pairs without a value are dropped. Names and values
             ' are trimmed.
@@ -544,6 +545,7 @@ Namespace Data.SqlHelper
                 Dim ii As String() = item.Split("="c, 2)
                 Dim parameter As String = ii(0).Trim
                 If String.Equals(parameter, name, StringComparison.OrdinalIgnoreCase) Then
+                    found = True
                     If String.IsNullOrEmpty(value) Then
                         ' The parameter has to be removed.
                         Continue For
@@ -563,6 +565,12 @@ Namespace Data.SqlHelper
                     newParams.Append(ii(1).Trim)
                 End If
             Next
+            If Not found AndAlso Not String.IsNullOrEmpty(value) Then
+                newParams.Append(";"c)
+                newParams.Append(name)
+                newParams.Append("="c)
+                newParams.Append(value)
+            End If
             ' Replace swaps every occurrence of the old parameter text in the URL.
             url = url.Replace(oldParams, newParams.ToString)
 
