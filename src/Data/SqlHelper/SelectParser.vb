@@ -264,7 +264,7 @@ Namespace Data.SqlHelper
             Next
 
             Dim startIdx As Integer
-            If CType(arr(0, 0), String) = "_RowNum" Then
+            If String.Equals(CType(arr(0, 0), String), "_RowNum", StringComparison.OrdinalIgnoreCase) Then
                 startIdx = 1
             Else
                 startIdx = 0
