@@ -536,7 +536,7 @@ Friend NotInheritable Class SqlParser
                             If whereIndex + 1 < tokens.Count AndAlso tokens(whereIndex + 1).Value.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then
                                 values(fieldName) = "IS NULL"
                                 whereIndex += 2
-                            ElseIf whereIndex + 1 < tokens.Count AndAlso tokens(whereIndex + 1).Value.Equals("NOT", StringComparison.OrdinalIgnoreCase) AndAlso tokens(whereIndex + 2).Value.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then
+                            ElseIf whereIndex + 2 < tokens.Count AndAlso tokens(whereIndex + 1).Value.Equals("NOT", StringComparison.OrdinalIgnoreCase) AndAlso tokens(whereIndex + 2).Value.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then
                                 values(fieldName) = "IS NOT NULL"
                                 whereIndex += 3
                             Else
@@ -986,11 +986,11 @@ Friend NotInheritable Class SqlParser
                         Exit Do
                     End If
 
-                    If String.Equals(tokens(index).Value, "/", StringComparison.Ordinal) AndAlso String.Equals(tokens(index + 1).Value, "86400", StringComparison.Ordinal) Then
+                    If index + 1 < tokens.Count AndAlso String.Equals(tokens(index).Value, "/", StringComparison.Ordinal) AndAlso String.Equals(tokens(index + 1).Value, "86400", StringComparison.Ordinal) Then
                         index += 2
                     End If
 
-                    If String.Equals(tokens(index).Value, "AS", StringComparison.OrdinalIgnoreCase) Then
+                    If index < tokens.Count AndAlso String.Equals(tokens(index).Value, "AS", StringComparison.OrdinalIgnoreCase) Then
                         index += 1
                     End If
 
@@ -1165,7 +1165,7 @@ Friend NotInheritable Class SqlParser
 
                 ' The name must be followed directly by "("; otherwise procedure is reset to
                 ' Nothing.
-                If tokens(index).Value <> "(" Then
+                If index >= tokens.Count OrElse tokens(index).Value <> "(" Then
                     procedure = Nothing
 
                     Return False
