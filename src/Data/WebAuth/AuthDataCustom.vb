@@ -113,7 +113,7 @@ Namespace Data.WebAuth
 			' stored cookie's name, or .ASPXFORMSAUTH when none is stored.
 			If cookie.IndexOf(";"c) > 0 Then cookie = cookie.Substring(0, cookie.IndexOf(";"c))
 			Dim key = If(Me.Cookie?.IndexOf("="c) > 0, Me.Cookie.Substring(0, Me.Cookie.IndexOf("="c)), ".ASPXFORMSAUTH")
-			If cookie.IndexOf(key) > 0 Then
+			If cookie.IndexOf(key) >= 0 Then
 				SetCookie(cookie)
 			End If
 			Return True
