@@ -97,7 +97,7 @@ Namespace Data.WebAuth
 			' Same cookie matching as AuthDataCustom. Example: "A=1; path=/" becomes "A=1".
 			If cookie.IndexOf(";"c) > 0 Then cookie = cookie.Substring(0, cookie.IndexOf(";"c))
 			Dim key = If(Me.Cookie?.IndexOf("="c) > 0, Me.Cookie.Substring(0, Me.Cookie.IndexOf("="c)), ".ASPXFORMSAUTH")
-			If cookie.IndexOf(key) > 0 Then
+			If cookie.IndexOf(key) >= 0 Then
 				SetCookie(cookie)
 			End If
 			Return True
