@@ -142,12 +142,19 @@ Friend MustInherit Class AuthDataOAuthBase
 
 
   Friend Overrides Function SetUrlAuth(ByRef url As String, ByRef message As String) As Boolean
+    Dim oValue As Object = Nothing
     If IsOAuth1 = True Then
       ' When no refresh happens, nothing is saved and LastUpdate is left alone. The url is never
       ' changed here.
       If CoreOAuth1.RefreshToken(Parameters, True, message) = False Then Return True
+      If AuthParams.TryGetValue(Parameters, CoreOAuth1.Field.oauth_token_secret, oValue) AndAlso oValue IsNot Nothing Then _
+        AccessTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(oValue))
     Else
       If CoreOAuth2.RefreshToken(Parameters, True, message) = False Then Return True
+      If AuthParams.TryGetValue(Parameters, CoreOAuth2.Field.access_token, oValue) AndAlso oValue IsNot Nothing Then _
+        AccessTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(oValue))
+      If AuthParams.TryGetValue(Parameters, CoreOAuth2.Field.refresh_token, oValue) AndAlso oValue IsNot Nothing Then _
+        RefreshTokenEncrypted = AuthSecurity.GetUserProtectedValue(CStr(oValue))
     End If
 
     SaveJsonToken()
