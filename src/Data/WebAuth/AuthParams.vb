@@ -133,10 +133,11 @@ Friend Class AuthParams
     For Each Keyvalue As String In parameters
       ' The split happens at the first '=' only, so a value may contain '='.
       Dim kvs As String() = Keyvalue.Split(New Char() {"="c}, 2)
+      If kvs.Length < 2 Then Continue For
       Dim name As String = kvs(0).Trim()
       Dim Value As String = kvs(1).Trim()
       ' List items are neither trimmed nor unquoted. A value cannot contain ';'.
-      If Value(0) = "["c AndAlso Value(Value.Length - 1) = "]"c Then
+      If Value.Length > 0 AndAlso Value(0) = "["c AndAlso Value(Value.Length - 1) = "]"c Then
         values(name) = New List(Of String)(Value.Substring(1, Value.Length - 2).Split(","c))
       Else
         values(name) = Value
@@ -214,7 +215,7 @@ Friend Class AuthParams
           result.Append("["c)
           For Each v As String In CType(Value, IList(Of String))
             result.Append(""""c)
-            result.Append(v)
+            result.Append(EscapeJson(v))
             result.Append(""",")
           Next
           'Remove the unneded comma
@@ -222,7 +223,7 @@ Friend Class AuthParams
           result.Append("]"c)
         Else
           result.Append(""""c)
-          result.Append(Value)
+          result.Append(EscapeJson(Value.ToString()))
           result.Append(""""c)
         End If
         open = ","c
@@ -235,6 +236,11 @@ Friend Class AuthParams
       result.Append("}"c)
       Return result.ToString()
     End If
+  End Function
+
+  Private Shared Function EscapeJson(s As String) As String
+    If s Is Nothing Then Return Nothing
+    Return s.Replace("\", "\\").Replace("""", "\""")
   End Function
 
   ''' <summary>
@@ -252,7 +258,7 @@ Friend Class AuthParams
     'It should be an JSON object starting and ending with curly brackets
     contents = contents.Trim()
     ' Input that is not an object, such as a top-level array, adds nothing.
-    If contents(0) <> "{"c OrElse contents(contents.Length - 1) <> "}"c Then Return
+    If contents.Length = 0 OrElse contents(0) <> "{"c OrElse contents(contents.Length - 1) <> "}"c Then Return
 
     'Find the first object start
     Dim s1 As Integer = contents.IndexOf("{"c)
@@ -292,22 +298,22 @@ Friend Class AuthParams
           'Start of the next object
           If s1 < 0 Then Return
           'At end of the object find next object start
-          If contents(s1) = "}"c Then s1 = contents.IndexOf("{"c, s2 + 1)
+          If contents(s1) = "}"c Then s1 = contents.IndexOfAny(New Char() {","c, "{"c}, s1 + 1)
         Case """"c
           'Find the end of the string
           s2 = contents.IndexOf(""""c, s3 + 1)
           If s2 < 0 Then Return
-          values(key) = GetJsonValue(contents.Substring(s3 + 1, s2 - s3 - 1))
+          values(key) = GetJsonValue(JsonHelper.UnquoteValue(contents.Substring(s3 + 1, s2 - s3 - 1)))
           'Find the start seperator or end of the array
           s1 = contents.IndexOfAny(New Char() {","c, "}"c}, s2)
           'Start of the next object
           If s1 < 0 Then Return
           'At end of the object find next object start
-          If contents(s1) = "}"c Then s1 = contents.IndexOf("{"c, s2 + 1)
+          If contents(s1) = "}"c Then s1 = contents.IndexOfAny(New Char() {","c, "{"c}, s1 + 1)
         Case "}"c
           'An empty value
           values(key) = GetJsonValue(contents.Substring(s2 + 1, s3 - s2 - 1))
-          s1 = contents.IndexOf("{"c, s3 + 1)
+          s1 = contents.IndexOfAny(New Char() {","c, "{"c}, s3 + 1)
         Case ","c
           'An empty value
           values(key) = GetJsonValue(contents.Substring(s2 + 1, s3 - s2 - 1))
@@ -330,7 +336,7 @@ Friend Class AuthParams
     If p >= 0 Then
       Dim p2 As Integer = s.IndexOf("""", p + 1)
       If p2 < 0 Then Return Nothing
-      Return s.Substring(p + 1, p2 - p - 1)
+      Return JsonHelper.UnquoteValue(s.Substring(p + 1, p2 - p - 1))
     Else
       If String.Equals(s, "null", StringComparison.Ordinal) Then Return Nothing
       Return s
@@ -378,7 +384,7 @@ Friend Class AuthParams
       If String.IsNullOrEmpty(pc) Then Continue For
       ' Keys and values are stored as they appear, without URL decoding.
       Dim kvp() As String = pc.Split(New Char() {"="c}, 2)
-      values(kvp(0)) = kvp(1)
+      values(kvp(0)) = If(kvp.Length > 1, kvp(1), Nothing)
     Next
   End Sub
 
