@@ -81,7 +81,7 @@ Namespace Data.WebAuth
       ' redirects to.
       params.AllowAutoRedirect = False
       ' The braces are doubled because String.Format reads single braces as placeholders.
-      params.PostData = String.Format(Globalization.CultureInfo.InvariantCulture, "{{""userName"":""{0}"",""password"":""{1}"",""createPersistentCookie"":false}}", username, password)
+      params.PostData = String.Format(Globalization.CultureInfo.InvariantCulture, "{{""userName"":""{0}"",""password"":""{1}"",""createPersistentCookie"":false}}", username.Replace("\", "\\").Replace("""", "\"""), password.Replace("\", "\\").Replace("""", "\"""))
 
       ' make the request (bail if the service doesn't resolve)
       Dim status As Integer = Download(params)
@@ -146,7 +146,7 @@ Namespace Data.WebAuth
 
       ' otherwise return the original path
       Dim urlAbs As String = uri.AbsoluteUri.ToString
-      Return urlAbs.Substring(0, url.IndexOf(uri.AbsolutePath, StringComparison.Ordinal))
+      Return urlAbs.Substring(0, uri.GetLeftPart(UriPartial.Authority).Length)
     End Function
 
   End Class
