@@ -18,7 +18,7 @@ Namespace Data.WebAuth
       If useBasic Then
         ' if username or password specified then use it
         If Not String.IsNullOrEmpty(username) OrElse Not String.IsNullOrEmpty(password) Then
-          request.Headers(Net.HttpRequestHeader.Authorization) = "Basic " & ToBase64String(Encoding.ASCII.GetBytes(username & ":" & password))
+          request.Headers(Net.HttpRequestHeader.Authorization) = "Basic " & ToBase64String(Encoding.UTF8.GetBytes(username & ":" & password))
         End If
       Else
         ' With both values empty, the current Windows account's credentials are used.
