@@ -155,6 +155,9 @@ Namespace Data.WebAuth
             Dim authorization_url = AuthParams.BuildRequest(authorization_url_format, values, notSpecifiedVariables)
 
             If notSpecifiedVariables.Count > 0 Then
+                For Each tf As Field In {Field.redirect_uri, Field.response_type}
+                    If removeFields.Contains(tf) Then AuthParams.RemoveValue(Of Field)(values, tf)
+                Next
                 message = "Not specified variables: " + String.Join(", ", notSpecifiedVariables)
                 Return False
             End If
@@ -220,6 +223,9 @@ Namespace Data.WebAuth
             Dim get_token_body = AuthParams.BuildRequest(get_token_body_format, values, notSpecifiedVariables)
 
             If notSpecifiedVariables.Count > 0 Then
+                For Each tf As Field In {Field.redirect_uri, Field.grant_type}
+                    If removeFields.Contains(tf) Then AuthParams.RemoveValue(Of Field)(values, tf)
+                Next
                 message = "Not specified variables: " + String.Join(", ", notSpecifiedVariables)
                 Return False
             End If
@@ -329,16 +335,16 @@ Namespace Data.WebAuth
             Dim refresh_token_url = AuthParams.BuildRequest(refresh_token_url_format, values, notSpecifiedVariables)
             Dim refresh_token_body = AuthParams.BuildRequest(refresh_token_body_format, values, notSpecifiedVariables)
 
-            If notSpecifiedVariables.Count > 0 Then
-                message = "Not specified variables: " + String.Join(", ", notSpecifiedVariables)
-                Return False
-            End If
-
             ' The temporary grant_type is removed before the POST, after both templates were
             ' expanded with it.
             For Each tf As Field In removeFields
                 AuthParams.RemoveValue(Of Field)(values, tf)
             Next
+
+            If notSpecifiedVariables.Count > 0 Then
+                message = "Not specified variables: " + String.Join(", ", notSpecifiedVariables)
+                Return False
+            End If
 
             Dim resmessage As String = Nothing
 
@@ -350,6 +356,20 @@ Namespace Data.WebAuth
             End If
 
             ' Parse the response
+            Dim response = New Dictionary(Of String, Object)()
+            AuthParams.AppendJsonValues(response, resmessage)
+
+            Dim ovalue As Object = Nothing
+            If AuthParams.TryGetValue(Of Field)(response, Field.error, ovalue) AndAlso ovalue IsNot Nothing Then
+                message = ovalue.ToString()
+                Return False
+            End If
+
+            If Not AuthParams.TryGetValue(Of Field)(response, Field.access_token, ovalue) Then
+                message = resmessage
+                Return False
+            End If
+
             AuthParams.AppendJsonValues(values, resmessage)
 
             ' Correct and set ValidTo
