@@ -21,13 +21,13 @@ Namespace Data.WebAuth
 
             Dim result As New System.Text.StringBuilder()
 
-            For Each symbol As Char In value
-                ' Only unreserved characters pass through. Others become % plus the hex of the
-                ' UTF-16 code unit, not of UTF-8 bytes: a space gives %20, é gives %E9.
-                If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(symbol) = -1 Then
-                    result.Append("%" + String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:X2}", Convert.ToInt32(symbol)))
+            For Each symbol As Byte In System.Text.Encoding.UTF8.GetBytes(value)
+                ' Only unreserved characters pass through. Others become % plus the hex of
+                ' each UTF-8 byte: a space gives %20, é gives %C3%A9.
+                If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(Convert.ToChar(symbol)) = -1 Then
+                    result.Append("%" + String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:X2}", symbol))
                 Else
-                    result.Append(symbol)
+                    result.Append(Convert.ToChar(symbol))
                 End If
             Next
             Return result.ToString()
@@ -43,13 +43,26 @@ Namespace Data.WebAuth
                 Return String.Empty
             End If
 
-            While value.IndexOf("%"c) >= 0 AndAlso value.IndexOf("%"c) < value.Length - 2
-                Dim sPercent = Mid(value, value.IndexOf("%"c) + 2, 2)
-                Dim sChar = CStr(Chr(Integer.Parse(sPercent, System.Globalization.NumberStyles.HexNumber, System.Globalization.CultureInfo.InvariantCulture)))
-                value = value.Replace("%" + sPercent, sChar)
+            Dim decoded As New System.Text.StringBuilder()
+            Dim pending As New List(Of Byte)()
+            Dim index = 0
+            While index < value.Length
+                If value(index) = "%"c AndAlso index < value.Length - 2 Then
+                    Dim sPercent = Mid(value, index + 2, 2)
+                    pending.Add(Byte.Parse(sPercent, System.Globalization.NumberStyles.HexNumber, System.Globalization.CultureInfo.InvariantCulture))
+                    index += 3
+                Else
+                    If pending.Count > 0 Then
+                        decoded.Append(System.Text.Encoding.UTF8.GetString(pending.ToArray()))
+                        pending.Clear()
+                    End If
+                    decoded.Append(value(index))
+                    index += 1
+                End If
             End While
+            decoded.Append(System.Text.Encoding.UTF8.GetString(pending.ToArray()))
 
-            Return value
+            Return decoded.ToString()
         End Function
 
         ''' <summary>
@@ -89,11 +102,18 @@ Namespace Data.WebAuth
         ''' </returns>
         Private Shared Function GenerateSignatureBase(url As Uri, httpMethod As String, parameters As IEnumerable(Of KeyValuePair(Of String, String)), ByRef normalizedUrl As String, ByRef normalizedParameters As String) As String
             Dim signatureBase = New System.Text.StringBuilder()
-            ' Url.Query starts with '?', so a bare '?' is skipped. Query pairs are signed as they
-            ' appear in the URI and are not encoded again.
+            ' Url.Query starts with '?', so a bare '?' is skipped. Query pairs are decoded and
+            ' encoded again before they are signed.
             If Not String.IsNullOrEmpty(url.Query) AndAlso url.Query.Length > 1 Then
-                signatureBase.Append("&"c)
-                signatureBase.Append(url.Query.Substring(1))
+                For Each pair In url.Query.Substring(1).Split("&"c)
+                    Dim separator = pair.IndexOf("="c)
+                    Dim pairName = If(separator < 0, pair, pair.Substring(0, separator))
+                    Dim pairValue = If(separator < 0, String.Empty, pair.Substring(separator + 1))
+                    signatureBase.Append("&"c)
+                    signatureBase.Append(UrlEncode(UrlDecode(pairName.Replace("+"c, " "c))))
+                    signatureBase.Append("="c)
+                    signatureBase.Append(UrlEncode(UrlDecode(pairValue.Replace("+"c, " "c))))
+                Next
             End If
 
             For Each item In parameters
@@ -109,8 +129,8 @@ Namespace Data.WebAuth
             signatureBase.Remove(0, 1) ' Remove the leading ampersand char
 
             Dim values = signatureBase.ToString().Split("&"c)
-            ' Sorting whole name=value strings makes the signature independent of parameter order.
-            Array.Sort(values)
+            ' Pairs sort by name, then by value, in byte order ('=' sorts before any character).
+            Array.Sort(values, Function(x, y) String.CompareOrdinal(x.Replace("="c, ChrW(0)), y.Replace("="c, ChrW(0))))
 
             normalizedParameters = String.Join("&", values)
             normalizedUrl = GetNormalizedUrl(url)
