@@ -259,7 +259,7 @@ Namespace Data.WebAuth
 
             For Each node As XmlNode In connectionStrings
                 Dim display As XmlAttributeCollection = node.Attributes
-                Dim name As String = display("name").Value
+                Dim name As String = display("name")?.Value
                 If String.IsNullOrEmpty(name) Then
                     Continue For
                 End If
