@@ -304,6 +304,7 @@ Namespace Data.WebAuth
       If String.IsNullOrEmpty(value) Then Return Nothing
       If value.StartsWith(AppEncryptedPrefix, StringComparison.OrdinalIgnoreCase) Then Return value 'no encryption for already protected data
       Dim uValue As String = Encrypt(value)
+      If String.IsNullOrEmpty(uValue) Then Return Nothing
       Return AppEncryptedPrefix & uValue
     End Function
 
@@ -311,6 +312,7 @@ Namespace Data.WebAuth
       If String.IsNullOrEmpty(value) Then Return Nothing
       If value.StartsWith(UserEncryptedPrefix, StringComparison.OrdinalIgnoreCase) Then Return value 'no encryption for already protected data
       Dim uValue As String = Protect(value)
+      If String.IsNullOrEmpty(uValue) Then Return Nothing
       Return UserEncryptedPrefix & uValue
     End Function
 
