@@ -8,7 +8,7 @@ Partial Friend Class CommandLine
     Default Friend ReadOnly Property Item(index As Integer) As String
         Get
             If index < 0 OrElse _Parameters.Count <= index Then Return Nothing
-            Return _Parameters(index).Trim
+            Return _Parameters(index)?.Trim
         End Get
     End Property
     ''' <summary>
@@ -16,7 +16,7 @@ Partial Friend Class CommandLine
     ''' </summary>
     Friend ReadOnly Property [FileNameParameter](index As Integer) As String
         Get
-            If index < 0 OrElse _Parameters.Count <= index Then Return Nothing
+            If index < 0 OrElse _Parameters.Count <= index OrElse _Parameters(index) Is Nothing Then Return Nothing
             Return CommandLine.GetSafeFileMask(_Parameters(index).Trim)
         End Get
     End Property
