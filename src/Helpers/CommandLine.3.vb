@@ -219,7 +219,8 @@ Partial Friend Class CommandLine
         ' SetValue(Me, CObj(s)) can throw InnerException: 'Int32' cannot be used as a type for property 'xxx'.
         ' iF SetValue(Me, s)    can throw InnerException: Must be type 'Boolean' ... 'String'.
         Dim s = TryCast(value, String)
-        If s IsNot Nothing Then
+        If s IsNot Nothing OrElse (value Is Nothing AndAlso
+           (p.PropertyType Is GetType(Boolean) OrElse p.PropertyType Is GetType(Boolean?))) Then
             SetOptionValue(p, s)
         Else
             Try
