@@ -306,15 +306,20 @@ Partial Friend Class CommandLine
            bomBytes(2) = &HBF Then Return Encoding.UTF8
 
         If bomBytes(0) = &HFF AndAlso
+           bomBytes(1) = &HFE AndAlso
+           bomBytes(2) = 0 AndAlso
+           bomBytes(3) = 0 Then Return Encoding.UTF32
+
+        If bomBytes(0) = &HFF AndAlso
            bomBytes(1) = &HFE Then Return Encoding.Unicode
 
         If bomBytes(0) = &HFE AndAlso
-           bomBytes(1) = &HFF Then Return Encoding.Unicode
+           bomBytes(1) = &HFF Then Return Encoding.BigEndianUnicode
 
         If bomBytes(0) = 0 AndAlso
            bomBytes(1) = 0 AndAlso
            bomBytes(2) = &HFE AndAlso
-           bomBytes(3) = &HFF Then Return Encoding.UTF32
+           bomBytes(3) = &HFF Then Return New Text.UTF32Encoding(bigEndian:=True, byteOrderMark:=True)
 
         ' Without a byte order mark, the bytes are read as UTF-8 text to look for an XML or HTML
         ' encoding declaration.
@@ -325,8 +330,8 @@ Partial Friend Class CommandLine
     Friend Shared Function DetectTextEncoding(text As String, defaultEncoding As Encoding) As Encoding
         If String.IsNullOrEmpty(text) Then Return defaultEncoding
         For i = 0 To text.Length - 1
-            If text(0) = "<"c Then Exit For
-            If Char.IsWhiteSpace(text(0)) Then Continue For
+            If text(i) = "<"c Then Exit For
+            If Char.IsWhiteSpace(text(i)) Then Continue For
             Return defaultEncoding
         Next
         ' An XML declaration is checked before an HTML meta tag. The default is used when neither
@@ -357,7 +362,7 @@ Partial Friend Class CommandLine
     Private Shared Function DetectHtmlEncoding(text As String) As Encoding
         If String.IsNullOrEmpty(text) Then Return Nothing
         ' The charset value ends at the first quote, as in content="text/html; charset=utf-8".
-        Dim regEx = New Regex("<meta [^<]*?charset=([^""']+)")
+        Dim regEx = New Regex("<meta [^<]*?charset=[""']?([^""']+)")
         Dim m = regEx.Match(text.Substring(0, If(text.Length > 1000, 1000, text.Length)))
         Try
             If m.Success Then Return Encoding.GetEncoding(m.Groups(1).Value)

@@ -234,7 +234,7 @@ Namespace Data.Converters.Output
     ''' </summary>
     Public Shared Function SetHtmlCharset(ByVal text As String, ByVal charset As String) As String
       If String.IsNullOrEmpty(text) Then Return text
-      text = System.Text.RegularExpressions.Regex.Replace(text, "(<meta [^<]*?charset=)([^""']+)", "$1" & charset)
+      text = System.Text.RegularExpressions.Regex.Replace(text, "(<meta [^<]*?charset=[""']?)([^""']+)", "$1" & charset)
       text = System.Text.RegularExpressions.Regex.Replace(text, "(<?xml [^<]*?encoding="")([^""]+)", "$1" & charset)
       Return text
     End Function
