@@ -508,6 +508,8 @@ Namespace Helpers
 						sb(p) = ControlChars.Tab
 					Case "f"c
 						sb(p) = ControlChars.FormFeed
+					Case "b"c
+						sb(p) = ControlChars.Back
 					Case "U"c, "u"c
 						' Unicode string, handled with Regex
 						hasUnicode = True
@@ -552,13 +554,18 @@ Namespace Helpers
 
 				If s.EndsWith(")/", StringComparison.Ordinal) AndAlso s.StartsWith("/Date(", StringComparison.OrdinalIgnoreCase) Then
 					' "/Date(" is 6 chars and ")/" is 2, so the number lies between them.
-					' NumberStyles.None accepts digits only, so a sign or offset makes Long.Parse
-					' throw.
-					Dim ticks As Long = Long.Parse(s.Substring(6, s.Length - 8), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture)
+					' A time zone offset after the number is dropped, and a number that does not
+					' parse leaves the value as a string.
+					Dim body As String = s.Substring(6, s.Length - 8)
+					Dim offsetIdx As Integer = If(body.Length > 1, body.IndexOfAny({"+"c, "-"c}, 1), -1)
+					If offsetIdx > 0 Then body = body.Substring(0, offsetIdx)
+					Dim ticks As Long
 
-					' The number is milliseconds after EpochZero: /Date(1000)/ is one second after
-					' it.
-					Return EpochZero.AddMilliseconds(CDbl(ticks))
+					If Long.TryParse(body, Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture, ticks) Then
+						' The number is milliseconds after EpochZero: /Date(1000)/ is one second after
+						' it.
+						Return EpochZero.AddMilliseconds(CDbl(ticks))
+					End If
 				End If
 
 				Return s
@@ -567,9 +574,11 @@ Namespace Helpers
 			' Check non quoted special cases
 			If String.Equals(s, "null", StringComparison.Ordinal) OrElse String.Equals(s, "NaN", StringComparison.Ordinal) OrElse String.Equals(s, "Infinity", StringComparison.Ordinal) Then Return Nothing
 
-			' Only a "." after the first char marks a decimal. Other text goes through the integer
-			' checks and is returned as a string if none of them parse it.
+			' A "." after the first char, or an exponent in numeric text, marks a decimal. Other
+			' text goes through the integer checks and is returned as a string if none of them
+			' parse it.
 			Dim decidx As Integer = s.IndexOf("."c)
+			If decidx < 0 AndAlso (s(0) = "-"c OrElse Char.IsDigit(s(0))) Then decidx = s.IndexOfAny({"e"c, "E"c})
 
 			If decidx > 0 Then
 

@@ -890,8 +890,11 @@ Implements IParser
 				' Milliseconds since EpochZero are counted, so "\/Date(86400000)\/" is one day
 				' after it. The first 7 and last 3 characters are the wrapper.
 				If s.EndsWith(")\/", StringComparison.Ordinal) AndAlso s.StartsWith("\/Date(", StringComparison.OrdinalIgnoreCase) Then
-					Dim ticks As Long = Long.Parse(s.Substring(7, s.Length - 10), System.Globalization.NumberStyles.None, System.Globalization.CultureInfo.InvariantCulture)
-					Return EpochZero.AddMilliseconds(ticks)
+					Dim body As String = s.Substring(7, s.Length - 10)
+					Dim offsetIdx As Integer = If(body.Length > 1, body.IndexOfAny({"+"c, "-"c}, 1), -1)
+					If offsetIdx > 0 Then body = body.Substring(0, offsetIdx)
+					Dim ticks As Long
+					If Long.TryParse(body, System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, ticks) Then Return EpochZero.AddMilliseconds(ticks)
 				End If
 				' Unquoted text continues through the conversions below, so a quoted number still
 				' becomes a number.
