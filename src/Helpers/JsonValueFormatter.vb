@@ -250,13 +250,20 @@ Namespace Helpers
                             Sb.Append(value)
 
                         Case 3
-                            Dim s As String = value.ToString()
-                            Sb.Append(s)
+                            Dim s As String = Convert.ToString(value, CultureInfo.InvariantCulture)
                             ' GetTypedValue reads text without a '.' as an integer kind, so whole
                             ' values get .0 appended to stay floating point. Example: 3.0 is
-                            ' written as 3.0, not 3.
-                            If s.IndexOf("."c) < 0 Then
-                                Sb.Append(".0")
+                            ' written as 3.0, not 3. In exponent form the .0 goes before the E.
+                            ' NaN and the infinities have no JSON number form and are quoted.
+                            Dim e As Integer = s.IndexOf("E"c)
+                            If s.Length > 0 AndAlso Not Char.IsDigit(s(s.Length - 1)) Then
+                                Sb.Append(""""c).Append(s).Append(""""c)
+                            ElseIf s.IndexOf("."c) >= 0 Then
+                                Sb.Append(s)
+                            ElseIf e < 0 Then
+                                Sb.Append(s).Append(".0")
+                            Else
+                                Sb.Append(s, 0, e).Append(".0").Append(s, e, s.Length - e)
                             End If
 
                         Case 4
@@ -348,8 +355,13 @@ Namespace Helpers
                     End If
 
                     ' Keys go through the general Add, so key text follows the same type rules as
-                    ' values.
+                    ' values. Key text that is not already quoted is wrapped in quotes.
+                    Dim keyStart As Integer = Sb.Length
                     Add(k)
+                    If Sb(keyStart) <> """"c Then
+                        Sb.Insert(keyStart, """"c)
+                        Sb.Append(""""c)
+                    End If
                     Sb.Append(":"c)
                     Add(v)
                     Sb.Append(","c)
