@@ -591,6 +591,8 @@ Namespace Helpers
 					Dim res As Decimal
 
 					If Decimal.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, res) Then Return res
+					Dim dbl As Double
+					If Double.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dbl) Then Return dbl
 				End If
 
 				Return s

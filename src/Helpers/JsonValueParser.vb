@@ -209,9 +209,14 @@ Namespace Helpers
 
             Dim m As Decimal
             ' Unlike the Double attempt, Float allows no group separators. Text outside Decimal's
-            ' range returns False.
+            ' range gets a Double attempt.
             If Decimal.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, m) Then
                 value = m
+                Return True
+            End If
+
+            If Double.TryParse(s, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint Or NumberStyles.AllowThousands Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, d) Then
+                value = d
                 Return True
             End If
 

@@ -943,6 +943,8 @@ Implements IParser
 				Dim dec As Decimal
 				If Decimal.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dec) Then
 					Return dec
+				ElseIf Double.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) Then
+					Return d
 				End If
 			End If
 			' A dotted string that is not a number is read as a date only with "T" at index 10.
