@@ -221,7 +221,7 @@ Namespace Helpers
                             ' a success so its headers and body are kept.
                             response = CType(ex.Response, HttpWebResponse)
                             If response Is Nothing Then
-                                p.StatusCode = CInt(response.StatusCode)
+                                p.StatusCode = CInt(ex.Status)
                                 p.Message = ex.Message
                                 Return
                             End If
@@ -333,7 +333,7 @@ Namespace Helpers
                                 writeStream.Flush()
                             End Using
 
-                            If p.KeepTimestamp Then
+                            If p.KeepTimestamp AndAlso Not String.IsNullOrEmpty(p.FileName) Then
                                 File.SetLastWriteTime(p.FileName, p.LastModified)
                             ElseIf Not String.IsNullOrEmpty(p.FileName) Then
                                 Dim startDateTime As Date = Date.Now
@@ -358,7 +358,7 @@ Namespace Helpers
                         response.Close()
                     End If
                 End Try
-            Catch ex As Exception
+            Catch ex As Exception When Not (p.ThrowExceptions AndAlso TypeOf ex Is WebException)
                 p.Message = ex.Message
             End Try
 
@@ -427,7 +427,7 @@ Namespace Helpers
                         If IsUrl(p.Location) Then
                             p.Url = New Uri(p.Location)
                         Else
-                            p.Url = New Uri(New Uri(p.Url.GetComponents(UriComponents.SchemeAndServer, UriFormat.Unescaped)), p.Location)
+                            p.Url = New Uri(p.Url, p.Location)
                         End If
 
                         p.Content = Nothing
