@@ -108,8 +108,8 @@ Friend Class CmdEcho
             'If no name is given the output of the status message suffices
             name = status
         ElseIf EchoWidth > 0 Then
-            ' A line exactly EchoWidth long is shortened too.
-            If name.Length + s.Length >= EchoWidth Then
+            ' Only a line longer than EchoWidth is shortened.
+            If name.Length + s.Length > EchoWidth Then
                 'If we have already exceeded maximum we can't do much here
                 If EchoWidth < 4 Then
                     name = "..."
