@@ -306,13 +306,13 @@ Friend NotInheritable Class CmdTaskReader
 
         Dim sep As String = vbCrLf
         ' The separator is chosen once from the first line break and used for the whole text. For
-        ' "a\r\nb" the index is 1 and LF follows CR, so CRLF stays. A break at position 0 also
-        ' leaves CRLF.
-        If index > 0 Then
+        ' "a\r\nb" the index is 1 and LF follows CR, so CRLF stays. A break at position 0 is
+        ' handled the same way.
+        If index >= 0 Then
 
             If text(index) = vbLf(0) Then
                 sep = vbLf ' Linux style
-            ElseIf Not text.Substring(index + 1, 1) = vbLf Then
+            ElseIf index + 1 >= text.Length OrElse Not text.Substring(index + 1, 1) = vbLf Then
                 sep = vbCr ' Mac OS style
             End If
         End If
