@@ -94,7 +94,7 @@ Namespace gsqlcmd
                             Dim sql2000 = New DbServerQueriesSqlServer2000()
                             command.CommandText = String.Format(Globalization.CultureInfo.InvariantCulture,
                                                                 sql2000.GetFields(),
-                                                                context.Schema, context.Name)
+                                                                QuoteName(context.Schema), QuoteName(context.Name))
                         Else
                             Throw
                         End If
@@ -204,7 +204,7 @@ Namespace gsqlcmd
                 Dim pre = "NULL"
                 Dim scale = "NULL"
 
-                If defaultValue IsNot Nothing AndAlso TypeOf defaultValue Is String Then
+                If Not reader.IsDBNull(4) AndAlso TypeOf defaultValue Is String Then
                     defaultValue = "'" & QuoteName(CStr(defaultValue)) & "'"
                 End If
                 positionCorrection += isPrimaryKey
