@@ -75,7 +75,7 @@ Namespace gsqlcmd
                     ' as a query on the current connection. The match is ordinal, so lowercase
                     ' "select" does not count.
                     If String.IsNullOrEmpty(replacement) AndAlso String.IsNullOrEmpty(t.Url) AndAlso
-                            input.StartsWith("SELECT", StringComparison.Ordinal) AndAlso
+                            input IsNot Nothing AndAlso input.StartsWith("SELECT", StringComparison.Ordinal) AndAlso
                             Not String.IsNullOrEmpty(t.InputFileName) AndAlso
                             Not File.Exists(t.InputFileName) Then
                         replacement = p.ConnectionName
