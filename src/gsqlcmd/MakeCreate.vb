@@ -44,7 +44,7 @@ Partial Public NotInheritable Class MakeCreate
                     Case "System.Int64"
                         result = "bigint"
                     Case "System.Double"
-                        result = "float"
+                        result = "double"
                     Case Else
                         result = "varchar(255)"
                 End Select
@@ -59,7 +59,7 @@ Partial Public NotInheritable Class MakeCreate
                     Case "System.Int64"
                         result = "NUMBER"
                     Case "System.Double"
-                        result = "BINARY_FLOAT"
+                        result = "BINARY_DOUBLE"
                     Case Else
                         result = "VARCHAR2(255)"
                 End Select
@@ -94,6 +94,8 @@ Partial Public NotInheritable Class MakeCreate
                     Case "System.DateTime"
                         result = "datetime"
                     Case "System.Int32"
+                        result = "integer"
+                    Case "System.Int64"
                         result = "integer"
                     Case "System.Double"
                         result = "float"
