@@ -121,12 +121,13 @@ Namespace gsqlcmd
         Friend Shared Function GetQueryOrFileContents(query As String, inputEncoding As Encoding) As String
             Try
                 ' An argument naming an existing file is replaced by that file's text. Any read
-                ' error is swallowed, and the argument is then used as SQL text unchanged.
+                ' error is passed on to the caller.
                 If String.IsNullOrEmpty(query) OrElse query.IndexOfAny(Path.GetInvalidPathChars()) < 0 AndAlso File.Exists(query) Then
                     Dim txt = CommandLine.ReadAllText(query, inputEncoding)
                     Return txt
                 End If
             Catch ex As Exception
+                Throw
             End Try
             Return query
         End Function
