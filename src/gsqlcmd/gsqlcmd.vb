@@ -531,7 +531,7 @@ Public NotInheritable Class gsqlcmd
         CommandLineParameters.DoRestoreWindow()
       Case CommandLineParameters.Modes.Sleep
         Sleep(p)
-      Case CommandLineParameters.Modes.ExecSQL, CommandLineParameters.Modes.ExecArray
+      Case CommandLineParameters.Modes.ExecDefault, CommandLineParameters.Modes.ExecSQL, CommandLineParameters.Modes.ExecArray
         OpenRegFile()
         p.AllowUnlimitedRows()
         SqlExec.Exec(p)
