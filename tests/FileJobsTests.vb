@@ -21,6 +21,8 @@ Public Class FileJobsTests
             Assert.Equal(0, r.ExitCode)
             Assert.Equal({"id name", " 1 Alpha", " 2 Be,ta", " 3 Gamma"}, Lines(r.Output))
         Next
+        Dim b = Gsql.Run(Folder("b.csv", "id,a{b}" & vbLf & "1,x" & vbLf), "convert", "b.csv")
+        Assert.Equal({"id a{b}", " 1 x"}, Lines(b.Output))
     End Sub
 
     ''' <summary>
@@ -39,6 +41,13 @@ Public Class FileJobsTests
         Assert.Contains("<table>" & vbLf & "<row><id>1</id><name>Alpha</name></row>", read("o.xml"))
         Assert.Equal("[{""id"":1,""name"":""Alpha""}" & vbLf & ",{""id"":2,""name"":""Be,ta""}" & vbLf & ",{""id"":3,""name"":""Gamma""}" & vbLf & "]", read("o.json").TrimEnd())
         Assert.StartsWith("id name" & vbLf & " 1 Alpha", read("o.txt"))
+
+        File.WriteAllText(Path.Combine(dir, "ms.csv"), "id,t" & vbLf & "1,2024-01-02 10:30:00.123" & vbLf)
+        Gsql.Run(dir, "convert", "ms.csv", "ms2.csv")
+        Assert.Equal({"id;t", "1;2024-01-02 10:30:00.123"}, Lines(read("ms2.csv")))
+        File.WriteAllText(Path.Combine(dir, "big.csv"), "id,v" & vbLf & "1,1E+30" & vbLf)
+        Gsql.Run(dir, "convert", "big.csv", "big.json")
+        Assert.Equal("[{""id"":1,""v"":1E+30}" & vbLf & "]", read("big.json").TrimEnd())
     End Sub
 
     ''' <summary>
