@@ -50,6 +50,8 @@ Public Class WebJobsTests
                     Case "/table.htm"
                         body = "<!DOCTYPE html>" & vbLf & "<html><head><title>t</title></head><body><table><tr><th>id</th><th>name</th></tr>" &
                                "<tr><td>1</td><td>apple</td></tr><tr><td>2</td><td>pear</td></tr></table></body></html>"
+                    Case "/nested/token" : body = "{""access_token"":""a\/1"",""user"":{""id"":""u1""},""refresh_token"":""r1"",""expires_in"":3600}"
+                    Case "/error/token" : body = "{""error"":""invalid_grant""}"
                     Case "/page" : body = $"id,page{vbLf}{c.Request.QueryString("p")},{c.Request.QueryString("p")}{vbLf}"
                     Case "/echo"
                         Using reader As New StreamReader(c.Request.InputStream)
@@ -198,6 +200,14 @@ Public Class WebJobsTests
                 Assert.Equal("3600", doc.RootElement.GetProperty("expires_in").GetString())
             End Using
         End Using
+        ' Keys after a nested object are kept; an escaped "\/" is read as "/".
+        Using web As New WebServer
+            Dim r = Gsql.Run(SettingsFolder(web.Url & "nested/"), "get-token", "oauth.txt")
+            Assert.Equal(0, r.ExitCode)
+            Dim token = JsonDocument.Parse(r.Output).RootElement
+            Assert.Equal("r1", token.GetProperty("refresh_token").GetString())
+            Assert.Equal("a/1", token.GetProperty("access_token").GetString())
+        End Using
     End Sub
 
     <Fact>
@@ -219,6 +229,12 @@ Public Class WebJobsTests
             Assert.Equal("", r.Output)
             ' The revoked token is refused by the server, and its answer is reported.
             r = Gsql.Run(dir, "refresh-token", "oauth.json", "/RefreshToken=" & second)
+            Assert.Equal(3, r.ExitCode)
+            Assert.Contains("invalid_grant", r.Output)
+        End Using
+        ' An error answered with status 200 is an error too.
+        Using web As New WebServer
+            Dim r = Gsql.Run(SettingsFolder(web.Url & "error/"), "refresh-token", "oauth.txt", "/RefreshToken=r1")
             Assert.Equal(3, r.ExitCode)
             Assert.Contains("invalid_grant", r.Output)
         End Using
