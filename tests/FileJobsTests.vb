@@ -89,6 +89,11 @@ Public Class FileJobsTests
         Dim bytes = File.ReadAllBytes(Path.Combine(dir, "w.txt"))
         Assert.Contains(CByte(&HE9), bytes)
         Assert.DoesNotContain(CByte(&HC3), bytes)
+
+        ' Without /InputCodePage an HTML page's quoted meta charset names its code page.
+        File.WriteAllText(Path.Combine(dir, "p.htm"), "<html><head><meta charset=""windows-1252""></head><body><table><tr><th>n</th></tr><tr><td>Café</td></tr></table></body></html>", Encoding.Latin1)
+        Gsql.Run(dir, "convert", "p.htm", "p.json")
+        Assert.Contains("""n"":""Café""", File.ReadAllText(Path.Combine(dir, "p.json"), Encoding.UTF8))
     End Sub
 
     <Fact>
@@ -112,6 +117,13 @@ Public Class FileJobsTests
         Assert.Equal(0, Gsql.Run(dir, "convert", "@list.txt").ExitCode)
         Assert.Equal({"id name", " 1 A"}, Lines(File.ReadAllText(Path.Combine(dir, "l1.txt"))))
         Assert.Equal({"id name", " 2 B"}, Lines(File.ReadAllText(Path.Combine(dir, "l2.txt"))))
+        ' A leading blank line keeps LF line ends, and a lone CR may end the last line.
+        File.WriteAllText(Path.Combine(dir, "list2.txt"), vbLf & "x1.csv m1.txt" & vbLf & "x2.csv m2.txt" & vbLf)
+        Assert.Equal(0, Gsql.Run(dir, "convert", "@list2.txt").ExitCode)
+        Assert.Equal({"id name", " 2 B"}, Lines(File.ReadAllText(Path.Combine(dir, "m2.txt"))))
+        File.WriteAllText(Path.Combine(dir, "list3.txt"), "x1.csv m3.txt" & vbCr)
+        Assert.Equal(0, Gsql.Run(dir, "convert", "@list3.txt").ExitCode)
+        Assert.Equal({"id name", " 1 A"}, Lines(File.ReadAllText(Path.Combine(dir, "m3.txt"))))
 
         Directory.CreateDirectory(Path.Combine(dir, "sub"))
         File.Move(Path.Combine(dir, "x1.csv"), Path.Combine(dir, "sub", "x1.csv"))
