@@ -23,6 +23,9 @@ Public Class FileJobsTests
         Next
         Dim b = Gsql.Run(Folder("b.csv", "id,a{b}" & vbLf & "1,x" & vbLf), "convert", "b.csv")
         Assert.Equal({"id a{b}", " 1 x"}, Lines(b.Output))
+        ' A line that stops before the last columns leaves them empty.
+        File.WriteAllText(Path.Combine(dir, "b.txt"), "id  name   city" & vbLf & " 1  Alpha  Rome" & vbLf & " 2  Be" & vbLf)
+        Assert.Equal({"id name  city", " 1 Alpha Rome", " 2 Be"}, Lines(Gsql.Run(dir, "convert", "b.txt").Output).Select(Function(l) l.TrimEnd()).ToArray())
     End Sub
 
     ''' <summary>
@@ -192,6 +195,10 @@ Public Class FileJobsTests
         r = Gsql.Run(dir, "clean-html", "p.htm", "/CutComments", "/CutAttributes=class")
         Assert.Contains("<div id=""m"">", r.Output)
         Assert.DoesNotContain("<!--", r.Output)
+
+        ' An unquoted value right before ">" keeps the tag closed.
+        r = Gsql.Run(Folder("t.htm", "<html>" & vbLf & "<body><table><tr><td align=left>1</td></tr></table></body></html>"), "clean-html", "t.htm")
+        Assert.Contains("<td align=left>1</td>", r.Output)
     End Sub
 
     <Fact>
@@ -202,6 +209,10 @@ Public Class FileJobsTests
         Assert.Contains("<h3>Table 0</h3>" & vbLf & "<table>" & vbLf & "<tr><th>id</th></tr>", r.Output.Replace(vbCr, ""))
         Assert.Contains("<h3>Table 1</h3>", r.Output)
         Assert.DoesNotContain("<p>x</p>", r.Output)
+
+        ' Rows whose </tr> is left out stay separate rows.
+        r = Gsql.Run(Folder("q.htm", "<!DOCTYPE html><html><body><table><tr><th>id</th><th>name</th><tr><td>1</td><td>A</td><tr><td>2</td><td>B</td></table></body></html>"), "convert", "q.htm")
+        Assert.Equal({"id name", " 1 A", " 2 B"}, Lines(r.Output))
     End Sub
 
     <Fact>
