@@ -279,11 +279,16 @@ Public Class DbJobsTests
     Public Sub MakeBuildsCommandsFromCsvAndJsonOnEachServer()
         Dim t = NewTable()
         Dim dir = Folder("a.csv", "id,name,amount" & vbLf & "1,x,10.5" & vbLf & "2,it's,20" & vbLf,
-                         "a.json", "[{""id"":1,""name"":""x"",""amount"":10.5}]")
+                         "a.json", "[{""id"":1,""name"":""x"",""amount"":10.5}]",
+                         "k.csv", "id,lang,name" & vbLf & "1,en,a" & vbLf & "2,,b" & vbLf,
+                         "d.csv", "id,d" & vbLf & "1,2 12:30:00" & vbLf)
         Try
             For Each c In {"test.db", Pg, My}
                 CreateTable(dir, c, t)
             Next
+            ' A Knex seed for a two-part key: a row that leaves one key part empty still closes its orWhere.
+            Exec(dir, "test.db", "CREATE TABLE k (id integer, lang text, name text, PRIMARY KEY (id, lang))")
+            Assert.Contains("    .orWhere({ id: 2 });", Lines(Gsql.Run(dir, "make", "test.db", "k.csv", "/Table=k", "/Knex").Output))
             ' Unregistered, make warns that rows are limited; the two rows here are all built.
             Const Warning = "The unregistered edition processes a limited number of rows. Register the product to remove the limit."
             Assert.Equal({Warning, $"INSERT INTO ""{t}"" (""name"", ""amount"") VALUES ('x', 10.5);", $"INSERT INTO ""{t}"" (""name"", ""amount"") VALUES ('it''s', 20);"},
@@ -299,9 +304,14 @@ Public Class DbJobsTests
             Dim r = Gsql.Run(dir, "make", Pg, "a.csv", "/Table=" & t, "out.sql")
             Assert.Equal(Warning, r.Output.Trim())
             Assert.Contains($"INSERT INTO ""public"".""{t}"" (""name"", ""amount"") VALUES ('it''s', 20);", File.ReadAllText(Path.Combine(dir, "out.sql")))
+
+            ' A time of two days and a half keeps its days in a MySQL TIME.
+            Exec(dir, My, $"CREATE TABLE {t}_d (id int PRIMARY KEY, d time)")
+            Assert.Equal($"INSERT INTO `gsqlcmd_test`.`{t}_d` (`id`, `d`) VALUES (1, '60:30:00');",
+                         Lines(Gsql.Run(dir, "make", My, "d.csv", "/Table=" & t & "_d").Output).Last())
         Finally
             Drop(Pg, t)
-            Drop(My, t)
+            Drop(My, t, t & "_d")
         End Try
     End Sub
 

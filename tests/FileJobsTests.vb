@@ -51,6 +51,9 @@ Public Class FileJobsTests
         File.WriteAllText(Path.Combine(dir, "big.csv"), "id,v" & vbLf & "1,1E+30" & vbLf)
         Gsql.Run(dir, "convert", "big.csv", "big.json")
         Assert.Equal("[{""id"":1,""v"":1E+30}" & vbLf & "]", read("big.json").TrimEnd())
+        File.WriteAllText(Path.Combine(dir, "d.json"), "[{""d"":""\/Date(1234567890000+0100)\/""}]")
+        Gsql.Run(dir, "convert", "d.json", "d.csv")
+        Assert.Equal({"d", "2009-02-13 23:31:30"}, Lines(read("d.csv")))
     End Sub
 
     ''' <summary>
@@ -79,6 +82,9 @@ Public Class FileJobsTests
         Assert.Equal({"name", "Be,ta"}, Lines(r.Output))
         r = Gsql.Run(dir, "SELECT name AS n FROM a.csv WHERE id>1 ORDER BY n DESC", "o.json")
         Assert.Equal("[{""n"":""Gamma""}" & vbLf & ",{""n"":""Be,ta""}" & vbLf & "]", File.ReadAllText(Path.Combine(dir, "o.json")).Replace(vbCr, "").TrimEnd())
+        ' A query whose text ends with the letters "http" is still a query, not a web address.
+        r = Gsql.Run(dir, "SELECT name AS http FROM a.csv ORDER BY http")
+        Assert.Equal({"http", "Alpha", "Be,ta", "Gamma"}, Lines(r.Output))
     End Sub
 
     <Fact>
