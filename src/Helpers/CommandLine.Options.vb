@@ -310,13 +310,13 @@ Partial Friend Class CommandLine
             ' Add this key to the options. Add even null values
             If names IsNot Nothing Then names.Add(name)
             If p.PropertyType Is GetType(IList(Of String)) Then
-                Dim localQist As IList(Of String) = CType(p.GetValue(Me), IList(Of String))
-                If localQist Is Nothing Then
-                    localQist = New List(Of String)
-                    p.SetValue(Me, localQist)
+                Dim localList As IList(Of String) = CType(p.GetValue(Me), IList(Of String))
+                If localList Is Nothing Then
+                    localList = New List(Of String)
+                    p.SetValue(Me, localList)
                 End If
                 For Each value In list
-                    localQist.Add(value?.ToString)
+                    localList.Add(value?.ToString)
                 Next
             Else
                 ' A non-list property gets the last element as text. Example: ["x","y"] gives "y".

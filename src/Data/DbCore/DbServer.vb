@@ -600,8 +600,8 @@ Friend Class DbServer
             ' Input that starts with a digit and parses whole as an Int32 is put back together as
             ' one name. NumberStyles.Float accepts a decimal point with a zero fraction, so
             ' "10.00" stays a single name, while "1.5" fails to parse and stays split.
-            Dim longValue As Int32
-            If Int32.TryParse(queryObject, NumberStyles.Float, CultureInfo.InvariantCulture, longValue) Then
+            Dim intValue As Int32
+            If Int32.TryParse(queryObject, NumberStyles.Float, CultureInfo.InvariantCulture, intValue) Then
                 schema = Nothing
                 name = queryObject
             End If
@@ -768,22 +768,22 @@ Friend Class DbServer
             Return False
         End If
         Dim exType As Type = ex.GetType()
-        Dim einProp As Object
+        Dim errorCode As Object
         Select Case exType.Name
             Case "SqlTypeException"
                 Return False
             Case "NpgsqlException"
                 ' PostgreSQL reports SQLSTATE 23505 for a unique violation, and the code is
                 ' compared as a string.
-                einProp = CallByName(ex, "Code")
-                If Object.Equals(einProp, "23505") Then Return True
+                errorCode = CallByName(ex, "Code")
+                If Object.Equals(errorCode, "23505") Then Return True
                 Return False
             Case "NuoDbSqlException"
-                einProp = CallByName(ex, "Code")
+                errorCode = CallByName(ex, "Code")
                 ' The numeric code sits inside a Code object. A code that does not match falls
                 ' through to the server-type checks below.
-                If einProp IsNot Nothing Then einProp = CallByName(einProp, "Code")
-                If Object.Equals(einProp, -27) Then Return True
+                If errorCode IsNot Nothing Then errorCode = CallByName(errorCode, "Code")
+                If Object.Equals(errorCode, -27) Then Return True
         End Select
 #Disable Warning CA1308 ' Normalize strings to uppercase
         ' Other providers are matched by the configured server type rather than by exception type.
@@ -791,18 +791,18 @@ Friend Class DbServer
         ' (Oracle ORA-00001, DB2 SQL0803N).
         Select Case serverType
             Case DbServerType.SqlServer
-                einProp = CallByName(ex, "Number")
-                If Object.Equals(einProp, 2627) Then Return True
+                errorCode = CallByName(ex, "Number")
+                If Object.Equals(errorCode, 2627) Then Return True
             Case DbServerType.SqlServerCE
-                einProp = CallByName(ex, "NativeError")
-                If Object.Equals(einProp, 25016) Then Return True
+                errorCode = CallByName(ex, "NativeError")
+                If Object.Equals(errorCode, 25016) Then Return True
             Case DbServerType.Oracle
                 If Not ex.Message Is Nothing AndAlso ex.Message.IndexOf("ORA-00001:", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
             Case DbServerType.DB2
                 If Not ex.Message Is Nothing AndAlso ex.Message.IndexOf(" SQL0803N ", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
             Case DbServerType.MySQL
-                einProp = CallByName(ex, "Number")
-                If Object.Equals(einProp, 1062) Then Return True
+                errorCode = CallByName(ex, "Number")
+                If Object.Equals(errorCode, 1062) Then Return True
             Case DbServerType.NuoDB
                 If Not ex.Message Is Nothing AndAlso ex.Message.IndexOf("duplicate value in unique index ", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
         End Select

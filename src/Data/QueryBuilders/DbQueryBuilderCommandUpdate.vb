@@ -228,14 +228,14 @@ Namespace Data.QueryBuilders
 
         Private Shared Function GetSqlValue(ByVal field As IDbQueryBuilderField, ByVal values As IDictionary(Of String, Object)) As String
 
-            Dim lva As Object = Nothing
+            Dim fieldValue As Object = Nothing
             Dim ret As String
 
             ' Get the sql value for the column
-            If Not values.TryGetValue(field.Name, lva) Then
+            If Not values.TryGetValue(field.Name, fieldValue) Then
                 ret = "NULL"
             Else
-                ret = DbSqlValueHelper.FormatSqlValue(lva, field.DataTypeProperties, field.IsNullable)
+                ret = DbSqlValueHelper.FormatSqlValue(fieldValue, field.DataTypeProperties, field.IsNullable)
             End If
 
             Return ret

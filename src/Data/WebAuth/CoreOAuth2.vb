@@ -598,11 +598,11 @@ Namespace Data.WebAuth
             lUser.Length = 200
             lPassword.Length = 200
 
-            Dim creditUR As CREDUI_INFO = Nothing
+            Dim credUiInfo As CREDUI_INFO = Nothing
             ' cbSize must equal the marshalled size of this structure.
-            creditUR.cbSize = Marshal.SizeOf(creditUR)
+            credUiInfo.cbSize = Marshal.SizeOf(credUiInfo)
             ' IntPtr.Zero leaves the dialog without an owner window.
-            creditUR.hwndParent = FindParentFormHandle()
+            credUiInfo.hwndParent = FindParentFormHandle()
 
             Dim pfSave = False
 
@@ -610,7 +610,7 @@ Namespace Data.WebAuth
             ' GENERIC_CREDENTIALS treats them as generic rather than domain credentials.
             Const CREDUI_ALWAYS_SHOW_UI = &H80
             Const CREDUI_GENERIC_CREDENTIALS = &H40000
-            Dim result = NativeMethods.CredUIPromptForCredentials(creditUR, targetName, Nothing, 0, lUser, 200, lPassword, 200, pfSave, CREDUI_ALWAYS_SHOW_UI Or CREDUI_GENERIC_CREDENTIALS)
+            Dim result = NativeMethods.CredUIPromptForCredentials(credUiInfo, targetName, Nothing, 0, lUser, 200, lPassword, 200, pfSave, CREDUI_ALWAYS_SHOW_UI Or CREDUI_GENERIC_CREDENTIALS)
 
             ' Only NO_ERROR overwrites user and password. Cancel and any other return code leave
             ' both unchanged.
@@ -639,7 +639,7 @@ Namespace Data.WebAuth
             ''' CharSet.Unicode binds to the wide-character entry point CredUIPromptForCredentialsW.
             ''' </summary>
             <DllImport("credui", SetLastError:=False, CharSet:=CharSet.Unicode)>
-            Friend Shared Function CredUIPromptForCredentials(ByRef creditUR As CREDUI_INFO, targetName As String, reserved1 As IntPtr, iError As Integer,
+            Friend Shared Function CredUIPromptForCredentials(ByRef credUiInfo As CREDUI_INFO, targetName As String, reserved1 As IntPtr, iError As Integer,
                 userName As System.Text.StringBuilder,
                 maxUserName As Integer,
                 password As System.Text.StringBuilder, maxPassword As Integer, <MarshalAs(UnmanagedType.Bool)> ByRef pfSave As Boolean, flags As CREDUI_FLAGS) As CredUIReturnCodes
