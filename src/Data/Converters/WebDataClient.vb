@@ -101,7 +101,7 @@ Namespace Data.Converters
                     End If
                     Dim iStatusCode As Integer = d.StatusCode
                     ' Only 200 and 201 count as success.
-                    If Not (iStatusCode = CInt(HttpStatusCode.OK) OrElse iStatusCode = 201) Then
+                    If Not (iStatusCode = CInt(HttpStatusCode.OK) OrElse iStatusCode = CInt(HttpStatusCode.Created)) Then
                         ' End navigation if an error was found
                         If urlPageNumber > 1 Then
                             ' Ignore the last error

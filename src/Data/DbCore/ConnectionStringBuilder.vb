@@ -79,9 +79,9 @@ Namespace Data.DbCore
                                                      trust As Boolean) As String
             Dim retVal As New StringBuilder()
 
-            ' A provider whose class type is zero or Unknown gives Nothing. The public callers
+            ' A provider whose class type is NotInitialized or Unknown gives Nothing. The public callers
             ' pass that straight on.
-            If provider Is Nothing OrElse provider.ProviderClassType = 0 OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then Return Nothing
+            If provider Is Nothing OrElse provider.ProviderClassType = DbProviderClassType.NotInitialized OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then Return Nothing
 
             If provider.ProviderClassType = DbProviderClassType.Web Then
                 ' Web providers get only the ID and the server as Data Source. Credentials and

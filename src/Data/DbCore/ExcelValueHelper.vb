@@ -987,7 +987,7 @@ Friend NotInheritable Class ExcelValueHelper
                         Dim yd As Double = CDbl(y)
                         If Not DoubleValueEquals(d, yd) Then
                             Return False
-                        ElseIf yd >= -999999999999999.0# AndAlso yd <= 999999999999999.0# Then
+                        ElseIf yd >= NegativeSaveLong AndAlso yd <= PositiveSaveLong Then
                             Return True
                         End If
                         'Value like 123450000000000
@@ -1005,7 +1005,7 @@ Friend NotInheritable Class ExcelValueHelper
                         Dim yd As Double = CDbl(y)
                         If Not DoubleValueEquals(d, yd) Then
                             Return False
-                        ElseIf yd >= -999999999999999.0# AndAlso yd <= 999999999999999.0# Then
+                        ElseIf yd >= NegativeSaveLong AndAlso yd <= PositiveSaveLong Then
                             Return True
                         End If
                         'Value like 123450000000000
