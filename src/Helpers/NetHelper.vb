@@ -78,9 +78,7 @@ Namespace Helpers
 
             ' A line break is inserted when host and path together exceed 60 characters. For
             ' example, 20 + 45 = 65 breaks.
-            Dim result As String = scheme & "/" & If(scheme.Length + path.Length > 60, vbCrLf, Nothing) & path
-
-            Return result
+            Return scheme & "/" & If(scheme.Length + path.Length > 60, vbCrLf, Nothing) & path
         End Function
 
         Friend Shared Function IsUrl(value As String) As Boolean

@@ -123,8 +123,7 @@ Namespace gsqlcmd
                 ' An argument naming an existing file is replaced by that file's text. Any read
                 ' error is passed on to the caller.
                 If String.IsNullOrEmpty(query) OrElse query.IndexOfAny(Path.GetInvalidPathChars()) < 0 AndAlso File.Exists(query) Then
-                    Dim txt = CommandLine.ReadAllText(query, inputEncoding)
-                    Return txt
+                    Return CommandLine.ReadAllText(query, inputEncoding)
                 End If
             Catch ex As Exception
                 Throw

@@ -27,9 +27,7 @@ Namespace Data.DbCore
                                                         trust As Boolean) As String
             ' A null provider gives Nothing without calling MakeConnectionString.
             If provider Is Nothing Then Return Nothing
-            Dim connectionString As String
-            connectionString = MakeConnectionString(provider, server, database, fileName, userName, password, specific, encrypt, trust)
-            Return connectionString
+            Return MakeConnectionString(provider, server, database, fileName, userName, password, specific, encrypt, trust)
         End Function
 
         ''' <summary>

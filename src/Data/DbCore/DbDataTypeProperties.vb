@@ -196,8 +196,7 @@ Namespace Data.DbCore
 					Case """", "]", "`"
 						fieldName = fieldName.Replace(quote, quote & quote)
 				End Select
-				Dim result As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, Me.SelectFieldFormat, fieldName)
-				Return result
+				Return String.Format(System.Globalization.CultureInfo.InvariantCulture, Me.SelectFieldFormat, fieldName)
 			End If
 		End Function
 

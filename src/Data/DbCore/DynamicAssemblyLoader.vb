@@ -265,8 +265,7 @@ Namespace Data.DbCore
 		Private Shared Function AssemblyResolving(ByVal loadContext As AssemblyLoadContext, ByVal name As AssemblyName) As Assembly
 			If TraceDynamicAssemblyLoader.Enabled Then
 			End If
-			Dim result As Assembly = AssemblyResolve(name.FullName, name.Name)
-			Return result
+			Return AssemblyResolve(name.FullName, name.Name)
 		End Function
 		Private Shared Function ResolvingUnmanagedDll(ByVal asm As Assembly, ByVal libraryName As String) As IntPtr
 			If TraceDynamicAssemblyLoader.Enabled Then

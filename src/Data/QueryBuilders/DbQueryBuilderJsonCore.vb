@@ -215,8 +215,7 @@ Namespace Data.QueryBuilders
             Else
                 value = DbQueryBuilderJsonHelper.GetJsonValues(tableData, tableRow, Nothing, 0, row, Me.InverseArray, Me.Culture, Me.RowNumberOffset, Me.InsertFields, Me.SerializeRowAsObject)
             End If
-            Dim textValue As String = Me.ConvertToOutputString.Invoke(value)
-            Return textValue
+            Return Me.ConvertToOutputString.Invoke(value)
         End Function
 
         Public Function GetUpdateQuery(tableData As Object(,), tableRow As Integer, loadedData As Object(,), loadedRow As Integer, row As Integer) As String
@@ -227,15 +226,13 @@ Namespace Data.QueryBuilders
             Else
                 value = DbQueryBuilderJsonHelper.GetJsonValues(tableData, tableRow, loadedData, loadedRow, row, Me.InverseArray, Me.Culture, Me.RowNumberOffset, Me.InsertFields, Me.SerializeRowAsObject)
             End If
-            Dim textValue As String = Me.ConvertToOutputString.Invoke(value)
-            Return textValue
+            Return Me.ConvertToOutputString.Invoke(value)
         End Function
 
         Public Function GetDeleteQuery(loadedData As Object(,), loadedRow As Integer, row As Integer) As String
             If loadedData Is Nothing Then Throw New ArgumentNullException(NameOf(loadedData))
             Dim value As String = DbQueryBuilderJsonHelper.GetJsonValues(loadedData, loadedRow, Nothing, 0, row, Me.InverseArray, Me.Culture, Me.RowNumberOffset, Me.DeleteFields, Me.SerializeRowAsObject)
-            Dim textValue As String = Me.ConvertToOutputString.Invoke(value)
-            Return textValue
+            Return Me.ConvertToOutputString.Invoke(value)
         End Function
 
         ''' <summary>
@@ -279,8 +276,7 @@ Namespace Data.QueryBuilders
             If ch = "["c Then sq1.Append(ch)
             sq1.Append("]"c)
             sq1.Append(value1(value1.Length - 1))
-            Dim output As String = sq1.ToString
-            Return output
+            Return sq1.ToString
         End Function
 
         ''' <summary>

@@ -130,8 +130,7 @@ Namespace Data.QueryBuilders
                 Dim value As String = parameter.GetSqlValue(tableData, tableRow, loadedData, loadedRow, row, InverseArray, Culture, RowNumberOffset)
                 buffer.Replace(parameter.Declaration, value)
             Next
-            Dim ret As String = SqlParser.ReplaceSqlIsNull(buffer.ToString)
-            Return ret
+            Return SqlParser.ReplaceSqlIsNull(buffer.ToString)
         End Function
 
         Public Property InverseArray As Boolean Implements IDbQueryBuilderRow.InverseArray

@@ -1536,9 +1536,7 @@ Friend NotInheritable Class SqlParser
             sb = sb.Replace(parameterName2, parameterName1)
         Next
 
-        Dim expandedCommandText As String = ReplaceSqlIsNull(sb.ToString())
-
-        Return expandedCommandText
+        Return ReplaceSqlIsNull(sb.ToString())
     End Function
 
     Friend Shared Function ReplaceSqlIsNull(command As String) As String

@@ -568,9 +568,7 @@ Namespace Data.WebAuth
 
         Private Shared Function GetDebugFields() As IList(Of Field)
             ' Web Authorization Fields for Debug purposes
-            Dim debugFields = New List(Of Field)()
-
-            Return debugFields
+            Return New List(Of Field)()
         End Function
     End Class
 

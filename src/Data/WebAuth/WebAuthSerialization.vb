@@ -55,8 +55,7 @@ Namespace Data.WebAuth
       If Not TypesByName.TryGetValue(authMethod, types) Then
         Return Nothing
       End If
-      Dim authData As IAuthData = DirectCast(Activator.CreateInstance(types, True), IAuthData)
-      Return authData
+      Return DirectCast(Activator.CreateInstance(types, True), IAuthData)
     End Function
 
     #End Region
@@ -123,8 +122,7 @@ Namespace Data.WebAuth
       If authData Is Nothing Then Return Nothing
       Dim d As IDictionary(Of String, Object) = authData.GetParams(True)
       d("auth_method") = authData.AuthMethod
-      Dim s As String = JsonValueFormatter.GetJson(d, False)
-      Return s
+      Return JsonValueFormatter.GetJson(d, False)
     End Function
 
     Friend Shared Function WriteAuthObjectAsConnectionString(authData As IAuthData) As String

@@ -680,8 +680,7 @@ Namespace Data.Converters.Output
                     End If
                     Return s
                 Case "Single"
-                    Dim s As String = CSng(value).ToString("G", Me.OutputCulture)
-                    Return s
+                    Return CSng(value).ToString("G", Me.OutputCulture)
                 Case "Decimal"
                     Dim dec As Decimal = CDec(value)
                     Dim sdec = dec.ToString("G29", Me.OutputCulture)
