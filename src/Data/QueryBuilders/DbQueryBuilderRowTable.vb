@@ -265,7 +265,7 @@ Namespace Data.QueryBuilders
       Else
         ' Anti-join: a source row is inserted only when no target row matched, which leaves the
         ' first matched column of t NULL.
-        defaultInsertCommandFormat.AppendFormat(" t.{0} IS NULL", CStr(whereClauseField))
+        defaultInsertCommandFormat.AppendFormat(" t.{0} IS NULL", whereClauseField)
       End If
 
       If isDefaultValueExist Then defaultInsertCommandFormat.Append(") s")
