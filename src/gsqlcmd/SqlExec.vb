@@ -119,15 +119,11 @@ Namespace gsqlcmd
         End Sub
 
         Friend Shared Function GetQueryOrFileContents(query As String, inputEncoding As Encoding) As String
-            Try
-                ' An argument naming an existing file is replaced by that file's text. Any read
-                ' error is passed on to the caller.
-                If String.IsNullOrEmpty(query) OrElse query.IndexOfAny(Path.GetInvalidPathChars()) < 0 AndAlso File.Exists(query) Then
-                    Return CommandLine.ReadAllText(query, inputEncoding)
-                End If
-            Catch ex As Exception
-                Throw
-            End Try
+            ' An argument naming an existing file is replaced by that file's text. Any read error is
+            ' passed on to the caller.
+            If String.IsNullOrEmpty(query) OrElse query.IndexOfAny(Path.GetInvalidPathChars()) < 0 AndAlso File.Exists(query) Then
+                Return CommandLine.ReadAllText(query, inputEncoding)
+            End If
             Return query
         End Function
 
