@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Linq
 Imports System.Text
 
 Namespace Data.DbCore

@@ -180,18 +180,7 @@ Namespace Data.Converters.Output
         ''' These characters are escaped with a backslash: backslash, slash, double quote and all
         ''' control characters below &amp;H20.
         ''' </summary>
-        Private Shared ReadOnly QuotedChars As Char() = BuildQuotedChars()
-
-        Private Shared Function BuildQuotedChars() As Char()
-            Dim chars(34) As Char
-            chars(0) = "\"c
-            chars(1) = "/"c
-            chars(2) = ControlChars.Quote
-            For i = 0 To &H1F
-                chars(i + 3) = ChrW(i)
-            Next
-            Return chars
-        End Function
+        Private Shared ReadOnly QuotedChars As Char() = New Char() {"\"c, "/"c, ControlChars.Quote}.Concat(Enumerable.Range(0, 32).Select(Function(i) ChrW(i))).ToArray()
 
         ''' <summary>
         '''  Converts the column or parameter value to text.
