@@ -175,6 +175,13 @@ Public Class FileJobsTests
     End Sub
 
     <Fact>
+    Public Sub MakeBulkStartsAtTheFirstDataRow()
+        Dim dir = Folder("n.csv", "1;A" & vbLf & "2;B" & vbLf, "p.csv", "Report" & vbLf & "id;name" & vbLf & "1;A" & vbLf)
+        Assert.Contains("FIRSTROW = 1)", Gsql.Run(dir, "make-bulk", "n.csv", "/FirstRowHasNames=false").Output)
+        Assert.Contains("FIRSTROW = 3)", Gsql.Run(dir, "make-bulk", "p.csv", "/FirstRow=2", "/InputSeparator=;").Output)
+    End Sub
+
+    <Fact>
     Public Sub MakeFmtPlusWritesFormatIniCreateAndMsSqlScripts()
         Dim dir = Folder("d.csv", "id,name" & vbLf & "1,A" & vbLf & "2,B" & vbLf)
         Assert.Equal(0, Gsql.Run(dir, "make-fmt+", "d.csv", "/MsSql", "/Table=dbo.d").ExitCode)

@@ -424,8 +424,9 @@ Friend NotInheritable Class FormatFiles
 
         Dim csvData As New CsvData(s, parserParameters)
         csvData.ApplyFormatFile(fmtFileName, encoding)
-        Return MakeBulk(srcFileName, fmtFileName, inputCodePage, csvData.FieldNames, csvData.SkippedColumns,
-                        table, insertIdentity, local)
+        ' The data starts after the rows that FirstRow skips and after the header row, if any.
+        Return MakeBulk(srcFileName, fmtFileName, inputCodePage, Math.Max(firstRow, 1) + If(csvData.Parser.FirstRowHasNames.Value, 1, 0),
+                        csvData.FieldNames, csvData.SkippedColumns, table, insertIdentity, local)
     End Function
 
     ''' <summary>
@@ -435,6 +436,7 @@ Friend NotInheritable Class FormatFiles
     Friend Shared Function MakeBulk(ByVal srcFileName As String,
                                     ByVal fmtFileName As String,
                                     ByVal inputCodePage As Integer,
+                                    ByVal firstRow As Integer,
                                     ByVal columns As IList(Of String),
                                     ByVal skippedColumns As ISet(Of String),
                                     ByVal table As String,
@@ -505,8 +507,8 @@ Friend NotInheritable Class FormatFiles
                                         "            FORMATFILE = '{0}',", fmtFileName.Replace("'", "''")))
         result.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture,
                                         "            CODEPAGE = '{0}',", inputCodePage))
-        ' FIRSTROW = 2 skips the header line of the file.
-        result.AppendLine("            FIRSTROW = 2) t")
+        result.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture,
+                                        "            FIRSTROW = {0}) t", firstRow))
         result.AppendLine("    ) t")
         If Not String.IsNullOrEmpty(table) Then
             If insertIdentity Then
