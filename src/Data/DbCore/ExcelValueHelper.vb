@@ -850,9 +850,8 @@ Friend NotInheritable Class ExcelValueHelper
         End If
 
         Dim ts As TimeSpan
-        ' Returns here for both Time and Object. A string that does not match a time-span format
-        ' comes back unchanged.
-        If excelType = DbExcelType.Time OrElse excelType = DbExcelType.Object Then
+        ' A Time string that does not match a time-span format comes back unchanged.
+        If excelType = DbExcelType.Time Then
             If TimeSpan.TryParseExact(value, SqlTimeSpanFormats, CultureInfo.InvariantCulture, ts) Then
                 If convertToExcelValue Then
                     Return GetExcelValue(ts)
