@@ -193,7 +193,7 @@ Friend Class ODataUrlFormatter
   ''' <inheritdoc/>
   Friend Overrides Function FormatBinary(value As Object) As Object
     If value Is Nothing Then Return NullValue
-    Return "binary'" & value.ToString() & "'"
+    Return "binary'" & If(TypeOf value Is Byte(), Convert.ToBase64String(DirectCast(value, Byte())), value.ToString()) & "'"
   End Function
 
 End Class
@@ -304,7 +304,7 @@ Friend Class JsonFormatter
   ''' <inheritdoc/>
   Friend Overrides Function FormatBinary(value As Object) As Object
     If value Is Nothing Then Return NullValue
-    Return """" & value.ToString() & """"
+    Return """" & If(TypeOf value Is Byte(), Convert.ToBase64String(DirectCast(value, Byte())), value.ToString()) & """"
   End Function
 
 End Class

@@ -161,9 +161,9 @@ Friend MustInherit Class ValueFormatter
     End Function
     Friend Overridable Function FormatBinary(value As Object) As Object
         If value Is Nothing Then Return Me.NullValue
-        ' Binary goes through the simple-string path from its ToString, not through
-        ' FormatEncodedString.
-        Return FormatSimpleString(value.ToString)
+        ' Binary goes through the simple-string path, not through FormatEncodedString. A byte
+        ' array is written as Base64 text.
+        Return FormatSimpleString(If(TypeOf value Is Byte(), Convert.ToBase64String(DirectCast(value, Byte())), value.ToString))
     End Function
 End Class
 End Namespace
