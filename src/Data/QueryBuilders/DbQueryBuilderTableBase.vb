@@ -231,9 +231,9 @@ Namespace Data.QueryBuilders
                 fs.CopyTo(Me.OutputStream.BaseStream)
                 Me.OutputStream.Flush()
             Else
-                ' In memory mode the stream is decoded with Encoding and is closed by the reader's
-                ' Using. In file mode it is left open.
-                Using sr As New IO.StreamReader(fs, Me.Encoding)
+                ' In memory mode the stream is decoded with Encoding, UTF-8 while none is set, and
+                ' is closed by the reader's Using. In file mode it is left open.
+                Using sr As New IO.StreamReader(fs, If(Me.Encoding, New System.Text.UTF8Encoding(False)))
                     Me.TotalQuery.Append(sr.ReadToEnd)
                 End Using
             End If
