@@ -193,7 +193,7 @@ Friend Class ODataUrlFormatter
   ''' <inheritdoc/>
   Friend Overrides Function FormatBinary(value As Object) As Object
     If value Is Nothing Then Return NullValue
-    Return "binary'" & If(TypeOf value Is Byte(), Convert.ToBase64String(DirectCast(value, Byte())), value.ToString()) & "'"
+    Return "binary'" & MyBase.FormatBinary(value) & "'"
   End Function
 
 End Class
@@ -304,7 +304,8 @@ Friend Class JsonFormatter
   ''' <inheritdoc/>
   Friend Overrides Function FormatBinary(value As Object) As Object
     If value Is Nothing Then Return NullValue
-    Return """" & If(TypeOf value Is Byte(), Convert.ToBase64String(DirectCast(value, Byte())), value.ToString()) & """"
+    ' The base text goes through FormatSimpleString, which adds the quotes.
+    Return MyBase.FormatBinary(value)
   End Function
 
 End Class
