@@ -26,12 +26,22 @@ Public Class WebJobsTests
     ''' <summary>Serves the test pages; any other path is 404.</summary>
     Private NotInheritable Class WebServer
         Implements IDisposable
-        Private ReadOnly Listener As New HttpListener
-        Friend ReadOnly Url As String = $"http://127.0.0.1:{FreePort()}/"
+        Private Listener As HttpListener
+        Friend ReadOnly Url As String
 
+        ''' <summary>Another process may take the free port before the listener binds it: then try another.</summary>
         Friend Sub New()
-            Listener.Prefixes.Add(Url)
-            Listener.Start()
+            For attempt = 1 To 5
+                Url = $"http://127.0.0.1:{FreePort()}/"
+                Listener = New HttpListener
+                Listener.Prefixes.Add(Url)
+                Try
+                    Listener.Start()
+                    Exit For
+                Catch ex As HttpListenerException When attempt < 5
+                    Listener.Close()
+                End Try
+            Next
             Task.Run(AddressOf Serve)
         End Sub
 
@@ -75,18 +85,22 @@ Public Class WebJobsTests
     ''' <summary>The OAuth stand-in for client "cid" with secret "csecret".</summary>
     Private NotInheritable Class OAuthServer
         Implements IDisposable
-        Private ReadOnly Proc As Process
+        Private Proc As Process
         Friend ReadOnly Url As String
 
         Friend Sub New()
-            Dim port = FreePort()
-            Url = $"http://127.0.0.1:{port}/"
-            Dim info As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .UseShellExecute = False}
-            For Each a In {Path.Combine(AppContext.BaseDirectory, "OAuthServer.dll"), port.ToString(), "cid", "csecret"}
-                info.ArgumentList.Add(a)
+            For attempt = 1 To 5
+                Dim port = FreePort()
+                Url = $"http://127.0.0.1:{port}/"
+                Dim info As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .UseShellExecute = False}
+                For Each a In {Path.Combine(AppContext.BaseDirectory, "OAuthServer.dll"), port.ToString(), "cid", "csecret"}
+                    info.ArgumentList.Add(a)
+                Next
+                Proc = Process.Start(info)
+                Dim line = Proc.StandardOutput.ReadLine()
+                If line = "listening" OrElse attempt = 5 Then Assert.Equal("listening", line) : Exit For
+                Proc.WaitForExit()
             Next
-            Proc = Process.Start(info)
-            Assert.Equal("listening", Proc.StandardOutput.ReadLine())
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
